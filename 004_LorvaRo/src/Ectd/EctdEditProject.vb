@@ -1,0 +1,5 @@
+Namespace Ectd
+Partial Public NotInheritable Class EctdEditProject
+
+End Class
+End Namespace

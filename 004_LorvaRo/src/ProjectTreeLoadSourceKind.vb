@@ -1,0 +1,8 @@
+''' <summary>
+''' ProjectDatabase is 0, the default source kind.
+''' </summary>
+Friend Enum ProjectTreeLoadSourceKind
+    ProjectDatabase = 0
+    LegacyDataXml
+    LegacyTreeXml
+End Enum
