@@ -4,7 +4,6 @@ using System.Text.Json.Nodes;
 using System.Text.Json.Serialization;
 using LorvaRo.ApplicationServices;
 using LorvaRo.Automation;
-using LorvaRo.Core.Progress;
 
 namespace LorvaRo.AutomationHost;
 
@@ -77,7 +76,7 @@ public sealed class DossierToolDispatcher : IDossierToolDispatcher
         authorize?.Invoke(tool, arguments);
         if (!IsReadOnly(tool) && !AllowWrites)
             throw new UnauthorizedAccessException("WRITES_DISABLED: enable writes explicitly for this host.");
-        var context = new DossierOperationContext(DossierOperationKind.General, cancellation: cancellation,
+        var context = new DossierOperationContext(DossierOperationKind.General, cancellationToken: cancellation,
             progress: progress);
         object result = tool switch
         {
@@ -180,4 +179,13 @@ public sealed class DossierToolDispatcher : IDossierToolDispatcher
 public sealed class PathRequest
 {
     public string ProjectPath { get; set; } = "";
+}
+
+public sealed class ReadDossierRequest
+{
+    public string ProjectPath { get; set; } = "";
+    public int Offset { get; set; }
+    public int Limit { get; set; } = 200;
+    public bool FilesOnly { get; set; }
+    public string? Search { get; set; }
 }

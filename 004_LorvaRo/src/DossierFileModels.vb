@@ -30,6 +30,7 @@ Public Enum DossierFileLifecycleState
     PendingReplace
     Excluded
     Rejected
+    NotApplicable = None
 End Enum
 
 Public Enum DossierFileNodeKind
@@ -39,4 +40,5 @@ Public Enum DossierFileNodeKind
     ApprovedDocumentScan
     RegulatorRequest
     RegulatoryXml
+    NotFile = None
 End Enum

@@ -21,4 +21,6 @@ Public Enum DossierOperationKind
     EctdSequencePublish
     EctdRegulatoryPackManagement
     EctdReviewExport
+    General
+    EctdPublish = EctdSequencePublish
 End Enum

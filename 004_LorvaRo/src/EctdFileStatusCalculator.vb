@@ -32,7 +32,7 @@ Public NotInheritable Class EctdFileStatusCalculator
     Private Shared Function BuildStatusInfo(state As DossierFileState, seqInStatus As EctdSequenceStatus, seqOutStatus As EctdSequenceStatus, isReplacing As Boolean) As EctdFileStatusInfo
         ' Only regular files without diagnostics get a status. Every combination not handled below
         ' also returns Nothing.
-        If state Is Nothing OrElse state.NodeKind <> DossierFileNodeKind.RegularDossierFile OrElse state.Diagnostic <> DossierFileDiagnostic.None Then
+        If state Is Nothing OrElse state.NodeKind <> DossierFileNodeKind.RegularDossierFile OrElse state.Diagnostic <> DossierFileDiagnosticState.None Then
             Return Nothing
         End If
 

@@ -5,4 +5,5 @@ Friend Enum ProjectTreeLoadSourceKind
     ProjectDatabase = 0
     LegacyDataXml
     LegacyTreeXml
+    Database = ProjectDatabase
 End Enum

@@ -104,7 +104,7 @@ Public NotInheritable Class RecentProjectsHistoryFileStore
         Directory.CreateDirectory(directoryPath)
 
         Dim lockPath = historyPath & ".lock"
-        Dim stopwatch = Stopwatch.StartNew()
+        Dim stopwatch = System.Diagnostics.Stopwatch.StartNew()
 
         Do
             Try
@@ -187,7 +187,7 @@ Public NotInheritable Class RecentProjectsHistoryFileStore
 
     Private Shared Sub DeleteFileWithRetry(pathValue As String)
         If Not File.Exists(pathValue) Then Return
-        Dim stopwatch = Stopwatch.StartNew()
+        Dim stopwatch = System.Diagnostics.Stopwatch.StartNew()
         Do
             Try
                 File.Delete(pathValue)

@@ -2,6 +2,7 @@ Imports DocumentFormat.OpenXml
 Imports DocumentFormat.OpenXml.Packaging
 Imports DocumentFormat.OpenXml.Wordprocessing
 Imports System.Globalization
+Imports Math = System.Math
 
 
 Partial Public Class WordTableExporter

@@ -8,6 +8,7 @@ Public Enum DossierApplicationOutcome
     InvalidRequest
     Conflict
     OperationalFailure
+    InvalidArguments = InvalidRequest
 End Enum
 
 ''' <summary>

@@ -92,7 +92,7 @@ Public NotInheritable Class FunctionalValidationReport
     <JsonIgnore>
     Public ReadOnly Property PassedCount As Integer
         Get
-            Return Steps.Count(Function(stepResult) _
+            Return Enumerable.Count(Steps, Function(stepResult) _
                 stepResult.Status = FunctionalValidationStepStatus.Passed)
         End Get
     End Property
@@ -100,7 +100,7 @@ Public NotInheritable Class FunctionalValidationReport
     <JsonIgnore>
     Public ReadOnly Property WarningCount As Integer
         Get
-            Return Steps.Count(Function(stepResult) _
+            Return Enumerable.Count(Steps, Function(stepResult) _
                 stepResult.Status = FunctionalValidationStepStatus.Warning)
         End Get
     End Property
@@ -108,7 +108,7 @@ Public NotInheritable Class FunctionalValidationReport
     <JsonIgnore>
     Public ReadOnly Property FailedCount As Integer
         Get
-            Return Steps.Count(Function(stepResult) _
+            Return Enumerable.Count(Steps, Function(stepResult) _
                 stepResult.Status = FunctionalValidationStepStatus.Failed)
         End Get
     End Property
@@ -116,7 +116,7 @@ Public NotInheritable Class FunctionalValidationReport
     <JsonIgnore>
     Public ReadOnly Property SkippedCount As Integer
         Get
-            Return Steps.Count(Function(stepResult) _
+            Return Enumerable.Count(Steps, Function(stepResult) _
                 stepResult.Status = FunctionalValidationStepStatus.Skipped)
         End Get
     End Property

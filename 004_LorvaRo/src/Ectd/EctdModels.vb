@@ -29,5 +29,6 @@ Public Enum EctdSourceLayout
     LifecycleRoot
     SplitSequenceRoots
     Empty
+    SequenceContainer = SplitSequenceRoots
 End Enum
 End Namespace

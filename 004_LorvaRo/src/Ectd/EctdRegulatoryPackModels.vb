@@ -20,6 +20,10 @@ Public Enum EctdSequenceRegulatoryPackState
     BoundLocked
     ''' <summary>Старая финальная последовательность без пина остаётся проверяемой по действующим правилам.</summary>
     LegacyUnpinned
+    Missing
+    LegacyMissing
+    LegacyDraftEvidence
+    LegacyFrozenEvidence
 End Enum
 
 Public Interface IEctdRegulatoryPackSelectionBackend

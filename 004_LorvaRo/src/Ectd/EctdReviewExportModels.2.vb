@@ -2,11 +2,6 @@ Namespace Ectd
 ''' <summary>
 ''' Folder is implicitly 0 in each of these enums and is their default.
 ''' </summary>
-Public Enum EctdPreservedSourceExportMode
-    Folder
-    Zip
-End Enum
-
 Public Enum EctdReviewExportKind
     LinkedHtml
     DossierFolder

@@ -113,7 +113,7 @@ Namespace Ectd.Validation
             If String.IsNullOrWhiteSpace(sequenceRoot) OrElse String.IsNullOrWhiteSpace(pathValue) Then Return False
 
             Try
-                Return IsWithinRoot(sequenceRoot, pathValue, requireDirectory:=False)
+                Return IsWithinRoot(sequenceRoot, pathValue, allowEqual:=False)
             Catch ex As Exception When IsAccessException(ex)
                 Return False
             End Try

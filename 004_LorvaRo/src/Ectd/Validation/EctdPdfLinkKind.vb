@@ -8,6 +8,7 @@ Friend Enum EctdPdfLinkKind
     EmbeddedDocument
     JavaScript
     Unknown
+    InternalDestination = InternalDocument
 End Enum
 
 End Namespace

@@ -26,6 +26,7 @@ Public Enum EctdValidationRuleKind
     ImportedRegionalDtd
     EuVc82RegulatoryAsset
     EuVc82Backbone
+    IntegrityPrerequisite = ProjectIntegrity
 End Enum
 
 End Namespace

@@ -575,7 +575,7 @@ Namespace Ectd.Validation
                 operationContext.ThrowIfCancellationRequested()
                 ' Counts are matched per sequence number. Duplicate sequences with the same number
                 ' are each compared against the same materialised total.
-                Dim materializedCount As Integer = snapshot.Leaves.Count(Function(item) item.IsCurrent AndAlso String.Equals(item.SequenceNumber, sequence.SequenceNumber, StringComparison.Ordinal))
+                Dim materializedCount As Integer = Enumerable.Count(snapshot.Leaves, Function(item) item.IsCurrent AndAlso String.Equals(item.SequenceNumber, sequence.SequenceNumber, StringComparison.Ordinal))
                 If sequence.CurrentLeafCount <> materializedCount Then
                     findings.Add(CreateFinding(
                         rule,
