@@ -36,15 +36,6 @@ Friend Class ProjectSaveUseCase
     End Sub
 End Class
 
-Friend NotInheritable Class FileSystemPath
-    Public Shared Function RemoveLongPathPrefix(pathValue As String) As String
-        Throw New NotImplementedException()
-    End Function
-    Public Shared Function ToFileSystemPath(pathValue As String) As String
-        Throw New NotImplementedException()
-    End Function
-End Class
-
 Friend Class ProjectOpenPipeline
     Public Sub New(context As ProjectContext, legacyDataXmlPath As String, legacyTreeXmlPath As String, legacyPropertiesPath As String, databaseWorkspace As ProjectDatabaseWorkspace, databaseTreeReader As Func(Of String, DataTable))
     End Sub

@@ -1,4 +1,4 @@
-' TEMPORARY SKELETON (issues 7-15): replaced by the real classes.
+' TEMPORARY SKELETON: replaced by the real classes.
 Imports System.Data.SQLite
 Imports LorvaRo.ApplicationServices
 
@@ -51,42 +51,4 @@ Friend Class HeadlessProjectExclusiveLease
     Public Sub Dispose() Implements IDisposable.Dispose
     End Sub
 End Class
-
-Friend NotInheritable Class HeadlessProjectDatabaseInitializer
-    Public Shared Function Initialize(databasePath As String, initialData As DataTable, defaultDatabasePath As String, applicationVersion As String, workspace As ProjectDatabaseWorkspace) As SQLiteConnection
-        Throw New NotImplementedException()
-    End Function
-End Class
-
-Friend NotInheritable Class ProjectEditingService
-    Public Shared Function Execute(request As ProjectChangesRequest, operationContext As DossierOperationContext, assetDirectory As String) As ProjectChangesResult
-        Throw New NotImplementedException()
-    End Function
-End Class
-
-Friend NotInheritable Class ProjectValidationService
-    Public Shared Function Validate(request As ProjectValidationRequest) As ProjectValidationResult
-        Throw New NotImplementedException()
-    End Function
-    Public Shared Function Validate(operationContext As DossierOperationContext, request As ProjectValidationRequest) As ProjectValidationResult
-        Throw New NotImplementedException()
-    End Function
-End Class
-
-Friend NotInheritable Class EnvironmentCapabilitiesService
-    Public Shared Function GetCapabilities(assetDirectory As String) As EnvironmentCapabilitiesResult
-        Throw New NotImplementedException()
-    End Function
-End Class
-
-Public NotInheritable Class RegulatoryReverseValidationService
-    Public Shared Function Validate(request As RegulatoryReverseValidationRequest, assetDirectory As String, Optional context As DossierOperationContext = Nothing) As RegulatoryReverseValidationResult
-        Throw New NotImplementedException()
-    End Function
-End Class
-
-Friend Enum SupportedRegulatoryXmlVersion
-    V1_0 = 0
-    V1_1 = 1
-End Enum
 End Namespace

@@ -1,0 +1,28 @@
+Imports System.IO
+
+''' <summary>
+''' Windows long-path handling for System.IO calls. On Windows a full path gets the \\?\ prefix
+''' (\\?\UNC\ for a share); elsewhere paths are used as they are.
+''' </summary>
+Friend NotInheritable Class FileSystemPath
+    Private Const LongPathPrefix As String = "\\?\"
+    Private Const LongUncPrefix As String = "\\?\UNC\"
+
+    Private Sub New()
+    End Sub
+
+    Public Shared Function RemoveLongPathPrefix(pathValue As String) As String
+        If String.IsNullOrEmpty(pathValue) Then Return If(pathValue, String.Empty)
+        If pathValue.StartsWith(LongUncPrefix, StringComparison.OrdinalIgnoreCase) Then Return "\\" & pathValue.Substring(LongUncPrefix.Length)
+        If pathValue.StartsWith(LongPathPrefix, StringComparison.Ordinal) Then Return pathValue.Substring(LongPathPrefix.Length)
+        Return pathValue
+    End Function
+
+    Public Shared Function ToFileSystemPath(pathValue As String) As String
+        If String.IsNullOrEmpty(pathValue) OrElse Not OperatingSystem.IsWindows() Then Return pathValue
+        If pathValue.StartsWith(LongPathPrefix, StringComparison.Ordinal) Then Return pathValue
+        Dim fullPath = Path.GetFullPath(pathValue)
+        If fullPath.StartsWith("\\", StringComparison.Ordinal) Then Return LongUncPrefix & fullPath.Substring(2)
+        Return LongPathPrefix & fullPath
+    End Function
+End Class
