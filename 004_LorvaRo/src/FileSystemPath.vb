@@ -25,4 +25,15 @@ Friend NotInheritable Class FileSystemPath
         If fullPath.StartsWith("\\", StringComparison.Ordinal) Then Return LongUncPrefix & fullPath.Substring(2)
         Return LongPathPrefix & fullPath
     End Function
+
+    ''' <summary>
+    ''' Stored project file paths use Windows separators ("0003\FILES\x.pdf"). Resolves one
+    ''' against the project folder with this system's separators; a rooted path stays rooted.
+    ''' </summary>
+    Public Shared Function ResolveStoredPath(projectFolder As String, storedPath As String) As String
+        If String.IsNullOrWhiteSpace(storedPath) Then Return String.Empty
+        Dim localPath = RemoveLongPathPrefix(storedPath.Trim()).Replace("\"c, Path.DirectorySeparatorChar)
+        If Path.IsPathRooted(localPath) OrElse String.IsNullOrWhiteSpace(projectFolder) Then Return localPath
+        Return Path.Combine(projectFolder, localPath.TrimStart(Path.DirectorySeparatorChar))
+    End Function
 End Class
