@@ -2126,20 +2126,7 @@ SELECT MAX(Value) FROM (
     End Function
 
     Private Shared Function ComputeSha256(pathValue As String, context As DossierOperationContext) As String
-        Using hash = SHA256.Create()
-            Using stream As New FileStream(pathValue, FileMode.Open, FileAccess.Read, FileShare.Read,
-                                           1_048_576, FileOptions.SequentialScan)
-                Dim buffer(1_048_575) As Byte
-                Do
-                    context.ThrowIfCancellationRequested()
-                    Dim count = stream.Read(buffer, 0, buffer.Length)
-                    If count = 0 Then Exit Do
-                    hash.TransformBlock(buffer, 0, count, Nothing, 0)
-                Loop
-                hash.TransformFinalBlock(Array.Empty(Of Byte)(), 0, 0)
-                Return Convert.ToHexString(hash.Hash).ToLowerInvariant()
-            End Using
-        End Using
+        Return EctdSequencePackageService.ComputeSha256(pathValue, context)
     End Function
 
     Private Shared Function IsSha256(value As String) As Boolean
@@ -2235,11 +2222,7 @@ SELECT MAX(Value) FROM (
         ' The root itself is not inside. Example: root C:\p makes C:\p\a inside, while C:\p (".")
         ' and C:\pp ("..\pp") are not. A path on another drive yields a rooted result and is
         ' refused.
-        Dim relative = Path.GetRelativePath(Path.TrimEndingDirectorySeparator(Path.GetFullPath(rootPath)),
-                                            Path.GetFullPath(pathValue))
-        Return relative <> "." AndAlso relative <> ".." AndAlso
-               Not relative.StartsWith(".." & Path.DirectorySeparatorChar, StringComparison.Ordinal) AndAlso
-               Not Path.IsPathRooted(relative)
+        Return EctdSequencePackageService.IsStrictlyInside(rootPath, pathValue)
     End Function
 
     Private Shared Function ProjectRelative(projectFolder As String, fullPath As String) As String

@@ -720,22 +720,7 @@ Namespace Ectd
         ''' hex characters.
         ''' </summary>
         Private Shared Function ComputeSha256(pathValue As String, operationContext As DossierOperationContext) As String
-            Using algorithm = SHA256.Create()
-                Using stream = New FileStream(pathValue, FileMode.Open, FileAccess.Read, FileShare.Read, bufferSize:=1048576, options:=FileOptions.SequentialScan)
-                    Dim buffer = New Byte(1048575) {}
-                    While True
-                        operationContext.ThrowIfCancellationRequested()
-                        Dim count = stream.Read(buffer, 0, buffer.Length)
-                        If count = 0 Then
-                            Exit While
-                        End If
-                        algorithm.TransformBlock(buffer, 0, count, Nothing, 0)
-                    End While
-
-                    algorithm.TransformFinalBlock(Array.Empty(Of Byte)(), 0, 0)
-                    Return Convert.ToHexString(algorithm.Hash).ToLowerInvariant()
-                End Using
-            End Using
+            Return EctdSequencePackageService.ComputeSha256(pathValue, operationContext)
         End Function
 
         Private Shared Function IsSha256(value As String) As Boolean

@@ -250,12 +250,7 @@ Friend NotInheritable Class EctdImportedXmlDtdValidator
     End Function
 
     Private Shared Function IsStrictlyInside(root As String, candidate As String) As Boolean
-        Dim relative = Path.GetRelativePath(Path.TrimEndingDirectorySeparator(Path.GetFullPath(root)), Path.GetFullPath(candidate))
-        ' A path equal to the root yields ".", and one on another volume yields a rooted path.
-        ' Both count as outside.
-        Return relative <> "." AndAlso relative <> ".." AndAlso
-               Not relative.StartsWith(".." & Path.DirectorySeparatorChar, StringComparison.Ordinal) AndAlso
-               Not Path.IsPathRooted(relative)
+        Return EctdSequencePackageService.IsStrictlyInside(root, candidate)
     End Function
 
     Private Shared Function Prefix(regionalOnly As Boolean) As String
