@@ -1,5 +1,9 @@
+Imports System.Data.SQLite
 Imports System.IO
+Imports System.IO.Compression
 Imports System.Security.Cryptography
+Imports System.Text
+Imports System.Text.Json
 Imports LorvaRo.Ectd
 Imports LorvaRo.Ectd.Validation
 
@@ -65,5 +69,93 @@ Public Class EctdPackagingTests
         Directory.CreateSymbolicLink(Path.Combine(_project, "ECTD", "LINK"), Path.Combine(_project, "ECTD", "WORK"))
         leaf.WorkspaceRelativePath = "ECTD/LINK/doc.pdf"
         Assert.Throws(Of IOException)(Function() EctdWorkspaceStorage.ResolveImportedDocument(snapshot, leaf))
+    End Sub
+
+    ''' <summary>
+    ''' A native project with one frozen sequence bound to a pack: one ICH leaf with an attached
+    ''' document. The pack evidence row is written directly, since resolving a real pack is not
+    ''' what these tests are about.
+    ''' </summary>
+    Private Function CreateFrozenSequence(document As Byte()) As EctdAuthoringSequence
+        Directory.CreateDirectory(Path.Combine(_project, "PRSYS"))
+        Using connection As New SQLiteConnection("Data Source=" & Path.Combine(_project, "PRSYS", "ProjectDB.db") & ";Version=3;")
+            connection.Open()
+            ProjectMetadataStore.Upsert(connection, New ProjectMetadataRecord With {.ProjectGuid = Guid.NewGuid().ToString(), .DossierStandard = "ectd"})
+            EctdProjectStore.EnsureSchema(connection)
+        End Using
+        Dim application = EctdLifecycleAuthoringService.CreateApplication(_project, New EctdAuthoringApplicationCreateRequest With {.ApplicationCode = "APP"})
+        Dim activity = EctdLifecycleAuthoringService.CreateRegulatoryActivity(_project, New EctdRegulatoryActivityCreateRequest With {.ApplicationId = application.ApplicationId, .ActivityCode = "ACT"})
+        Dim sequence = EctdLifecycleAuthoringService.CreateDraftSequence(_project, New EctdDraftSequenceCreateRequest With {.ActivityId = activity.ActivityId, .SubmissionType = "initial", .SubmissionUnitType = "initial"})
+        Dim source = Path.Combine(Path.GetTempPath(), "lorvaro-doc-" & Guid.NewGuid().ToString("N") & ".pdf")
+        File.WriteAllBytes(source, document)
+        Try
+            EctdLifecycleAuthoringService.AttachDocumentAndUpsertDraftLeaf(_project, sequence.SequenceId, sequence.Revision, source,
+                New EctdDraftLeafWriteRequest With {.LeafId = "qos", .SourceXmlVirtualPath = sequence.SequenceNumber & "/index.xml",
+                                                    .SectionPath = "m2-common-technical-document-summaries/m2-3-quality-overall-summary", .Title = "QOS"},
+                "Quality Summary.pdf")
+        Finally
+            File.Delete(source)
+        End Try
+
+        Dim manifest = JsonSerializer.SerializeToUtf8Bytes(New RegulatoryPacks.RegulatoryContentPackManifest With {
+            .PackId = "pack", .PackVersion = "1", .ProfileId = "profile", .Standard = "eCTD", .StandardVersion = "3.2.2",
+            .Region = "EU", .RegionalModuleVersion = "EU-M1-3.1", .ValidationRulesVersion = "EU-8.2"})
+        Dim digest = Convert.ToHexString(SHA256.HashData(manifest)).ToLowerInvariant()
+        Using connection As New SQLiteConnection("Data Source=" & Path.Combine(_project, "PRSYS", "ProjectDB.db") & ";Version=3;")
+            connection.Open()
+            Using command As New SQLiteCommand("
+INSERT INTO EctdRegulatoryPackSnapshots (ManifestSha256, PackId, PackVersion, ProfileId, Standard, StandardVersion, Region,
+    RegionalModuleVersion, ValidationRulesVersion, ManifestBytes, CapturedAtUtc)
+VALUES (@Digest, 'pack', '1', 'profile', 'eCTD', '3.2.2', 'EU', 'EU-M1-3.1', 'EU-8.2', @Bytes, @Now);
+INSERT INTO EctdAuthoringSequencePackBindings (SequenceId, ManifestSha256, BindingOrigin, Revision, BoundAtUtc, UpdatedAtUtc)
+VALUES (@SequenceId, @Digest, 'explicit-sequence', 1, @Now, @Now);", connection)
+                command.Parameters.AddWithValue("@Digest", digest)
+                command.Parameters.AddWithValue("@Bytes", manifest)
+                command.Parameters.AddWithValue("@Now", DateTimeOffset.UtcNow.ToString("O"))
+                command.Parameters.AddWithValue("@SequenceId", sequence.SequenceId)
+                command.ExecuteNonQuery()
+            End Using
+        End Using
+        Dim current = EctdLifecycleAuthoringService.ReadSnapshot(_project).Sequences.Single()
+        Return EctdLifecycleAuthoringService.TransitionSequence(_project, current.SequenceId, current.Revision, EctdAuthoringSequenceStatus.Frozen)
+    End Function
+
+    <Fact>
+    Public Sub FrozenSequenceBuildsOneCanonicalPackageAndRefusesAChangedDocument()
+        Dim document = Encoding.ASCII.GetBytes("%PDF-1.4 quality overall summary")
+        Dim sequence = CreateFrozenSequence(document)
+        Dim assets = Path.Combine(_project, "assets")
+        Directory.CreateDirectory(assets)
+        File.WriteAllText(Path.Combine(assets, "ich-ectd-3-2.dtd"), "<!ELEMENT ectd:ectd ANY>")
+        Dim output = Path.Combine(_project, "out")
+        Directory.CreateDirectory(output)
+        Dim request = Function(target As String, mode As EctdSequencePackageOutputMode) New EctdSequencePackageRequest With {
+            .ProjectFolder = _project, .SequenceId = sequence.SequenceId, .DestinationPath = Path.Combine(output, target),
+            .OutputMode = mode, .AssetRootPath = assets, .IchDtdRelativePath = "ich-ectd-3-2.dtd"}
+
+        Dim folder = EctdSequencePackageService.Build(request("folder", EctdSequencePackageOutputMode.Folder), Context())
+        Dim zip = EctdSequencePackageService.Build(request("package.zip", EctdSequencePackageOutputMode.Zip), Context())
+
+        ' Both outputs share one canonical artifact, stored once under ECTD/PUBLISHED.
+        Assert.Equal(folder.ArtifactReceipt.Sha256, zip.ArtifactReceipt.Sha256)
+        Assert.Equal("ECTD/PUBLISHED/" & sequence.SequenceId & "/" & sequence.SequenceNumber & ".zip", zip.ArtifactReceipt.ProjectRelativePath)
+        Assert.Equal(zip.ArtifactReceipt.Sha256, Convert.ToHexString(SHA256.HashData(File.ReadAllBytes(zip.DestinationPath))).ToLowerInvariant())
+        Dim index = XDocument.Load(Path.Combine(folder.DestinationPath, sequence.SequenceNumber, "index.xml"))
+        Dim leaf = index.Descendants("leaf").Single()
+        Dim href = leaf.Attributes().Single(Function(item) item.Name.LocalName = "href").Value
+        Assert.Equal("m2/m2-3-quality-overall-summary/quality-summary.pdf", href)
+        Assert.Equal(Convert.ToHexString(MD5.HashData(document)).ToLowerInvariant(), leaf.Attribute("checksum").Value)
+        Assert.Equal(document, File.ReadAllBytes(Path.Combine(folder.DestinationPath, sequence.SequenceNumber, href)))
+        Using archive = ZipFile.OpenRead(zip.DestinationPath)
+            Assert.Contains(archive.Entries, Function(item) item.FullName = "package-manifest.json")
+            Assert.Equal(folder.Files.Count + 1, archive.Entries.Count)
+        End Using
+
+        ' The attached document changes after freezing: same size, other bytes.
+        Dim stored = Directory.GetFiles(Path.Combine(_project, "ECTD", "AUTHORING", "DRAFTS", sequence.SequenceId, "documents")).Single()
+        document(0) = AscW("#"c)
+        File.WriteAllBytes(stored, document)
+        Dim failure = Assert.Throws(Of EctdSequencePackageException)(Function() EctdSequencePackageService.Build(request("again", EctdSequencePackageOutputMode.Folder), Context()))
+        Assert.Equal("DOCUMENT_RECEIPT_SHA256_MISMATCH", failure.ErrorCode)
     End Sub
 End Class
