@@ -36,19 +36,4 @@ Friend Class HeadlessProjectSessionManager
     End Function
 End Class
 
-Friend NotInheritable Class HeadlessProjectOperationSessionManager
-    Public Shared Function AcquireExclusive(operationContext As DossierOperationContext, projectPath As String) As HeadlessProjectOperationSession
-        Throw New NotImplementedException()
-    End Function
-    Public Shared Sub Unregister(sessionId As String)
-        Throw New NotImplementedException()
-    End Sub
-End Class
-
-Friend Class HeadlessProjectExclusiveLease
-    Implements IDisposable
-    Public Property SessionId As String
-    Public Sub Dispose() Implements IDisposable.Dispose
-    End Sub
-End Class
 End Namespace
