@@ -1,0 +1,194 @@
+Imports System.Data.SQLite
+Imports System.IO
+Imports DocumentFormat.OpenXml
+Imports DocumentFormat.OpenXml.Packaging
+Imports DocumentFormat.OpenXml.Wordprocessing
+
+Public Class SavePipelineTests
+
+    <Fact>
+    Public Sub FailedSaveStepIsUndoneByTheJournal()
+        Dim root = NewTempFolder()
+        Try
+            Dim projectFolder = Path.Combine(root, "project")
+            Dim temporaryFolder = Path.Combine(root, "temp")
+            Dim sourceXml = Path.Combine(root, "incoming", "seq.xml")
+            Dim targetDatabase = Path.Combine(projectFolder, "PRSYS", "ProjectDB.db")
+            Dim temporaryDatabase = Path.Combine(temporaryFolder, "PRSYS", "ProjectDB.db")
+            WriteFile(sourceXml, "<submission/>")
+            WriteFile(targetDatabase, "database before save")
+            WriteFile(temporaryDatabase, "database being saved")
+
+            Dim rolledBack As New List(Of String)
+            Dim protectedCallbacks As New ProjectProtectedSequenceSaveCallbacks() With {
+                .RegisterXml = Sub(xmlPath, number) rolledBack.Add("registered"),
+                .RollbackXmlRegistration = Sub(xmlPath, number) rolledBack.Add("rolled back " & number),
+                .RefreshTreeSnapshot = Sub(snapshot) Return
+            }
+            Dim saveCallbacks As New ProjectSaveCallbacks() With {
+                .WriteHistory = Sub(e) Return,
+                .ArchiveLogs = Sub(db, archive, scope) Return,
+                .CompleteSession = Function(expected, target, metadata, scope) expected
+            }
+            Dim session As New ProjectSession(New ProjectContext(projectFolder, targetDatabase, False, "p1", "KZ", True), New ProjectMetadataRecord(), ProjectSessionMetadataSource.Database, "")
+            Dim useCase = ProjectLifecycleFacade.CreateSaveUseCase(session, projectFolder, targetDatabase, New FailingDatabasePipeline(targetDatabase), saveCallbacks, Function(p) p, Function(source, target) True)
+            Dim tree As New DataTable()
+            Dim request As New ProjectSaveUseCaseRequest(tree, Nothing,
+                New ProjectSaveDatabasePreparationRequest(targetDatabase, projectFolder, temporaryFolder, False),
+                New ProjectMetadataRecord(), Array.Empty(Of ProjectSequenceSaveRecord)(), Nothing, "1.0", False,
+                New ProjectAuxiliaryFileSaveRequest(projectFolder, temporaryFolder, "Dossier"), New ProjectAuxiliaryFileSaveCallbacks(),
+                New ProjectSaveHistoryFacts(False, False, False, projectFolder, "", False),
+                New ProjectProtectedSequenceSaveRequest(projectFolder, sourceXml, 3), protectedCallbacks)
+            Dim stages As New List(Of ProjectSaveUseCaseStage)
+            Dim compensation As ProjectSaveCompensationResult = Nothing
+            Dim callbacks As New ProjectSaveUseCaseCallbacks() With {
+                .StageChanged = Sub(stage) stages.Add(stage),
+                .CompensationCompleted = Sub(result) compensation = result
+            }
+
+            Dim failure = Assert.Throws(Of IOException)(Function() useCase.Execute(request, callbacks))
+
+            Assert.Equal("disk full", failure.Message)
+            Assert.Equal(ProjectSaveUseCaseStage.InitializingDatabase, stages.Last())
+            ' The sequence folder with its copied XML is gone and the registration was rolled back.
+            Assert.False(Directory.Exists(Path.Combine(projectFolder, "0003")))
+            Assert.Equal({"registered", "rolled back 3"}, rolledBack)
+            ' The moved database is back in both places.
+            Assert.Equal("database before save", File.ReadAllText(targetDatabase))
+            Assert.Equal("database being saved", File.ReadAllText(temporaryDatabase))
+            Assert.True(compensation.Succeeded)
+            Assert.Equal(2, compensation.RestoredFiles)
+            Assert.Equal(1, compensation.RevertedActions)
+            Assert.Equal(1, compensation.RemovedDirectories)
+        Finally
+            Directory.Delete(root, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AuxiliaryFileStepsAreUndoneByTheJournal()
+        Dim root = NewTempFolder()
+        Try
+            Dim projectFolder = Path.Combine(root, "project")
+            Dim temporaryFolder = Path.Combine(root, "temp")
+            WriteFile(Path.Combine(projectFolder, "PdfTextLayer.xml"), "old layer")
+            WriteFile(Path.Combine(temporaryFolder, "PdfTextLayer.xml"), "new layer")
+            WriteFile(Path.Combine(projectFolder, "DoclingText", "a.txt"), "old a")
+            WriteFile(Path.Combine(temporaryFolder, "DoclingText", "a.txt"), "new a")
+            WriteFile(Path.Combine(temporaryFolder, "DoclingText", "sub", "b.txt"), "new b")
+            WriteFile(Path.Combine(projectFolder, "Dossier.xml"), "data")
+            WriteFile(Path.Combine(projectFolder, "project.xml"), "legacy")
+            Dim request As New ProjectAuxiliaryFileSaveRequest(projectFolder, temporaryFolder, "Dossier")
+            Dim callbacks As New ProjectAuxiliaryFileSaveCallbacks() With {.CopyDirectoryContents = AddressOf CopyDirectory}
+            Dim pipeline As New ProjectAuxiliaryFileSavePipeline(Function(p) p)
+
+            Using journal As New ProjectSaveCompensationJournal()
+                pipeline.CopyGeneratedArtifacts(request, callbacks, Nothing, journal)
+                pipeline.ArchiveLegacyProjectData(request, True, Nothing, journal)
+                pipeline.DeleteLegacyProjectXml(request, Nothing, journal)
+                Assert.Equal("new b", File.ReadAllText(Path.Combine(projectFolder, "DoclingText", "sub", "b.txt")))
+                Assert.True(File.Exists(Path.Combine(projectFolder, "old_Dossier.xml")))
+
+                Dim result = journal.Compensate()
+
+                Assert.True(result.Succeeded)
+                Assert.Equal("old layer", File.ReadAllText(Path.Combine(projectFolder, "PdfTextLayer.xml")))
+                Assert.Equal("old a", File.ReadAllText(Path.Combine(projectFolder, "DoclingText", "a.txt")))
+                Assert.False(Directory.Exists(Path.Combine(projectFolder, "DoclingText", "sub")))
+                Assert.Equal("data", File.ReadAllText(Path.Combine(projectFolder, "Dossier.xml")))
+                Assert.False(File.Exists(Path.Combine(projectFolder, "old_Dossier.xml")))
+                Assert.Equal("legacy", File.ReadAllText(Path.Combine(projectFolder, "project.xml")))
+                Assert.Equal({4, 2, 1}, {result.RestoredFiles, result.DeletedFiles, result.RemovedDirectories})
+            End Using
+        Finally
+            Directory.Delete(root, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PageSettingsReachTheDocumentSection()
+        Dim root = NewTempFolder()
+        Try
+            Dim template = Path.Combine(root, "contents.dotx")
+            Using document = WordprocessingDocument.Create(template, WordprocessingDocumentType.Template)
+                document.AddMainDocumentPart().Document = New Document(New Body(New Paragraph(), New SectionProperties(
+                    New PageSize() With {.Width = 11906UI, .Height = 16838UI},
+                    New PageMargin() With {.Top = 1134, .Bottom = 1134, .Left = 1701UI, .Right = 850UI, .Header = 708UI, .Footer = 708UI, .Gutter = 0UI})))
+            End Using
+            Dim landscape As New WordTableExporter.PageSettings() With {
+                .PageWidth = 16840, .PageHeight = 11900, .MarginTop = 500, .MarginBottom = 600, .MarginLeft = 700, .MarginRight = 800}
+
+            Dim overridden = Export(root, template, landscape)
+            Dim kept = Export(root, template, New WordTableExporter.PageSettings() With {.OverrideMargins = False})
+
+            Assert.Equal({16840UI, 11900UI}, {overridden.PageSize.Width.Value, overridden.PageSize.Height.Value})
+            Assert.Equal(PageOrientationValues.Landscape, overridden.PageSize.Orient.Value)
+            Assert.Equal({500, 600}, {overridden.Margin.Top.Value, overridden.Margin.Bottom.Value})
+            Assert.Equal({700UI, 800UI, 708UI}, {overridden.Margin.Left.Value, overridden.Margin.Right.Value, overridden.Margin.Header.Value})
+            Assert.Equal({11900UI, 16840UI}, {kept.PageSize.Width.Value, kept.PageSize.Height.Value})
+            Assert.Null(kept.PageSize.Orient)
+            Assert.Equal({1701UI, 850UI}, {kept.Margin.Left.Value, kept.Margin.Right.Value})
+        Finally
+            Directory.Delete(root, True)
+        End Try
+    End Sub
+
+    Private Shared Function Export(root As String, template As String, settings As WordTableExporter.PageSettings) As (PageSize As PageSize, Margin As PageMargin)
+        Dim output = Path.Combine(root, Guid.NewGuid().ToString("N") & ".docx")
+        WordTableExporter.ExportDataTableToWord(New DataTable(), output, template, New List(Of String)(), New List(Of String)(), settings)
+        Using document = WordprocessingDocument.Open(output, False)
+            Dim section = document.MainDocumentPart.Document.Body.Elements(Of SectionProperties)().Single()
+            Return (CType(section.GetFirstChild(Of PageSize)().CloneNode(True), PageSize), CType(section.GetFirstChild(Of PageMargin)().CloneNode(True), PageMargin))
+        End Using
+    End Function
+
+    Private Shared Function NewTempFolder() As String
+        Dim folder = Path.Combine(Path.GetTempPath(), "lorvaro-save-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Return folder
+    End Function
+
+    Private Shared Sub WriteFile(filePath As String, content As String)
+        Directory.CreateDirectory(Path.GetDirectoryName(filePath))
+        File.WriteAllText(filePath, content)
+    End Sub
+
+    Private Shared Sub CopyDirectory(source As String, target As String)
+        For Each sourceFile In Directory.EnumerateFiles(source, "*", SearchOption.AllDirectories)
+            Dim targetFile = Path.Combine(target, Path.GetRelativePath(source, sourceFile))
+            Directory.CreateDirectory(Path.GetDirectoryName(targetFile))
+            File.Copy(sourceFile, targetFile, True)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Bound to the target database path, and fails at the first database step.
+    ''' </summary>
+    Private NotInheritable Class FailingDatabasePipeline
+        Implements IProjectDatabaseSavePipeline
+
+        Public Sub New(databasePath As String)
+            Me.DatabasePath = databasePath
+        End Sub
+
+        Public ReadOnly Property DatabasePath As String Implements IProjectDatabaseSavePipeline.DatabasePath
+        Public ReadOnly Property ArchiveDatabasePath As String = "" Implements IProjectDatabaseSavePipeline.ArchiveDatabasePath
+
+        Public Function Initialize(currentTree As DataTable, Optional defaultDatabasePath As String = Nothing, Optional applicationVersion As String = Nothing, Optional diagnosticScope As DossierDiagnosticScope = Nothing) As SQLiteConnection Implements IProjectDatabaseSavePipeline.Initialize
+            Throw New IOException("disk full")
+        End Function
+
+        Public Function SynchronizeTree(currentTree As DataTable, Optional diagnosticScope As DossierDiagnosticScope = Nothing, Optional allowDestructiveTreeReduction As Boolean = False) As ProjectDatabaseTreeSyncResult Implements IProjectDatabaseSavePipeline.SynchronizeTree
+            Throw New InvalidOperationException()
+        End Function
+
+        Public Function Save(Optional diagnosticScope As DossierDiagnosticScope = Nothing) As Boolean Implements IProjectDatabaseSavePipeline.Save
+            Throw New InvalidOperationException()
+        End Function
+
+        Public Function OwnsConnection(connection As SQLiteConnection) As Boolean Implements IProjectDatabaseSavePipeline.OwnsConnection
+            Return False
+        End Function
+    End Class
+
+End Class
