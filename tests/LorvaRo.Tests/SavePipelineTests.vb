@@ -133,6 +133,57 @@ Public Class SavePipelineTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub OpenTakesTheDatabaseTreeAndFallsBackToLegacyXml()
+        Dim root = NewTempFolder()
+        Try
+            Dim databaseProject = Path.Combine(root, "db")
+            Dim databasePath = Path.Combine(databaseProject, "PRSYS", "ProjectDB.db")
+            CreateDatabase(databasePath, "db-guid", withTree:=True)
+            Dim legacyProject = Path.Combine(root, "legacy")
+            Dim legacyDatabasePath = Path.Combine(legacyProject, "PRSYS", "ProjectDB.db")
+            CreateDatabase(legacyDatabasePath, "legacy-guid", withTree:=False)
+            WriteFile(Path.Combine(legacyProject, "Dossier.xml"), "<tree/>")
+
+            Using workspace As New ProjectDatabaseWorkspace()
+                Dim readTree = Function(db As String)
+                                   Dim table As New DataTable()
+                                   Using adapter As New SQLiteDataAdapter("SELECT * FROM TreeNodeData", workspace.GetConnection(db))
+                                       adapter.Fill(table)
+                                   End Using
+                                   Return table
+                               End Function
+                Dim fromDatabase = ProjectLifecycleFacade.PrepareOpen(New ProjectContext(databaseProject, databasePath, False, "", "", False), Path.Combine(databaseProject, "Dossier.xml"), Path.Combine(databaseProject, "tree.xml"), "", Nothing, readTree, Nothing, workspace)
+                ' The database has metadata but no tree table, so the tree comes from the data XML.
+                Dim fromLegacy = ProjectLifecycleFacade.PrepareOpen(New ProjectContext(legacyProject, legacyDatabasePath, False, "", "", False), Path.Combine(legacyProject, "Dossier.xml"), Path.Combine(legacyProject, "tree.xml"), "", Nothing, readTree, Nothing, workspace)
+
+                Assert.Equal(ProjectTreeLoadSourceKind.Database, fromDatabase.SourceKind)
+                Assert.Equal(2, fromDatabase.TreeData.Rows.Count)
+                Assert.Equal("db-guid", fromDatabase.Session.Context.ProjectId)
+                Assert.Equal(ProjectTreeLoadSourceKind.LegacyDataXml, fromLegacy.SourceKind)
+                Assert.Null(fromLegacy.TreeData)
+                Assert.True(fromLegacy.RequiresDatabaseInitialization)
+                Assert.Equal("legacy-guid", fromLegacy.Session.Context.ProjectId)
+            End Using
+        Finally
+            SQLiteConnection.ClearAllPools()
+            Directory.Delete(root, True)
+        End Try
+    End Sub
+
+    Private Shared Sub CreateDatabase(databasePath As String, projectGuid As String, withTree As Boolean)
+        Directory.CreateDirectory(Path.GetDirectoryName(databasePath))
+        Using connection As New SQLiteConnection("Data Source=" & databasePath & ";Version=3;")
+            connection.Open()
+            ProjectMetadataStore.Upsert(connection, New ProjectMetadataRecord() With {.ProjectGuid = projectGuid})
+            If withTree Then
+                Using command As New SQLiteCommand("CREATE TABLE stroredTreeNodeData (ID INTEGER); INSERT INTO stroredTreeNodeData VALUES (1), (2);", connection)
+                    command.ExecuteNonQuery()
+                End Using
+            End If
+        End Using
+    End Sub
+
     Private Shared Function Export(root As String, template As String, settings As WordTableExporter.PageSettings) As (PageSize As PageSize, Margin As PageMargin)
         Dim output = Path.Combine(root, Guid.NewGuid().ToString("N") & ".docx")
         WordTableExporter.ExportDataTableToWord(New DataTable(), output, template, New List(Of String)(), New List(Of String)(), settings)
