@@ -156,7 +156,7 @@ public sealed class DossierToolDispatcher : IDossierToolDispatcher
     public static object Schema(Type type)
     {
         var underlying = Nullable.GetUnderlyingType(type);
-        if (underlying is not null) return new { type = new object[] { Schema(underlying), new { type = "null" } } };
+        if (underlying is not null) return new { anyOf = new object[] { Schema(underlying), new { type = "null" } } };
         if (type == typeof(string)) return new { type = "string" };
         if (type == typeof(bool)) return new { type = "boolean" };
         if (type == typeof(int) || type == typeof(long)) return new { type = "integer" };
