@@ -258,7 +258,7 @@ Namespace Automation
         Private Shared Function ResolveExistingProject(result As CreateProjectResult,
                                                        status As ProjectStatusResult) As CreateProjectResult
             ' The request ID must match exactly, including case.
-            Dim receipt = ReadReceipt(Path.Combine(result.ProjectPath, "PRSYS\automation-creation.json"))
+            Dim receipt = ReadReceipt(Path.Combine(result.ProjectPath, "PRSYS", "automation-creation.json"))
             If receipt IsNot Nothing AndAlso String.Equals(receipt.RequestId, result.RequestId, StringComparison.Ordinal) Then
                 If Not status.EntryFileExists Then
                     Try

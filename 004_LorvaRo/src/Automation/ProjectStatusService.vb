@@ -4,9 +4,9 @@ Imports System.Text.Json
 
 Namespace Automation
 Public NotInheritable Class ProjectStatusService
-    Public Const ProjectDatabaseRelativePath As String = "PRSYS\ProjectDB.db"
+    Public Const ProjectDatabaseRelativePath As String = "PRSYS/ProjectDB.db"
     Public Const ProjectEntryFileName As String = "DossierStart.arsdc"
-    Public Const CreationReceiptRelativePath As String = "PRSYS\automation-creation.json"
+    Public Const CreationReceiptRelativePath As String = "PRSYS/automation-creation.json"
     Friend Const CreationLockFileName As String = ".selmeto-create.lock"
     Friend Const CreationStagingPrefix As String = ".selmeto-create-"
 
