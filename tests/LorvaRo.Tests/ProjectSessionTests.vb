@@ -1,40 +1,121 @@
+Imports System.Data.SQLite
 Imports System.IO
+Imports System.Text.Json
+Imports LorvaRo.ApplicationServices
 Imports LorvaRo.Automation
 
 Public Class ProjectSessionTests
     Implements IDisposable
 
-    Private ReadOnly _root As String = Path.Combine(Path.GetTempPath(), "lorvaro-sessions-" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(_root)
-    End Sub
+    Private ReadOnly _projectPath As String = TestProjects.CreateProject()
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        TestProjects.DeleteFolder(Path.GetDirectoryName(_projectPath))
+    End Sub
+
+    ''' <summary>Runs read-project; output is stdout, or stderr where failures go.</summary>
+    Private Function ReadProject(json As String, ByRef output As String) As Integer
+        Dim inputPath = Path.Combine(Path.GetDirectoryName(_projectPath), "read.json")
+        File.WriteAllText(inputPath, json)
+        Dim errors As New StringWriter()
+        Dim original = Console.Error
+        Console.SetError(errors)
         Try
-            Directory.Delete(_root, True)
-        Catch
+            Return TestProjects.RunProgram(output, "read-project", "--input", inputPath)
+        Finally
+            Console.SetError(original)
+            If output = String.Empty Then output = errors.ToString()
         End Try
+    End Function
+
+    Private Function Status() As ProjectStatusResult
+        Return ProjectStatusService.GetStatus(_projectPath)
+    End Function
+
+    <Fact>
+    Public Sub ReadProjectListsSectionsAndFiltersFiles()
+        Dim nodeCount As Integer
+        ' A file node as the save pipeline stores it: Windows-relative path, hashes, regular kind.
+        Directory.CreateDirectory(Path.Combine(_projectPath, "0000", "FILES"))
+        File.WriteAllText(Path.Combine(_projectPath, "0000", "FILES", "a1.pdf"), "%PDF")
+        Using connection As New SQLiteConnection("Data Source=" & Path.Combine(_projectPath, "PRSYS", "ProjectDB.db") & ";Version=3;")
+            connection.Open()
+            Using command As New SQLiteCommand(
+                "INSERT INTO stroredTreeNodeData (NodeId, MainNodeID, FileName, FilePath, DossierFileNodeKind, ImageIndex, SelectedImageIndex, Sha256Hash) " &
+                "SELECT 'file-1', NodeId, 'letter.pdf', '0000\FILES\a1.pdf', 'regular', 4, 5, 'ABC256' FROM stroredTreeNodeData WHERE EaesDocCode = '01000';", connection)
+                Assert.Equal(1, command.ExecuteNonQuery())
+            End Using
+            Using command As New SQLiteCommand("SELECT COUNT(*) FROM stroredTreeNodeData;", connection)
+                nodeCount = Convert.ToInt32(command.ExecuteScalar())
+            End Using
+        End Using
+
+        Dim output As String = Nothing
+        Assert.Equal(0, ReadProject("{""projectPath"":" & JsonSerializer.Serialize(_projectPath) & "}", output))
+        Dim all = JsonDocument.Parse(output).RootElement
+        Assert.Equal(nodeCount, all.GetProperty("totalCount").GetInt32())
+        Dim letterSection = all.GetProperty("items").EnumerateArray().Single(Function(item) item.GetProperty("documentCode").GetString() = "01000")
+        Assert.False(String.IsNullOrEmpty(letterSection.GetProperty("nodeId").GetString()))
+
+        Assert.Equal(0, ReadProject("{""projectPath"":" & JsonSerializer.Serialize(_projectPath) & ",""filesOnly"":true}", output))
+        Dim fileNode = JsonDocument.Parse(output).RootElement.GetProperty("items").EnumerateArray().Single()
+        Assert.Equal("ABC256", fileNode.GetProperty("sha256").GetString())
+        Assert.True(fileNode.GetProperty("existsOnDisk").GetBoolean())
+        Assert.StartsWith(letterSection.GetProperty("dossierPath").GetString() & "/", fileNode.GetProperty("dossierPath").GetString())
+
+        Assert.Equal(0, ReadProject("{""projectPath"":" & JsonSerializer.Serialize(_projectPath) & ",""search"":""2.4"",""limit"":5}", output))
+        Assert.Equal(1, JsonDocument.Parse(output).RootElement.GetProperty("totalCount").GetInt32())
+
+        Assert.Equal(4, ReadProject("{""projectPath"":" & JsonSerializer.Serialize(_projectPath) & ",""limit"":0}", output))
+        Assert.Equal(4, ReadProject("{""projectPath"":" & JsonSerializer.Serialize(_projectPath) & ",""depth"":1}", output))
+        Assert.Equal(4, ReadProject("{""projectPath"":" & JsonSerializer.Serialize(_projectPath & "-missing") & "}", output))
+        Assert.Equal("PROJECT_NOT_FOUND", JsonDocument.Parse(output).RootElement.GetProperty("error").GetProperty("code").GetString())
+    End Sub
+
+    <Fact>
+    Public Sub WriteSessionHoldsProjectUntilClosed()
+        Using application As New DossierApplication(AppContext.BaseDirectory)
+            Dim writer = application.OpenProject(New OpenProjectRequest With {.ProjectPath = _projectPath, .ReadOnly = False})
+            Assert.True(writer.Result.Success)
+            Dim writerId = writer.Result.Session.SessionId
+            Assert.Equal("open-write", Status().State)
+            Assert.Equal(writerId, Status().Owner.SessionId)
+
+            Dim second = application.OpenProject(New OpenProjectRequest With {.ProjectPath = _projectPath, .ReadOnly = False})
+            Assert.Equal("PROJECT_OPEN_FOR_WRITE", second.Result.ErrorInfo.Code)
+            Assert.Equal(DossierApplicationOutcome.Conflict, second.Outcome)
+
+            ' A reader still opens the saved database, and cannot save.
+            Dim reader = application.OpenProject(New OpenProjectRequest With {.ProjectPath = _projectPath})
+            Assert.Equal(writer.Result.Properties.ProjectGuid, reader.Result.Session.ProjectGuid)
+            Dim refused = application.SaveProject(New SaveProjectRequest With {.SessionId = reader.Result.Session.SessionId})
+            Assert.Equal("SESSION_READ_ONLY", refused.Result.ErrorInfo.Code)
+            Assert.True(application.SaveProject(New SaveProjectRequest With {.SessionId = writerId}).Result.Success)
+
+            Assert.False(application.CloseProjectSession(New CloseProjectSessionRequest With {.SessionId = writerId}).Result.AlreadyClosed)
+            Assert.True(application.CloseProjectSession(New CloseProjectSessionRequest With {.SessionId = writerId}).Result.AlreadyClosed)
+            Assert.Equal("closed", Status().State)
+            Assert.Single(application.GetProjectSessions().Result.Sessions)
+        End Using
     End Sub
 
     <Fact>
     Public Sub ExclusiveOperationKeepsOtherWritersOutUntilDisposed()
         Dim context = DossierOperationContext.Create(DossierOperationKind.RegulatoryExport)
-        Dim session = HeadlessProjectOperationSessionManager.AcquireExclusive(context, _root)
+        Dim session = HeadlessProjectOperationSessionManager.AcquireExclusive(context, _projectPath)
         Try
             Assert.Contains(HeadlessProjectOperationSessionManager.GetActiveSessions(), Function(s) s.SessionId = session.SessionId)
+            Assert.Equal("open-write", Status().State)
             ' A second headless operation and a desktop writer both see lock contention.
-            Dim second = Assert.ThrowsAny(Of IOException)(Function() HeadlessProjectOperationSessionManager.AcquireExclusive(context, _root))
+            Dim second = Assert.ThrowsAny(Of IOException)(Function() HeadlessProjectOperationSessionManager.AcquireExclusive(context, _projectPath))
             Assert.Equal(ProjectWriteLockFailureKind.Contention, ProjectWriteLockErrorPolicy.ClassifyProjectWriteLockFailure(second))
-            Dim desktop = Assert.ThrowsAny(Of IOException)(Function() ProjectWriteSessionLease.Acquire(Path.Combine(_root, "TRANS")))
+            Dim desktop = Assert.ThrowsAny(Of IOException)(Function() ProjectWriteSessionLease.Acquire(Path.Combine(_projectPath, "TRANS")))
             Assert.True(FileLockErrorPolicy.IsFileLockContention(desktop))
-            Assert.Contains(session.SessionId, File.ReadAllText(Path.Combine(_root, "TRANS", ProjectWriteSessionLease.OwnerFileName)))
         Finally
             session.Dispose()
         End Try
 
         Assert.DoesNotContain(HeadlessProjectOperationSessionManager.GetActiveSessions(), Function(s) s.SessionId = session.SessionId)
-        Using ProjectWriteSessionLease.Acquire(Path.Combine(_root, "TRANS"))
-        End Using
+        Assert.Equal("closed", Status().State)
     End Sub
 End Class
