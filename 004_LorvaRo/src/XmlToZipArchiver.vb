@@ -102,7 +102,7 @@ Public Class XmlToZipArchiver
                     Else
                         ' Относительный путь — только если есть папка проекта
                         If Not String.IsNullOrWhiteSpace(basePath) Then
-                            workingProjectPath = Path.Combine(basePath, relativeOriginal)
+                            workingProjectPath = FileSystemPath.ResolveStoredPath(basePath, relativeOriginal)
                         Else
                             ' In XML-only mode a missing project folder never throws.
                             If throwOnMissingFiles AndAlso Not withoutfiles Then Throw New FileNotFoundException($"Для относительного пути '{originalPath}' не задана папка проекта.")
@@ -164,7 +164,7 @@ Public Class XmlToZipArchiver
                 End Using
             End Using
             ReportProgress(progress, "формирование ZIP завершено", totalFileCount, totalFileCount, Path.GetFileName(outputZipPath))
-        Catch ex As OperationCanceledException
+        Catch ex As Exception When TypeOf ex Is OperationCanceledException OrElse TypeOf ex Is FileNotFoundException
             Throw
         Catch ex As Exception
             Throw New Exception($"Ошибка при создании ZIP-архива из XML '{inputXmlPath}': {ex.Message}", ex)

@@ -132,7 +132,7 @@ Namespace Automation
                     End Select
                 End Try
 
-                Dim projectDbPath As String = Path.Combine(result.ProjectPath, "PRSYS\ProjectDB.db")
+                Dim projectDbPath As String = Path.Combine(result.ProjectPath, "PRSYS", "ProjectDB.db")
                 ' Exactly one of the two sources is set here: the passed-in workspace, or the
                 ' session acquired just above. That is why no null check follows.
                 Dim connection As SQLiteConnection = If(borrowedWorkspace, operationSession?.Workspace).GetConnection(projectDbPath)
