@@ -928,6 +928,12 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
                     Dim targetKey As String = String.Empty
                     Dim normalizeReason As String = String.Empty
                     If bestPractice Then
+                        ' 11.9 reports the unresolved target; here it only leaves the check open.
+                        AddPartialLifecycleFinding(
+                            criterionId,
+                            "MODIFIED_TARGET_UNRESOLVED",
+                            "At least one modified-file target could not be resolved in the imported history, so whether it was still current could not be checked.",
+                            findings)
                         unavailable = True
                     ElseIf TryNormalizeModifiedIdentity(leaf, targetKey, normalizeReason) AndAlso
                            FindSequence(session.Snapshot, targetKey.Split("/"c)(0)) Is Nothing Then
