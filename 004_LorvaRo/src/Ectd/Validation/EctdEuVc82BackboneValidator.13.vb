@@ -132,7 +132,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
 
         For Each sequence As EctdStoredSequence In OrderedSequences(session.Snapshot)
             operationContext.ThrowIfCancellationRequested()
-            Dim xmlPath As String = ResolveXmlSource(session, sequence, expectedPath)
+            Dim xmlPath As String = ResolveFixedFile(session, sequence, expectedPath)
             If xmlPath.Length = 0 Then
                 findings.Add(CreateFinding(
                     criterionId,
@@ -304,8 +304,8 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
 
         For Each sequence As EctdStoredSequence In OrderedSequences(session.Snapshot)
             operationContext.ThrowIfCancellationRequested()
-            Dim indexPath As String = ResolveXmlSource(session, sequence, IndexXmlPath)
-            Dim checksumPath As String = ResolveXmlSource(session, sequence, IndexChecksumPath)
+            Dim indexPath As String = ResolveFixedFile(session, sequence, IndexXmlPath)
+            Dim checksumPath As String = ResolveFixedFile(session, sequence, IndexChecksumPath)
             If indexPath.Length = 0 OrElse checksumPath.Length = 0 Then
                 findings.Add(CreateFinding(
                     criterionId,
@@ -1234,7 +1234,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
         Dim inspection As XmlInspection = Nothing
         If session.XmlInspections.TryGetValue(cacheKey, inspection) Then Return inspection
 
-        Dim sourcePath As String = ResolveXmlSource(session, sequence, expectedPath)
+        Dim sourcePath As String = ResolveFixedFile(session, sequence, expectedPath)
         If sourcePath.Length > 0 Then
             Try
                 Dim document As XDocument = LoadXmlDocument(session, sourcePath, operationContext)
@@ -1251,7 +1251,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
     ''' The canonical file when the inventory holds it, otherwise the single file of that name
     ''' anywhere in the sequence; empty when there is none or more than one.
     ''' </summary>
-    Private Shared Function ResolveXmlSource(
+    Private Shared Function ResolveFixedFile(
         session As ValidationSession,
         sequence As EctdStoredSequence,
         expectedPath As String) As String
