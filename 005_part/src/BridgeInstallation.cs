@@ -3,8 +3,10 @@ using System.Diagnostics;
 using System.Text.Json;
 
 public static class BridgeInstallation {
-static readonly string[] Files = ["EacdossierMcpBridge.exe","EacdossierMcpBridge.dll","EacdossierMcpBridge.deps.json","EacdossierMcpBridge.runtimeconfig.json","Tomlyn.dll","EacdossierMcpBridge.NOTICES.txt"];
-public static string CommandPath(string? dataRoot = null) => Path.Combine(dataRoot ?? LocalHostDiscovery.DataRoot,"McpConnection","EacdossierMcpBridge.exe");
+// The apphost has no .exe suffix outside Windows.
+static string Launcher => OperatingSystem.IsWindows() ? "EacdossierMcpBridge.exe" : "EacdossierMcpBridge";
+static readonly string[] Files = [Launcher,"EacdossierMcpBridge.dll","EacdossierMcpBridge.deps.json","EacdossierMcpBridge.runtimeconfig.json","Tomlyn.dll","EacdossierMcpBridge.NOTICES.txt"];
+public static string CommandPath(string? dataRoot = null) => Path.Combine(dataRoot ?? LocalHostDiscovery.DataRoot,"McpConnection",Launcher);
 public static void Install(string sourceDirectory,string dataRoot) {
     var destination=Path.GetDirectoryName(CommandPath(dataRoot))!;
     var files=Files.Select(name=>(name,bytes:File.ReadAllBytes(Path.Combine(sourceDirectory,name)))).ToArray();
@@ -28,7 +30,7 @@ public static void Install(string sourceDirectory,string dataRoot) {
     WriteJson(Path.Combine(destination,"runtime.json"),new{version});
 }
 // Never replace a running executable or DLL. Temporary files prevent torn writes.
-static void WriteNewFile(string destination,byte[] bytes){var temp=destination+"."+Guid.NewGuid().ToString("N")+".tmp";try{File.WriteAllBytes(temp,bytes);File.Move(temp,destination);}finally{if(File.Exists(temp))File.Delete(temp);}}
+static void WriteNewFile(string destination,byte[] bytes){var temp=destination+"."+Guid.NewGuid().ToString("N")+".tmp";try{File.WriteAllBytes(temp,bytes);if(!OperatingSystem.IsWindows()&&Path.GetFileName(destination)==Launcher)File.SetUnixFileMode(temp,File.GetUnixFileMode(temp)|UnixFileMode.UserExecute|UnixFileMode.GroupExecute|UnixFileMode.OtherExecute);File.Move(temp,destination);}finally{if(File.Exists(temp))File.Delete(temp);}}
 internal static async Task<int?> ForwardToInstalledRuntime(string[] args)
 {
     var directory=AppContext.BaseDirectory; var selector=Path.Combine(directory,"runtime.json");
@@ -36,7 +38,7 @@ internal static async Task<int?> ForwardToInstalledRuntime(string[] args)
     using var json=JsonDocument.Parse(File.ReadAllText(selector));
     var version=json.RootElement.GetProperty("version").GetString()!;
     if(version.Length!=64||version.Any(c=>!Uri.IsHexDigit(c)))throw new InvalidDataException("Invalid installed MCP runtime identifier.");
-    var startInfo=new ProcessStartInfo(Path.Combine(directory,"versions",version,"EacdossierMcpBridge.exe")){UseShellExecute=false,CreateNoWindow=true,RedirectStandardInput=true,RedirectStandardOutput=true,RedirectStandardError=true};
+    var startInfo=new ProcessStartInfo(Path.Combine(directory,"versions",version,Launcher)){UseShellExecute=false,CreateNoWindow=true,RedirectStandardInput=true,RedirectStandardOutput=true,RedirectStandardError=true};
     foreach(var argument in args)startInfo.ArgumentList.Add(argument);
     using var child=Process.Start(startInfo)??throw new IOException("Could not start the installed MCP runtime.");
     _=Task.Run(async()=>{try{await Console.OpenStandardInput().CopyToAsync(child.StandardInput.BaseStream);}catch(IOException){}finally{child.StandardInput.Close();}});

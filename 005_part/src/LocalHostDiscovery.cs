@@ -16,8 +16,9 @@ public static List<JsonElement> ListHosts(string? dataRoot=null)
         {
             using var document=JsonDocument.Parse(File.ReadAllText(file));var host=document.RootElement;
             using var process=Process.GetProcessById(host.GetProperty("processId").GetInt32());
-            // PID reuse must never reactivate an old descriptor: compare the immutable start time too.
-            if(process.HasExited||process.StartTime.ToUniversalTime().ToString("o")!=host.GetProperty("processStartedUtc").GetString())continue;
+            // PID reuse must never reactivate an old descriptor: compare the immutable start time too
+            // (within a second: on Linux another process reads it a few milliseconds off).
+            if(process.HasExited||!DateTime.TryParse(host.GetProperty("processStartedUtc").GetString(),null,System.Globalization.DateTimeStyles.RoundtripKind,out var started)||Math.Abs((process.StartTime.ToUniversalTime()-started.ToUniversalTime()).TotalSeconds)>=1)continue;
             if(string.IsNullOrWhiteSpace(host.GetProperty("pipeName").GetString()))continue;
             if(host.TryGetProperty("projectPath",out var p)&&!string.IsNullOrWhiteSpace(p.GetString()))Path.GetFullPath(p.GetString()!);
             result.Add(host.Clone());
