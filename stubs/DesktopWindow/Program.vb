@@ -10,11 +10,12 @@
 '   through the project's own save path when asked, releases its locks and exits;
 ' - registers itself in <data root>/mcp-hosts and answers tools/list and tools/call on its MCP pipe
 '   by handing them to the project's own DossierToolDispatcher.
-' It prints one JSON line once the project is open. Ctrl+C closes it without saving.
+' It prints one JSON line once the project is open. Ctrl+C (or SIGTERM) closes it without saving.
 Option Strict On
 Option Explicit On
 
 Imports System.Text.Json
+Imports System.Runtime.InteropServices
 Imports System.Threading
 
 Module Program
@@ -37,21 +38,24 @@ Module Program
 
         Using window
             Using closing As New CancellationTokenSource(), host As New McpPipeHost(window.ProjectPath)
-                AddHandler Console.CancelKeyPress, Sub(sender, e)
-                                                        e.Cancel = True
-                                                        closing.Cancel()
-                                                    End Sub
-                ' Both pipe servers exist once these return; each loop ends when closing is cancelled.
-                Dim control = ControlChannel.ServeAsync(window, closing)
-                Dim tools = host.ServeAsync(closing.Token)
-                Console.WriteLine(JsonSerializer.Serialize(New With {
-                    .state = If(readOnlyMode, "open-readonly", "open-write"),
-                    .projectPath = window.ProjectPath,
-                    .sessionId = window.SessionId,
-                    .controlPipeName = window.ControlPipeName,
-                    .mcpPipeName = host.PipeName
-                }))
-                Task.WhenAll(control, tools).Wait()
+                Dim closeWithoutSaving As Action(Of PosixSignalContext) = Sub(signal)
+                                                                               signal.Cancel = True
+                                                                               closing.Cancel()
+                                                                           End Sub
+                Using interrupt = PosixSignalRegistration.Create(PosixSignal.SIGINT, closeWithoutSaving),
+                      terminate = PosixSignalRegistration.Create(PosixSignal.SIGTERM, closeWithoutSaving)
+                    ' Both pipe servers exist once these return; each loop ends when closing is cancelled.
+                    Dim control = ControlChannel.ServeAsync(window, closing)
+                    Dim tools = host.ServeAsync(closing.Token)
+                    Console.WriteLine(JsonSerializer.Serialize(New With {
+                        .state = If(readOnlyMode, "open-readonly", "open-write"),
+                        .projectPath = window.ProjectPath,
+                        .sessionId = window.SessionId,
+                        .controlPipeName = window.ControlPipeName,
+                        .mcpPipeName = host.PipeName
+                    }))
+                    Task.WhenAll(control, tools).Wait()
+                End Using
             End Using
         End Using
         Return 0
