@@ -72,11 +72,11 @@ Public Class EctdPackagingTests
     End Sub
 
     ''' <summary>
-    ''' A native project with one frozen sequence bound to a pack: one ICH leaf with an attached
+    ''' A native project with one draft sequence bound to a pack: one ICH leaf with an attached
     ''' document. The pack evidence row is written directly, since resolving a real pack is not
     ''' what these tests are about.
     ''' </summary>
-    Private Function CreateFrozenSequence(document As Byte()) As EctdAuthoringSequence
+    Private Function CreateBoundDraftSequence(document As Byte()) As EctdAuthoringSequence
         Directory.CreateDirectory(Path.Combine(_project, "PRSYS"))
         Using connection As New SQLiteConnection("Data Source=" & Path.Combine(_project, "PRSYS", "ProjectDB.db") & ";Version=3;")
             connection.Open()
@@ -116,14 +116,14 @@ VALUES (@SequenceId, @Digest, 'explicit-sequence', 1, @Now, @Now);", connection)
                 command.ExecuteNonQuery()
             End Using
         End Using
-        Dim current = EctdLifecycleAuthoringService.ReadSnapshot(_project).Sequences.Single()
-        Return EctdLifecycleAuthoringService.TransitionSequence(_project, current.SequenceId, current.Revision, EctdAuthoringSequenceStatus.Frozen)
+        Return EctdLifecycleAuthoringService.ReadSnapshot(_project).Sequences.Single()
     End Function
 
     <Fact>
     Public Sub FrozenSequenceBuildsOneCanonicalPackageAndRefusesAChangedDocument()
         Dim document = Encoding.ASCII.GetBytes("%PDF-1.4 quality overall summary")
-        Dim sequence = CreateFrozenSequence(document)
+        Dim draft = CreateBoundDraftSequence(document)
+        Dim sequence = EctdLifecycleAuthoringService.TransitionSequence(_project, draft.SequenceId, draft.Revision, EctdAuthoringSequenceStatus.Frozen)
         Dim assets = Path.Combine(_project, "assets")
         Directory.CreateDirectory(assets)
         File.WriteAllText(Path.Combine(assets, "ich-ectd-3-2.dtd"), "<!ELEMENT ectd:ectd ANY>")
@@ -157,5 +157,51 @@ VALUES (@SequenceId, @Digest, 'explicit-sequence', 1, @Now, @Now);", connection)
         File.WriteAllBytes(stored, document)
         Dim failure = Assert.Throws(Of EctdSequencePackageException)(Function() EctdSequencePackageService.Build(request("again", EctdSequencePackageOutputMode.Folder), Context()))
         Assert.Equal("DOCUMENT_RECEIPT_SHA256_MISMATCH", failure.ErrorCode)
+    End Sub
+
+    Private Shared Function RegionalData(ParamArray applicationIdentifiers As String()) As (Json As String, Sha256 As String)
+        Dim metadata As New EctdEuModule1Metadata()
+        For Each identifier In applicationIdentifiers
+            metadata.Envelopes.Add(New EctdEuModule1Envelope With {.ApplicationIdentifier = identifier, .CountryCode = "de"})
+        Next
+        Dim json = JsonSerializer.Serialize(metadata)
+        Return (json, Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(json))).ToLowerInvariant())
+    End Function
+
+    <Fact>
+    Public Sub RegionalDraftValidationUndoAndUuidContinuity()
+        Dim sequence = CreateBoundDraftSequence(Encoding.ASCII.GetBytes("%PDF-1.4 cover"))
+        Dim first = RegionalData("0b5a1c4e-3f0d-4a8e-9c1b-2d3e4f5a6b7c")
+        Using connection As New SQLiteConnection("Data Source=" & Path.Combine(_project, "PRSYS", "ProjectDB.db") & ";Version=3;")
+            connection.Open()
+            EctdEuModule1DraftStore.Insert(connection, Nothing, sequence.SequenceId, first.Json, first.Sha256, DateTimeOffset.UtcNow)
+        End Using
+        sequence = EctdLifecycleAuthoringService.ReadSnapshot(_project).Sequences.Single()
+        Dim draft = EctdEuModule1AuthoringService.ReadDraft(_project, sequence.SequenceId, Context())
+        Assert.Equal("0b5a1c4e-3f0d-4a8e-9c1b-2d3e4f5a6b7c", draft.Metadata.Envelopes.Single().ApplicationIdentifier)
+        EctdLifecycleAuthoringService.CheckDraftForFreeze(_project, sequence.SequenceId, sequence.Revision)
+
+        ' Validation is recorded against the exact draft and binding, and names the new sequence revision.
+        Dim binding = EctdRegulatoryPackBindingService.ReadBindings(_project).SequenceBindings.Single()
+        Dim validated = EctdEuModule1AuthoringService.MarkValidated(_project, sequence.SequenceId, sequence.Revision, draft.Revision, draft.DataSha256, binding, Context())
+        Assert.Equal(EctdLifecycleAuthoringService.ReadSnapshot(_project).Sequences.Single().Revision, validated.ValidatedSequenceRevision)
+        Assert.Equal("REVISION_CONFLICT", Assert.Throws(Of EctdAuthoringException)(
+            Function() EctdEuModule1AuthoringService.MarkValidated(_project, sequence.SequenceId, sequence.Revision, draft.Revision, draft.DataSha256, binding, Context())).ErrorCode)
+
+        ' Two different application UUIDs cannot be frozen; undo restores the earlier draft and clears its validation.
+        Dim checkpoint = EctdLifecycleAuthoringService.CaptureDraftEdit(_project, sequence.SequenceId)
+        Dim mixed = RegionalData("0b5a1c4e-3f0d-4a8e-9c1b-2d3e4f5a6b7c", "1c6b2d5f-4a1e-4b9f-8d2c-3e4f5a6b7c8d")
+        Using connection As New SQLiteConnection("Data Source=" & Path.Combine(_project, "PRSYS", "ProjectDB.db") & ";Version=3;")
+            connection.Open()
+            Assert.True(EctdEuModule1DraftStore.Update(connection, Nothing, sequence.SequenceId, validated.Revision, mixed.Json, mixed.Sha256, DateTimeOffset.UtcNow))
+        End Using
+        sequence = EctdLifecycleAuthoringService.ReadSnapshot(_project).Sequences.Single()
+        Assert.Equal("EU_MODULE1_IDENTIFIER_INVALID", Assert.Throws(Of EctdAuthoringException)(
+            Sub() EctdLifecycleAuthoringService.CheckDraftForFreeze(_project, sequence.SequenceId, sequence.Revision)).ErrorCode)
+
+        EctdLifecycleAuthoringService.RestoreDraftEdit(checkpoint, sequence.Revision, False)
+        Dim restored = EctdEuModule1AuthoringService.ReadDraft(_project, sequence.SequenceId, Context())
+        Assert.Equal(first.Sha256, restored.DataSha256)
+        Assert.Null(restored.ValidatedAtUtc)
     End Sub
 End Class
