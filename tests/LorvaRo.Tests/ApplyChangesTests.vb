@@ -191,12 +191,12 @@ Friend Module EditTestData
         Return Path.Combine(projectPath, storedPath.Replace("\"c, Path.DirectorySeparatorChar))
     End Function
 
-    ''' <summary>The saved tree as vTreeNodeData shows it, by NodeId.</summary>
+    ''' <summary>The saved tree table, by NodeId.</summary>
     Public Function ReadTree(projectPath As String) As Dictionary(Of String, Dictionary(Of String, String))
         Dim rows As New Dictionary(Of String, Dictionary(Of String, String))()
         Using workspace As New ProjectDatabaseWorkspace()
             Dim connection = workspace.Load(Path.Combine(projectPath, "PRSYS", "ProjectDB.db"))
-            Using command As New System.Data.SQLite.SQLiteCommand("SELECT * FROM vTreeNodeData;", connection)
+            Using command As New System.Data.SQLite.SQLiteCommand("SELECT * FROM TreeNodeData;", connection)
                 Using reader = command.ExecuteReader()
                     While reader.Read()
                         Dim row As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)

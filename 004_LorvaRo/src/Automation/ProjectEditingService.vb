@@ -106,6 +106,7 @@ Namespace Automation
                             End Try
                             operationContext.Report("apply-changes.change", index + 1, request.Changes.Count, request.Changes(index).Kind)
                         Next
+                        RefreshFileImages(batch)
 
                         If result.DryRun Then
                             transaction.Rollback()
@@ -180,6 +181,18 @@ Namespace Automation
                     Throw New ProjectChangeException("INVALID_CHANGE_KIND", "Unknown change kind: " & change.Kind)
             End Select
         End Function
+
+        ''' <summary>
+        ''' Stores the lifecycle images vTreeNodeData derives for the file rows, as a desktop save
+        ''' does, so readers of the stored tree see the batch's effect.
+        ''' </summary>
+        Private Shared Sub RefreshFileImages(batch As EditBatch)
+            batch.Execute("
+UPDATE TreeNodeData SET ImageIndex=v.ImageIndex, SelectedImageIndex=v.SelectedImageIndex
+FROM vTreeNodeData v
+WHERE v.ID=TreeNodeData.ID AND COALESCE(TreeNodeData.FilePath,'')<>''
+  AND (TreeNodeData.ImageIndex IS NOT v.ImageIndex OR TreeNodeData.SelectedImageIndex IS NOT v.SelectedImageIndex);")
+        End Sub
 
         ''' <summary>
         ''' The on-disk database as it was before the batch, beside it in PRSYS\Backups.
