@@ -118,6 +118,11 @@ Public Class ApplyChangesTests
                 Assert.Equal(before, File.ReadAllBytes(databasePath))
                 Assert.Equal("", invalidSecond.BackupPath)
 
+                Dim writer = application.OpenProject(New OpenProjectRequest With {.ProjectPath = projectPath, .ReadOnly = False}).Result
+                Assert.True(writer.Success)
+                Assert.Equal("PROJECT_OPEN_FOR_WRITE", run("locked", False, guid, {EditTestData.AddChange(pdf, Section01000, -1)}).ErrorInfo.Code)
+                application.CloseProjectSession(New CloseProjectSessionRequest With {.SessionId = writer.Session.SessionId})
+
                 Dim missing = run("missing", False, guid, {EditTestData.AddChange(Path.Combine(folder, "none.pdf"), Section01000, -1)})
                 Assert.Equal("SOURCE_NOT_FOUND", missing.ErrorInfo.Code)
                 Assert.Equal("PROJECT_GUID_MISMATCH", run("guid", False, System.Guid.NewGuid().ToString(), {EditTestData.AddChange(pdf, Section01000, -1)}).ErrorInfo.Code)
