@@ -125,6 +125,12 @@ Public Class ApplyChangesTests
 
                 Dim missing = run("missing", False, guid, {EditTestData.AddChange(Path.Combine(folder, "none.pdf"), Section01000, -1)})
                 Assert.Equal("SOURCE_NOT_FOUND", missing.ErrorInfo.Code)
+                Dim text = Path.Combine(folder, "note.txt")
+                File.WriteAllText(text, "not a PDF")
+                Assert.Equal("NOT_PDF", run("txt", False, guid, {EditTestData.AddChange(text, Section01000, -1)}).ErrorInfo.Code)
+                Dim wrongHash = EditTestData.AddChange(pdf, Section01000, -1)
+                wrongHash.ExpectedSha256 = New String("0"c, 64)
+                Assert.Equal("SHA256_MISMATCH", run("hash", False, guid, {wrongHash}).ErrorInfo.Code)
                 Assert.Equal("PROJECT_GUID_MISMATCH", run("guid", False, System.Guid.NewGuid().ToString(), {EditTestData.AddChange(pdf, Section01000, -1)}).ErrorInfo.Code)
 
                 Dim applied = run("once", False, guid, {EditTestData.AddChange(pdf, Section01000, -1)})
