@@ -67,7 +67,7 @@ Public Class ExportTests
     End Sub
 
     <Fact>
-    Public Sub ExportRefusesAMissingOutputFolderOrSequence()
+    Public Sub ExportRefusesAMissingOutputFolderSequenceOrDocument()
         Dim projectPath = CreateWithTwoFiles()
         Dim root = Path.GetDirectoryName(projectPath)
         Try
@@ -78,6 +78,10 @@ Public Class ExportTests
             Dim noSequence = Export(projectPath, root, Sub(request) request.SequenceNumber = 5)
             Assert.Equal("SEQUENCE_NOT_FOUND", noSequence.Result.ErrorInfo.Code)
             Assert.Equal(DossierApplicationOutcome.InvalidRequest, noSequence.Outcome)
+
+            File.Delete(DocumentPath(projectPath, ExportTestProject.Documents(1)))
+            Dim noDocument = Export(projectPath, root)
+            Assert.Equal("SOURCE_FILE_MISSING", noDocument.Result.ErrorInfo.Code)
             Assert.Empty(Directory.GetFiles(root, "*.zip"))
         Finally
             DeleteFolder(root)
