@@ -119,23 +119,13 @@ Namespace Automation
                             transaction.Commit()
                         End If
                     Catch
-                        result.Persisted = False
-                        result.Success = False
-                        result.CompletedAtUtc = Nothing
                         RollBackQuietly(transaction)
                         Throw
                     End Try
                 End Using
 
                 If Not result.DryRun Then
-                    Try
-                        operationSession.Workspace.Save(databasePath, databasePath)
-                    Catch
-                        result.Persisted = False
-                        result.Success = False
-                        result.CompletedAtUtc = Nothing
-                        Throw
-                    End Try
+                    operationSession.Workspace.Save(databasePath, databasePath)
                     batch.CommitFiles()
                 Else
                     result.Success = True
@@ -208,6 +198,7 @@ WHERE v.ID=TreeNodeData.ID AND COALESCE(TreeNodeData.FilePath,'')<>''
         Private Shared Sub CleanUp(batch As EditBatch, backupPath As String, result As ProjectChangesResult)
             result.Success = False
             result.Persisted = False
+            result.CompletedAtUtc = Nothing
             batch?.DiscardFiles()
             If Not String.IsNullOrEmpty(backupPath) Then
                 Try
