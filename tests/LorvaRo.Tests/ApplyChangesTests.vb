@@ -34,7 +34,7 @@ Public Class ApplyChangesTests
             Dim nodeB = items(2).GetProperty("nodeId").GetString()
             Dim tree = EditTestData.ReadTree(projectPath)
             Assert.Equal("01000", tree(nodeA)("MainDrugRegistrationDocCode"))
-            Assert.Matches("^0000\\FILES\\[0-9A-F]+\.pdf$", tree(nodeA)("FilePath"))
+            Assert.Matches("^0000\\FILES\\[0-9a-f]+\.pdf$", tree(nodeA)("FilePath"))
             Assert.True(File.Exists(EditTestData.StoredFile(projectPath, tree(nodeA)("FilePath"))))
 
             Using application As New DossierApplication(AppContext.BaseDirectory)

@@ -1,6 +1,5 @@
 Imports System.Globalization
 Imports System.IO
-Imports System.Security.Cryptography
 Imports UglyToad.PdfPig
 
 Namespace Automation
@@ -258,31 +257,13 @@ Namespace Automation
         End Function
 
         ''' <summary>
-        ''' MD5, SHA-1 and SHA-256 in lower-case hex, and the legacy MD5: each byte in upper-case
-        ''' hex without its leading zero.
+        ''' The file's hashes as validate reads them again; a read that fails ends the batch.
         ''' </summary>
         Private Shared Function ComputeHashes(filePath As String, ByRef length As Long) As DossierIntegrityHashes
-            Using md5Hash = IncrementalHash.CreateHash(HashAlgorithmName.MD5),
-                  sha1Hash = IncrementalHash.CreateHash(HashAlgorithmName.SHA1),
-                  sha256Hash = IncrementalHash.CreateHash(HashAlgorithmName.SHA256),
-                  stream As New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.Read)
-                Dim buffer(81919) As Byte
-                Do
-                    Dim count = stream.Read(buffer, 0, buffer.Length)
-                    If count = 0 Then Exit Do
-                    md5Hash.AppendData(buffer, 0, count)
-                    sha1Hash.AppendData(buffer, 0, count)
-                    sha256Hash.AppendData(buffer, 0, count)
-                Loop
-                length = stream.Length
-                Dim md5Bytes = md5Hash.GetHashAndReset()
-                Return New DossierIntegrityHashes With {
-                    .Md5 = Convert.ToHexString(md5Bytes).ToLowerInvariant(),
-                    .LegacyMd5 = String.Concat(md5Bytes.Select(Function(value) Hex(value))),
-                    .Sha1 = Convert.ToHexString(sha1Hash.GetHashAndReset()).ToLowerInvariant(),
-                    .Sha256 = Convert.ToHexString(sha256Hash.GetHashAndReset()).ToLowerInvariant()
-                }
-            End Using
+            Dim read = New DossierIntegrityHashProvider().ReadHashes(filePath, Nothing)
+            If read.Status <> DossierIntegrityHashReadStatus.Success Then Throw New IOException(read.ErrorMessage)
+            length = New FileInfo(filePath).Length
+            Return read.Hashes
         End Function
 
         Private Shared Function HasPdfHeader(filePath As String) As Boolean
