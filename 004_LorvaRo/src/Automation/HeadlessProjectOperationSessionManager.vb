@@ -36,6 +36,21 @@ Friend NotInheritable Class HeadlessProjectOperationSessionManager
         Return session
     End Function
 
+    ''' <summary>
+    ''' The error for a failed AcquireExclusive, with the codes export gives; openForWriteMessage
+    ''' says which job contention refuses.
+    ''' </summary>
+    Public Shared Function DescribeAcquireFailure(ex As Exception, openForWriteMessage As String) As AutomationError
+        Select Case ProjectWriteLockErrorPolicy.ClassifyProjectWriteLockFailure(ex)
+            Case ProjectWriteLockFailureKind.Contention
+                Return ProjectStatusService.CreateError("PROJECT_OPEN_FOR_WRITE", openForWriteMessage)
+            Case ProjectWriteLockFailureKind.AccessDenied
+                Return ProjectStatusService.CreateError("LOCK_ACCESS_DENIED", "The project operation lock cannot be acquired with the current account.", ex.Message)
+            Case Else
+                Return ProjectStatusService.CreateError("LOCK_ACQUISITION_FAILED", "The project operation lock could not be acquired.", ex.Message)
+        End Select
+    End Function
+
     Public Shared Sub Unregister(sessionId As String)
         SyncLock _syncRoot
             _sessions.Remove(If(sessionId, String.Empty))

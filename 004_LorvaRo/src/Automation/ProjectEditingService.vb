@@ -56,14 +56,8 @@ Namespace Automation
                 Try
                     operationSession = HeadlessProjectOperationSessionManager.AcquireExclusive(operationContext, result.ProjectPath)
                 Catch ex As Exception
-                    Select Case ProjectWriteLockErrorPolicy.ClassifyProjectWriteLockFailure(ex)
-                        Case ProjectWriteLockFailureKind.Contention
-                            Return Fail(result, "PROJECT_OPEN_FOR_WRITE", "Changes are not allowed while the project is open for writing.")
-                        Case ProjectWriteLockFailureKind.AccessDenied
-                            Return Fail(result, "LOCK_ACCESS_DENIED", "The project operation lock cannot be acquired with the current account.", ex.Message)
-                        Case Else
-                            Return Fail(result, "LOCK_ACQUISITION_FAILED", "The project operation lock could not be acquired.", ex.Message)
-                    End Select
+                    result.ErrorInfo = HeadlessProjectOperationSessionManager.DescribeAcquireFailure(ex, "Changes are not allowed while the project is open for writing.")
+                    Return result
                 End Try
 
                 Dim databasePath = Path.Combine(result.ProjectPath, "PRSYS", "ProjectDB.db")

@@ -75,14 +75,8 @@ Friend NotInheritable Class ProjectValidationService
                 session = HeadlessProjectOperationSessionManager.AcquireExclusive(operationContext, result.ProjectPath)
                 result.SessionId = session.SessionId
             Catch ex As Exception
-                Select Case ProjectWriteLockErrorPolicy.ClassifyProjectWriteLockFailure(ex)
-                    Case ProjectWriteLockFailureKind.Contention
-                        Return Fail(result, "PROJECT_OPEN_FOR_WRITE", "Validation is not allowed while the project is open for writing.")
-                    Case ProjectWriteLockFailureKind.AccessDenied
-                        Return Fail(result, "LOCK_ACCESS_DENIED", "The project operation lock cannot be acquired with the current account.", ex.Message)
-                    Case Else
-                        Return Fail(result, "LOCK_ACQUISITION_FAILED", "The project operation lock could not be acquired.", ex.Message)
-                End Select
+                result.ErrorInfo = HeadlessProjectOperationSessionManager.DescribeAcquireFailure(ex, "Validation is not allowed while the project is open for writing.")
+                Return result
             End Try
 
             Dim databasePath = Path.Combine(result.ProjectPath, "PRSYS", "ProjectDB.db")
