@@ -98,13 +98,10 @@ Namespace Automation
             Try
                 Using connection As New SQLiteConnection($"Data Source={If(filePath.StartsWith("\\"), "\\", "")}{filePath};Version=3;Read Only=True;")
                     connection.Open()
-                    Using command As New SQLiteCommand("SELECT COUNT(*) FROM sqlite_master WHERE type='table' AND name=@name;", connection)
-                        command.Parameters.AddWithValue("@name", "TreeNodeDefault")
-                        If Convert.ToInt32(command.ExecuteScalar(), Globalization.CultureInfo.InvariantCulture) = 0 Then
-                            feature.Available = False
-                            feature.Details = "TreeNodeDefault is missing in " & filePath
-                        End If
-                    End Using
+                    If Not DossierSequenceAnnotationStore.TableExists(connection, "TreeNodeDefault") Then
+                        feature.Available = False
+                        feature.Details = "TreeNodeDefault is missing in " & filePath
+                    End If
                 End Using
             Catch ex As SQLiteException
                 feature.Available = False

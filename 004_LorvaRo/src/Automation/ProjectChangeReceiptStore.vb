@@ -46,7 +46,7 @@ CREATE TABLE IF NOT EXISTS AutomationRequestReceipts (
         End Function
 
         Public Shared Function Find(connection As SQLiteConnection, requestId As String) As Receipt
-            If Not TableExists(connection) Then Return Nothing
+            If Not DossierSequenceAnnotationStore.TableExists(connection, TableName) Then Return Nothing
             Using command As New SQLiteCommand("SELECT Fingerprint, ResultJson FROM AutomationRequestReceipts WHERE RequestId=@RequestId;", connection)
                 command.Parameters.AddWithValue("@RequestId", requestId)
                 Using reader = command.ExecuteReader()
@@ -73,13 +73,6 @@ CREATE TABLE IF NOT EXISTS AutomationRequestReceipts (
                 command.ExecuteNonQuery()
             End Using
         End Sub
-
-        Private Shared Function TableExists(connection As SQLiteConnection) As Boolean
-            Using command As New SQLiteCommand("SELECT COUNT(*) FROM sqlite_master WHERE type='table' AND name=@Name;", connection)
-                command.Parameters.AddWithValue("@Name", TableName)
-                Return Convert.ToInt32(command.ExecuteScalar(), CultureInfo.InvariantCulture) > 0
-            End Using
-        End Function
     End Class
 
 End Namespace

@@ -338,7 +338,7 @@ Friend NotInheritable Class ProjectValidationService
     ''' </summary>
     Private Shared Function LoadRejectedSequences(connection As SQLiteConnection) As HashSet(Of String)
         Dim result As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-        If Not TableExists(connection, "Sequences") Then Return result
+        If Not DossierSequenceAnnotationStore.TableExists(connection, "Sequences") Then Return result
         For Each row As DataRow In Query(connection, "SELECT SequenceNx FROM Sequences WHERE SequenceProtectTypeNx=4;").Rows
             Dim sequenceId = Text(row, "SequenceNx")
             If sequenceId <> String.Empty Then result.Add(sequenceId)
@@ -348,7 +348,7 @@ Friend NotInheritable Class ProjectValidationService
 
     Private Shared Function LoadReplacementTargets(connection As SQLiteConnection) As Dictionary(Of String, String)
         Dim result As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-        If Not TableExists(connection, "DossierFileOperations") Then Return result
+        If Not DossierSequenceAnnotationStore.TableExists(connection, "DossierFileOperations") Then Return result
         For Each row As DataRow In Query(connection, "SELECT NodeId, TargetNodeId FROM DossierFileOperations WHERE OperationType='replace' AND CancelledAt IS NULL;").Rows
             Dim nodeId = Text(row, "NodeId")
             If nodeId <> String.Empty Then result(nodeId) = Text(row, "TargetNodeId")
@@ -362,13 +362,6 @@ Friend NotInheritable Class ProjectValidationService
             adapter.Fill(table)
         End Using
         Return table
-    End Function
-
-    Private Shared Function TableExists(connection As SQLiteConnection, tableName As String) As Boolean
-        Using command As New SQLiteCommand("SELECT 1 FROM sqlite_master WHERE type='table' AND name=@name LIMIT 1;", connection)
-            command.Parameters.AddWithValue("@name", tableName)
-            Return command.ExecuteScalar() IsNot Nothing
-        End Using
     End Function
 
     ''' <summary>
