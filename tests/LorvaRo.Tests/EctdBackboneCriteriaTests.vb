@@ -67,12 +67,11 @@ Public Class EctdBackboneCriteriaTests
     End Function
 
     Private Shared Sub WithTempFolder(action As Action(Of String))
-        Dim root = Path.Combine(Path.GetTempPath(), "backbone-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(root)
+        Dim root = TestProjects.NewTempFolder()
         Try
             action(root)
         Finally
-            Directory.Delete(root, True)
+            TestProjects.DeleteFolder(root)
         End Try
     End Sub
 

@@ -10,14 +10,10 @@ Imports LorvaRo.Ectd.Validation
 Public Class EctdPackagingTests
     Implements IDisposable
 
-    Private ReadOnly _project As String = Path.Combine(Path.GetTempPath(), "lorvaro-ectd-" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(_project)
-    End Sub
+    Private ReadOnly _project As String = TestProjects.NewTempFolder()
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Directory.Exists(_project) Then Directory.Delete(_project, True)
+        TestProjects.DeleteFolder(_project)
     End Sub
 
     Private Function Context() As DossierOperationContext

@@ -8,14 +8,10 @@ Imports LorvaRo.RegulatoryPacks
 Public Class RegulatoryPackTests
     Implements IDisposable
 
-    Private ReadOnly _root As String = Path.Combine(Path.GetTempPath(), "lorvaro-packs-" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(_root)
-    End Sub
+    Private ReadOnly _root As String = TestProjects.NewTempFolder()
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Directory.Exists(_root) Then Directory.Delete(_root, True)
+        TestProjects.DeleteFolder(_root)
     End Sub
 
     ''' <summary>

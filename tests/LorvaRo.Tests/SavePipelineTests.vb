@@ -193,12 +193,6 @@ Public Class SavePipelineTests
         End Using
     End Function
 
-    Private Shared Function NewTempFolder() As String
-        Dim folder = Path.Combine(Path.GetTempPath(), "lorvaro-save-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        Return folder
-    End Function
-
     Private Shared Sub WriteFile(filePath As String, content As String)
         Directory.CreateDirectory(Path.GetDirectoryName(filePath))
         File.WriteAllText(filePath, content)
