@@ -195,12 +195,7 @@ Namespace Automation
                 Throw New ProjectChangeException("DOCUMENT_ID_EXISTS", "The document ID is already used in this dossier.", documentId)
             End If
 
-            Dim documentDate = If(request.DocumentDate, String.Empty).Trim()
-            If documentDate = String.Empty Then
-                documentDate = Date.Today.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
-            ElseIf Not Date.TryParseExact(documentDate, "yyyy-MM-dd", CultureInfo.InvariantCulture, DateTimeStyles.None, Nothing) Then
-                Throw New ProjectChangeException("INVALID_ARGUMENT", "documentDate must use yyyy-MM-dd.", request.DocumentDate)
-            End If
+            Dim documentDate = If(ParseDate(request.DocumentDate, "documentDate"), Date.Today).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
 
             Dim extension = Path.GetExtension(sourcePath).ToLowerInvariant()
             If extension = String.Empty AndAlso isPdf Then extension = ".pdf"
