@@ -1,4 +1,3 @@
-Imports System.Data.SQLite
 Imports System.IO
 Imports System.Text.Json
 Imports LorvaRo.ApplicationServices
@@ -7,7 +6,7 @@ Imports LorvaRo.Automation
 Public Class ProjectSessionTests
     Implements IDisposable
 
-    Private ReadOnly _projectPath As String = TestProjects.CreateProject()
+    Private ReadOnly _projectPath As String = ExportTestProject.CreateWithTwoFiles()
 
     Public Sub Dispose() Implements IDisposable.Dispose
         TestProjects.DeleteFolder(Path.GetDirectoryName(_projectPath))
@@ -34,36 +33,28 @@ Public Class ProjectSessionTests
 
     <Fact>
     Public Sub ReadProjectListsSectionsAndFiltersFiles()
-        Dim nodeCount As Integer
-        ' A file node as the save pipeline stores it: Windows-relative path, hashes, regular kind.
-        Directory.CreateDirectory(Path.Combine(_projectPath, "0000", "FILES"))
-        File.WriteAllText(Path.Combine(_projectPath, "0000", "FILES", "a1.pdf"), "%PDF")
-        Using connection As New SQLiteConnection("Data Source=" & Path.Combine(_projectPath, "PRSYS", "ProjectDB.db") & ";Version=3;")
-            connection.Open()
-            Using command As New SQLiteCommand(
-                "INSERT INTO stroredTreeNodeData (NodeId, MainNodeID, FileName, FilePath, DossierFileNodeKind, ImageIndex, SelectedImageIndex, Sha256Hash) " &
-                "SELECT 'file-1', NodeId, 'letter.pdf', '0000\FILES\a1.pdf', 'regular', 4, 5, 'ABC256' FROM stroredTreeNodeData WHERE EaesDocCode = '01000';", connection)
-                Assert.Equal(1, command.ExecuteNonQuery())
-            End Using
-            Using command As New SQLiteCommand("SELECT COUNT(*) FROM stroredTreeNodeData;", connection)
-                nodeCount = Convert.ToInt32(command.ExecuteScalar())
-            End Using
-        End Using
-
         Dim output As String = Nothing
         Assert.Equal(0, ReadProject("{""projectPath"":" & JsonSerializer.Serialize(_projectPath) & "}", output))
         Dim all = JsonDocument.Parse(output).RootElement
-        Assert.Equal(nodeCount, all.GetProperty("totalCount").GetInt32())
-        Dim letterSection = all.GetProperty("items").EnumerateArray().Single(Function(item) item.GetProperty("documentCode").GetString() = "01000")
+        Dim items = all.GetProperty("items").EnumerateArray().Select(Function(item) item.GetProperty("nodeId").GetString()).ToList()
+        Dim letterSection = all.GetProperty("items").EnumerateArray().First(Function(item) item.GetProperty("documentCode").GetString() = "01000")
         Assert.False(String.IsNullOrEmpty(letterSection.GetProperty("nodeId").GetString()))
 
         Assert.Equal(0, ReadProject("{""projectPath"":" & JsonSerializer.Serialize(_projectPath) & ",""filesOnly"":true}", output))
-        Dim fileNode = JsonDocument.Parse(output).RootElement.GetProperty("items").EnumerateArray().Single()
-        Assert.Equal("ABC256", fileNode.GetProperty("sha256").GetString())
-        Assert.True(fileNode.GetProperty("existsOnDisk").GetBoolean())
-        Assert.StartsWith(letterSection.GetProperty("dossierPath").GetString() & "/", fileNode.GetProperty("dossierPath").GetString())
+        Dim files = JsonDocument.Parse(output).RootElement.GetProperty("items").EnumerateArray().ToList()
+        Assert.Equal(ExportTestProject.Documents, files.Select(Function(item) item.GetProperty("fileName").GetString()))
+        Assert.All(files, Sub(item)
+                              Assert.Equal(64, item.GetProperty("sha256").GetString().Length)
+                              Assert.True(item.GetProperty("existsOnDisk").GetBoolean())
+                              Assert.StartsWith(letterSection.GetProperty("dossierPath").GetString() & "/", item.GetProperty("dossierPath").GetString())
+                          End Sub)
 
-        Assert.Equal(0, ReadProject("{""projectPath"":" & JsonSerializer.Serialize(_projectPath) & ",""search"":""2.4"",""limit"":5}", output))
+        Assert.Equal(0, ReadProject("{""projectPath"":" & JsonSerializer.Serialize(_projectPath) & ",""offset"":1,""limit"":2}", output))
+        Dim page = JsonDocument.Parse(output).RootElement
+        Assert.Equal(items.Count, page.GetProperty("totalCount").GetInt32())
+        Assert.Equal(items.Skip(1).Take(2), page.GetProperty("items").EnumerateArray().Select(Function(item) item.GetProperty("nodeId").GetString()))
+
+        Assert.Equal(0, ReadProject("{""projectPath"":" & JsonSerializer.Serialize(_projectPath) & ",""search"":""quality summary""}", output))
         Assert.Equal(1, JsonDocument.Parse(output).RootElement.GetProperty("totalCount").GetInt32())
 
         Assert.Equal(4, ReadProject("{""projectPath"":" & JsonSerializer.Serialize(_projectPath) & ",""limit"":0}", output))
