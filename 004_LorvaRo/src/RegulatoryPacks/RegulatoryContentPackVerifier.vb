@@ -103,6 +103,7 @@ Namespace RegulatoryPacks
             Dim inspection = InspectManifest(File.ReadAllBytes(manifestPath))
             actual.Remove(ManifestFileName)
 
+            Dim context As New DossierOperationContext(DossierOperationKind.General, cancellationToken:=cancellationToken)
             For Each declared In inspection.Manifest.Files
                 cancellationToken.ThrowIfCancellationRequested()
                 If Not actual.Remove(declared.Path) Then
@@ -111,7 +112,7 @@ Namespace RegulatoryPacks
                 Dim filePath = Path.Combine(root, declared.Path.Replace("/"c, Path.DirectorySeparatorChar))
                 RegulatoryContentPackFileSystemPolicy.EnsureNotReparsePoint(filePath)
                 If New FileInfo(filePath).Length <> declared.Length OrElse
-                   Not String.Equals(ComputeSha256(filePath, cancellationToken), declared.Sha256, StringComparison.OrdinalIgnoreCase) Then
+                   Not String.Equals(Ectd.EctdSequencePackageService.ComputeSha256(filePath, context), declared.Sha256, StringComparison.OrdinalIgnoreCase) Then
                     Throw New RegulatoryContentPackException("PACK_FILE_HASH_MISMATCH", "A regulatory pack file does not match its declared length or SHA-256: " & declared.Path)
                 End If
             Next
@@ -130,21 +131,6 @@ Namespace RegulatoryPacks
                 .InstallationPath = installationPath,
                 .ContentRootPath = Path.Combine(installationPath, ContentFolderName)
             }
-        End Function
-
-        Friend Shared Function ComputeSha256(filePath As String, cancellationToken As Threading.CancellationToken) As String
-            Using stream As New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.Read, 81920, FileOptions.SequentialScan)
-                Using hash = IncrementalHash.CreateHash(HashAlgorithmName.SHA256)
-                    Dim buffer(81919) As Byte
-                    Do
-                        cancellationToken.ThrowIfCancellationRequested()
-                        Dim count = stream.Read(buffer, 0, buffer.Length)
-                        If count = 0 Then Exit Do
-                        hash.AppendData(buffer, 0, count)
-                    Loop
-                    Return Convert.ToHexString(hash.GetHashAndReset()).ToLowerInvariant()
-                End Using
-            End Using
         End Function
 
         Private Sub CheckApplicationVersion(manifest As RegulatoryContentPackManifest)
