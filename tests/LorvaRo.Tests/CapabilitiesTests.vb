@@ -45,17 +45,10 @@ Public Class CapabilitiesTests
         Assert.Equal(0, TestProjects.RunProgram(output, "version", "--json"))
         Assert.False(String.IsNullOrEmpty(JsonDocument.Parse(output).RootElement.GetProperty("applicationVersion").GetString()))
 
-        Dim errorOutput As New StringWriter()
-        Dim originalError = Console.Error
-        Console.SetError(errorOutput)
-        Try
-            Assert.Equal(2, TestProjects.RunProgram(output, "frobnicate"))
-            Assert.Equal(2, TestProjects.RunProgram(output, "version", "--bogus"))
-        Finally
-            Console.SetError(originalError)
-        End Try
-        Dim printed = output & errorOutput.ToString()
-        Assert.Contains("UNKNOWN_COMMAND", printed)
-        Assert.Contains("UNKNOWN_OPTION", printed)
+        Dim errorOutput As String = Nothing
+        Assert.Equal(2, RunProgramFailure(errorOutput, "frobnicate"))
+        Assert.Contains("UNKNOWN_COMMAND", errorOutput)
+        Assert.Equal(2, RunProgramFailure(errorOutput, "version", "--bogus"))
+        Assert.Contains("UNKNOWN_OPTION", errorOutput)
     End Sub
 End Class
