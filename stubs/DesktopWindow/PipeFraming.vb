@@ -1,3 +1,4 @@
+' Part of the STAND-IN for the desktop window, which is not in the repository (see Program.vb).
 Option Strict On
 Option Explicit On
 
