@@ -97,10 +97,6 @@ Namespace Automation
                 If Not _stagedCopies.ContainsKey(target) Then _stagedCopies.Add(target, sourcePath)
             End Sub
 
-            Public Function IsStaged(storedPath As String) As Boolean
-                Return _stagedCopies.ContainsKey(FileSystemPath.ResolveStoredPath(ProjectPath, storedPath))
-            End Function
-
             Public Sub CopyStagedFiles()
                 For Each copy In _stagedCopies
                     Context.ThrowIfCancellationRequested()

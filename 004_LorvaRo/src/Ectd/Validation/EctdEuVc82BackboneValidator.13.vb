@@ -562,9 +562,18 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
         Return CombinedOutcome(failure, unavailable)
     End Function
 
-    Private Shared Function ValidateLeafChecksumTypes(
+    ''' <summary>
+    ''' The frame of the per-leaf rules: every content leaf to which the rule applies is evaluated,
+    ''' and each one that breaks it gets an Error finding with the given code.
+    ''' </summary>
+    Private Shared Function ValidateEachLeaf(
         session As ValidationSession,
         criterionId As String,
+        scope As String,
+        applies As Func(Of RawLeaf, Boolean),
+        breaksRule As Func(Of RawLeaf, Boolean),
+        code As String,
+        message As Func(Of RawLeaf, String),
         findings As ICollection(Of EctdEuVc82AssetFinding),
         operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
 
@@ -573,23 +582,34 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
         Dim evaluated As Boolean
 
         For Each sequence As EctdStoredSequence In OrderedSequences(session.Snapshot)
-            For Each leaf As RawLeaf In ContentLeaves(session, sequence, criterionId, "leaf checksum types", findings, operationContext, unavailable)
+            For Each leaf As RawLeaf In ContentLeaves(session, sequence, criterionId, scope, findings, operationContext, unavailable)
                 operationContext.ThrowIfCancellationRequested()
+                If Not applies(leaf) Then Continue For
+
                 evaluated = True
-                ' "md5" and "MD5" are both accepted.
-                If Not String.Equals(leaf.ChecksumType, "md5", StringComparison.OrdinalIgnoreCase) Then
-                    findings.Add(CreateLeafFinding(
-                        criterionId,
-                        "CHECKSUM_TYPE_INVALID",
-                        "The leaf checksum-type must be 'md5'; found '" & leaf.ChecksumType & "'.",
-                        sequence,
-                        leaf))
+                If breaksRule(leaf) Then
+                    findings.Add(CreateLeafFinding(criterionId, code, message(leaf), sequence, leaf))
                     failure = True
                 End If
             Next
         Next
 
         Return PartialCriterionOutcome(failure, unavailable, evaluated)
+    End Function
+
+    Private Shared Function ValidateLeafChecksumTypes(
+        session As ValidationSession,
+        criterionId As String,
+        findings As ICollection(Of EctdEuVc82AssetFinding),
+        operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
+
+        ' "md5" and "MD5" are both accepted.
+        Return ValidateEachLeaf(session, criterionId, "leaf checksum types",
+                                Function(leaf) True,
+                                Function(leaf) Not String.Equals(leaf.ChecksumType, "md5", StringComparison.OrdinalIgnoreCase),
+                                "CHECKSUM_TYPE_INVALID",
+                                Function(leaf) "The leaf checksum-type must be 'md5'; found '" & leaf.ChecksumType & "'.",
+                                findings, operationContext)
     End Function
 
     ''' <summary>
@@ -662,27 +682,12 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
         findings As ICollection(Of EctdEuVc82AssetFinding),
         operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
 
-        Dim failure As Boolean
-        Dim unavailable As Boolean
-        Dim evaluated As Boolean
-
-        For Each sequence As EctdStoredSequence In OrderedSequences(session.Snapshot)
-            For Each leaf As RawLeaf In ContentLeaves(session, sequence, criterionId, "leaf titles", findings, operationContext, unavailable)
-                operationContext.ThrowIfCancellationRequested()
-                evaluated = True
-                If leaf.DirectTitleCount <> 1 OrElse String.IsNullOrWhiteSpace(leaf.Title) Then
-                    findings.Add(CreateLeafFinding(
-                        criterionId,
-                        "LEAF_TITLE_MISSING",
-                        "Every leaf must contain exactly one non-empty title element.",
-                        sequence,
-                        leaf))
-                    failure = True
-                End If
-            Next
-        Next
-
-        Return PartialCriterionOutcome(failure, unavailable, evaluated)
+        Return ValidateEachLeaf(session, criterionId, "leaf titles",
+                                Function(leaf) True,
+                                Function(leaf) leaf.DirectTitleCount <> 1 OrElse String.IsNullOrWhiteSpace(leaf.Title),
+                                "LEAF_TITLE_MISSING",
+                                Function(leaf) "Every leaf must contain exactly one non-empty title element.",
+                                findings, operationContext)
     End Function
 
     Private Shared Function ValidateRequiredLeafHrefs(
@@ -691,29 +696,12 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
         findings As ICollection(Of EctdEuVc82AssetFinding),
         operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
 
-        Dim failure As Boolean
-        Dim unavailable As Boolean
-        Dim evaluated As Boolean
-
-        For Each sequence As EctdStoredSequence In OrderedSequences(session.Snapshot)
-            For Each leaf As RawLeaf In ContentLeaves(session, sequence, criterionId, "leaf hrefs", findings, operationContext, unavailable)
-                operationContext.ThrowIfCancellationRequested()
-                If Not IsOperation(leaf, "new", "replace", "append") Then Continue For
-
-                evaluated = True
-                If Not leaf.HasCanonicalXlinkHref OrElse String.IsNullOrWhiteSpace(leaf.Href) Then
-                    findings.Add(CreateLeafFinding(
-                        criterionId,
-                        "LEAF_HREF_MISSING",
-                        "A leaf with operation '" & leaf.Operation & "' must contain exactly one non-empty xlink:href.",
-                        sequence,
-                        leaf))
-                    failure = True
-                End If
-            Next
-        Next
-
-        Return PartialCriterionOutcome(failure, unavailable, evaluated)
+        Return ValidateEachLeaf(session, criterionId, "leaf hrefs",
+                                Function(leaf) IsOperation(leaf, "new", "replace", "append"),
+                                Function(leaf) Not leaf.HasCanonicalXlinkHref OrElse String.IsNullOrWhiteSpace(leaf.Href),
+                                "LEAF_HREF_MISSING",
+                                Function(leaf) "A leaf with operation '" & leaf.Operation & "' must contain exactly one non-empty xlink:href.",
+                                findings, operationContext)
     End Function
 
     Private Shared Function ValidateDeleteLeafHrefs(
@@ -722,30 +710,13 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
         findings As ICollection(Of EctdEuVc82AssetFinding),
         operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
 
-        Dim failure As Boolean
-        Dim unavailable As Boolean
-        Dim evaluated As Boolean
-
-        For Each sequence As EctdStoredSequence In OrderedSequences(session.Snapshot)
-            For Each leaf As RawLeaf In ContentLeaves(session, sequence, criterionId, "delete leaf hrefs", findings, operationContext, unavailable)
-                operationContext.ThrowIfCancellationRequested()
-                If Not IsOperation(leaf, "delete") Then Continue For
-
-                evaluated = True
-                ' An empty href attribute references nothing, so only a non-empty value counts.
-                If leaf.HrefAttributeCount > 0 AndAlso Not String.IsNullOrWhiteSpace(leaf.Href) Then
-                    findings.Add(CreateLeafFinding(
-                        criterionId,
-                        "DELETE_LEAF_HREF_PRESENT",
-                        "A leaf with operation 'delete' must not reference a file through xlink:href.",
-                        sequence,
-                        leaf))
-                    failure = True
-                End If
-            Next
-        Next
-
-        Return PartialCriterionOutcome(failure, unavailable, evaluated)
+        ' An empty href attribute references nothing, so only a non-empty value counts.
+        Return ValidateEachLeaf(session, criterionId, "delete leaf hrefs",
+                                Function(leaf) IsOperation(leaf, "delete"),
+                                Function(leaf) leaf.HrefAttributeCount > 0 AndAlso Not String.IsNullOrWhiteSpace(leaf.Href),
+                                "DELETE_LEAF_HREF_PRESENT",
+                                Function(leaf) "A leaf with operation 'delete' must not reference a file through xlink:href.",
+                                findings, operationContext)
     End Function
 
     ''' <summary>
@@ -817,29 +788,12 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
         findings As ICollection(Of EctdEuVc82AssetFinding),
         operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
 
-        Dim failure As Boolean
-        Dim unavailable As Boolean
-        Dim evaluated As Boolean
-
-        For Each sequence As EctdStoredSequence In OrderedSequences(session.Snapshot)
-            For Each leaf As RawLeaf In ContentLeaves(session, sequence, criterionId, "modified-file attributes", findings, operationContext, unavailable)
-                operationContext.ThrowIfCancellationRequested()
-                If Not IsOperation(leaf, "replace", "delete", "append") Then Continue For
-
-                evaluated = True
-                If String.IsNullOrWhiteSpace(leaf.ModifiedFile) Then
-                    findings.Add(CreateLeafFinding(
-                        criterionId,
-                        "MODIFIED_FILE_MISSING",
-                        "A leaf with operation '" & leaf.Operation & "' must contain a modified-file attribute.",
-                        sequence,
-                        leaf))
-                    failure = True
-                End If
-            Next
-        Next
-
-        Return PartialCriterionOutcome(failure, unavailable, evaluated)
+        Return ValidateEachLeaf(session, criterionId, "modified-file attributes",
+                                Function(leaf) IsOperation(leaf, "replace", "delete", "append"),
+                                Function(leaf) String.IsNullOrWhiteSpace(leaf.ModifiedFile),
+                                "MODIFIED_FILE_MISSING",
+                                Function(leaf) "A leaf with operation '" & leaf.Operation & "' must contain a modified-file attribute.",
+                                findings, operationContext)
     End Function
 
     Private Shared Function ValidateNewLeafModifiedFiles(
@@ -848,29 +802,12 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
         findings As ICollection(Of EctdEuVc82AssetFinding),
         operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
 
-        Dim failure As Boolean
-        Dim unavailable As Boolean
-        Dim evaluated As Boolean
-
-        For Each sequence As EctdStoredSequence In OrderedSequences(session.Snapshot)
-            For Each leaf As RawLeaf In ContentLeaves(session, sequence, criterionId, "modified-file attributes", findings, operationContext, unavailable)
-                operationContext.ThrowIfCancellationRequested()
-                If Not IsOperation(leaf, "new") Then Continue For
-
-                evaluated = True
-                If Not String.IsNullOrWhiteSpace(leaf.ModifiedFile) Then
-                    findings.Add(CreateLeafFinding(
-                        criterionId,
-                        "NEW_LEAF_MODIFIED_FILE_PRESENT",
-                        "A leaf with operation 'new' must not contain a modified-file value.",
-                        sequence,
-                        leaf))
-                    failure = True
-                End If
-            Next
-        Next
-
-        Return PartialCriterionOutcome(failure, unavailable, evaluated)
+        Return ValidateEachLeaf(session, criterionId, "modified-file attributes",
+                                Function(leaf) IsOperation(leaf, "new"),
+                                Function(leaf) Not String.IsNullOrWhiteSpace(leaf.ModifiedFile),
+                                "NEW_LEAF_MODIFIED_FILE_PRESENT",
+                                Function(leaf) "A leaf with operation 'new' must not contain a modified-file value.",
+                                findings, operationContext)
     End Function
 
     ''' <summary>
