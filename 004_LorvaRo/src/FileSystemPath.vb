@@ -28,12 +28,15 @@ Friend NotInheritable Class FileSystemPath
 
     ''' <summary>
     ''' Stored project file paths use Windows separators ("0003\FILES\x.pdf"). Resolves one
-    ''' against the project folder with this system's separators; a rooted path stays rooted.
+    ''' against the project folder with this system's separators; a rooted path stays rooted,
+    ''' except one leading backslash ("\0003\FILES\x.pdf"), which is relative to the project.
     ''' </summary>
     Public Shared Function ResolveStoredPath(projectFolder As String, storedPath As String) As String
         If String.IsNullOrWhiteSpace(storedPath) Then Return String.Empty
-        Dim localPath = RemoveLongPathPrefix(storedPath.Trim()).Replace("\"c, Path.DirectorySeparatorChar)
-        If Path.IsPathRooted(localPath) OrElse String.IsNullOrWhiteSpace(projectFolder) Then Return localPath
+        Dim storedValue = RemoveLongPathPrefix(storedPath.Trim())
+        Dim projectRelative = storedValue.StartsWith("\"c) AndAlso Not storedValue.StartsWith("\\", StringComparison.Ordinal)
+        Dim localPath = storedValue.Replace("\"c, Path.DirectorySeparatorChar)
+        If (Path.IsPathRooted(localPath) AndAlso Not projectRelative) OrElse String.IsNullOrWhiteSpace(projectFolder) Then Return localPath
         Return Path.Combine(projectFolder, localPath.TrimStart(Path.DirectorySeparatorChar))
     End Function
 End Class

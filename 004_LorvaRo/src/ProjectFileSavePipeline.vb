@@ -112,7 +112,7 @@ Friend NotInheritable Class ProjectFileSavePipeline
 
                 ' Example: a target of "D:\Proj" and a folderPath of "0003\FILES\" give
                 ' "D:\Proj\0003\FILES\", with the long-path prefix in front.
-                Dim finalTargetFolder As String = NormalizeIoPath(targetProjectFolder & "\" & folderPath)
+                Dim finalTargetFolder As String = NormalizeIoPath(FileSystemPath.ResolveStoredPath(targetProjectFolder, "\" & folderPath))
                 ' The folder must exist before any copy into it, because CopyTo does not
                 ' create directories.
                 EnsureTargetFolderPrepared(finalTargetFolder)
@@ -204,10 +204,9 @@ Friend NotInheritable Class ProjectFileSavePipeline
 
         RaiseCheckpoint()
 
-        ' Relative paths are joined to the source project folder by plain concatenation, so
-        ' ProjectFolder is expected to end with a separator.
+        ' Relative paths are resolved against the source project folder.
         If Not IsAbsoluteOrUncPath(fixedRowInfo) AndAlso sourceContext.HasProjectFolder Then
-            fixedRowInfo = sourceContext.ProjectFolder & fixedRowInfo
+            fixedRowInfo = FileSystemPath.ResolveStoredPath(sourceContext.ProjectFolder, fixedRowInfo)
         End If
 
         RaiseCheckpoint()
@@ -252,7 +251,7 @@ Friend NotInheritable Class ProjectFileSavePipeline
 
         RaiseCheckpoint()
 
-        Dim targetFilePath As String = NormalizeIoPath(System.IO.Path.Combine(targetProjectFolder & "\" & folderPath, destinationFileName))
+        Dim targetFilePath As String = NormalizeIoPath(System.IO.Path.Combine(FileSystemPath.ResolveStoredPath(targetProjectFolder, "\" & folderPath), destinationFileName))
 
         RaiseCheckpoint()
 
@@ -372,7 +371,7 @@ Friend NotInheritable Class ProjectFileSavePipeline
 
             ' Column "3" becomes relative to the project root with a leading backslash, for
             ' example "\0003\FILES\ab12.pdf".
-            row.Item("3") = System.IO.Path.Combine("\" & folderPath, destinationFileName)
+            row.Item("3") = "\" & folderPath & destinationFileName
 
         End If
 

@@ -42,6 +42,7 @@ Friend NotInheritable Class ProjectSaveUseCase
         Dim fileSaveResult As ProjectFileSaveResult = Nothing
         Dim databasePreparationResult As ProjectSaveDatabasePreparationResult = Nothing
         Dim treeSyncResult As ProjectDatabaseTreeSyncResult = Nothing
+        Dim completedSession As ProjectSession = Nothing
 
         Using journal As New ProjectSaveCompensationJournal()
             Try
@@ -107,22 +108,22 @@ Friend NotInheritable Class ProjectSaveUseCase
                 callbacks.DatabasePreparationCommitted?.Invoke(databasePreparationResult)
 
                 EnterStage(callbacks, ProjectSaveUseCaseStage.CompletingSession)
-                Dim completedSession = coordinator.CompleteSession(diagnosticScope)
-                If protectedSequenceResult IsNot Nothing Then request.ProtectedSequenceCallbacks.Committed?.Invoke(protectedSequenceResult)
-
-                Return New ProjectSaveUseCaseResult(ProjectSaveUseCaseOutcome.Completed,
-                                                    fileSaveResult,
-                                                    databasePreparationResult,
-                                                    treeSyncResult,
-                                                    completedSession,
-                                                    Nothing,
-                                                    protectedSequenceResult)
+                completedSession = coordinator.CompleteSession(diagnosticScope)
             Catch ex As Exception
                 diagnosticScope?.Step("project_save_compensation.before", "Error=" & ex.Message)
                 Compensate(journal, callbacks)
                 Throw
             End Try
         End Using
+        If protectedSequenceResult IsNot Nothing Then request.ProtectedSequenceCallbacks.Committed?.Invoke(protectedSequenceResult)
+
+        Return New ProjectSaveUseCaseResult(ProjectSaveUseCaseOutcome.Completed,
+                                            fileSaveResult,
+                                            databasePreparationResult,
+                                            treeSyncResult,
+                                            completedSession,
+                                            Nothing,
+                                            protectedSequenceResult)
     End Function
 
     Private Shared Function Cancel(outcome As ProjectSaveUseCaseOutcome,

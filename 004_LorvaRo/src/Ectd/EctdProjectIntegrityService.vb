@@ -52,7 +52,7 @@ Namespace Ectd
 
             ' A missing marker is recorded but does not stop verification.
             VerifyRequiredFile(Path.Combine(normalizedProjectFolder, "DossierStart.arsdc"), "PROJECT_MARKER_MISSING", state)
-            Dim databasePath = Path.Combine(normalizedProjectFolder, "PRSYS\ProjectDB.db")
+            Dim databasePath = Path.Combine(normalizedProjectFolder, "PRSYS", "ProjectDB.db")
             If Not VerifyRequiredFile(databasePath, "PROJECT_DATABASE_MISSING", state) Then
                 Return Complete(state, operationContext)
             End If

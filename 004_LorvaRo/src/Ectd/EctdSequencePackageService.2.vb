@@ -276,6 +276,7 @@ Namespace Ectd
 
             Dim document As New XDocument(New XDeclaration("1.0", "utf-8", Nothing))
             document.Add(New XDocumentType("ectd:ectd", Nothing, ichDtdPath, Nothing))
+            document.Add(New XProcessingInstruction("xml-stylesheet", "href=""" & Validation.EctdEuVc82BackboneValidator.IchStylesheetHref & """ type=""text/xsl"""))
             document.Add(root)
             ' No BOM, LF and two-space indentation keep the bytes, and the index MD5, identical on
             ' every platform and every build.

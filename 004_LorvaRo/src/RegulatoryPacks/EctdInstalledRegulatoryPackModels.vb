@@ -93,7 +93,7 @@ Public NotInheritable Class EctdResolvedRegulatoryPack
             missingAssetIds.OrderBy(Function(item) item, StringComparer.OrdinalIgnoreCase).ToList())
         _euModule1Policy = euModule1Policy
         _euValidationCriteriaCatalog = euValidationCriteriaCatalog
-        Readiness = readiness
+        Me.Readiness = readiness
     End Sub
 
     Public ReadOnly Property ProfileId As String

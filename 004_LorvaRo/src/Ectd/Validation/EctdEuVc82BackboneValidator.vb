@@ -21,7 +21,7 @@ Namespace Ectd.Validation
         Private Const IndexChecksumPath As String = "index-md5.txt"
         Private Const RegionalXmlPath As String = "m1/eu/eu-regional.xml"
         Private Const IchDtdSystemId As String = "util/dtd/ich-ectd-3-2.dtd"
-        Private Const IchStylesheetHref As String = "util/style/ectd-2-0.xsl"
+        Friend Const IchStylesheetHref As String = "util/style/ectd-2-0.xsl"
         Private Const RegionalDtdSystemId As String = "../../util/dtd/eu-regional.dtd"
         Private Const RegionalStylesheetHref As String = "../../util/style/eu-regional.xsl"
         Private Const RegionalDtdPath As String = "util/dtd/eu-regional.dtd"
