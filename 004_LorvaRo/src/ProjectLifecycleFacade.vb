@@ -87,4 +87,11 @@ Friend NotInheritable Class ProjectLifecycleFacade
                                       New ProjectAuxiliaryFileSavePipeline(prepareFileSystemPath))
     End Function
 
+    ''' <summary>
+    ''' Takes the coordinator that ran the save, so the final persist follows its completed session.
+    ''' </summary>
+    Public Shared Function CreateSaveCompletionCoordinator(ByVal saveCoordinator As IProjectSaveCoordinator) As ProjectSaveCompletionCoordinator
+        Return New ProjectSaveCompletionCoordinator(saveCoordinator)
+    End Function
+
 End Class

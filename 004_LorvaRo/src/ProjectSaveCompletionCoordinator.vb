@@ -45,3 +45,72 @@ Friend NotInheritable Class ProjectSaveCompletionResult
     Public ReadOnly Property HtmlExportFailure As Exception
     Public ReadOnly Property FinalDatabasePersisted As Boolean
 End Class
+
+''' <summary>
+''' Finishes a save after CompleteSession, in the order of ProjectSaveUseCaseStage: the full reload
+''' or the fast refresh chosen by the post-save plan, the HTML export, the project marker and the
+''' final persist of the database.
+''' </summary>
+Friend NotInheritable Class ProjectSaveCompletionCoordinator
+
+    Private ReadOnly saveCoordinator As IProjectSaveCoordinator
+
+    ''' <summary>
+    ''' Takes the coordinator that ran the save, because PersistFinal is allowed only after its own
+    ''' CompleteSession.
+    ''' </summary>
+    Public Sub New(saveCoordinator As IProjectSaveCoordinator)
+        If saveCoordinator Is Nothing Then Throw New ArgumentNullException(NameOf(saveCoordinator))
+        Me.saveCoordinator = saveCoordinator
+    End Sub
+
+    ''' <summary>
+    ''' Stages are reported through the callbacks given to the save. A failed HTML export is
+    ''' returned in the result and the save goes on; an exception from any other step is not
+    ''' caught.
+    ''' </summary>
+    Public Function Execute(request As ProjectSaveCompletionRequest,
+                            callbacks As ProjectSaveCompletionCallbacks,
+                            Optional saveCallbacks As ProjectSaveUseCaseCallbacks = Nothing,
+                            Optional diagnosticScope As DossierDiagnosticScope = Nothing) As ProjectSaveCompletionResult
+        If request Is Nothing Then Throw New ArgumentNullException(NameOf(request))
+        If callbacks Is Nothing Then Throw New ArgumentNullException(NameOf(callbacks))
+        If saveCallbacks Is Nothing Then saveCallbacks = New ProjectSaveUseCaseCallbacks()
+
+        Dim plan = New ProjectPostSavePlanService().CreatePlan(request.PostSavePlanRequest)
+        Dim targetContext = saveCoordinator.TargetContext
+        If plan.RunFullReload Then
+            EnterStage(saveCallbacks, ProjectSaveUseCaseStage.ReloadingProject)
+            callbacks.RunFullReload?.Invoke(targetContext, plan)
+        Else
+            EnterStage(saveCallbacks, ProjectSaveUseCaseStage.RefreshingInterface)
+            callbacks.RunFastRefresh?.Invoke(targetContext, plan)
+        End If
+
+        Dim htmlExported = False
+        Dim htmlExportFailure As Exception = Nothing
+        If request.ExportHtml Then
+            EnterStage(saveCallbacks, ProjectSaveUseCaseStage.ExportingHtml)
+            Try
+                callbacks.ExportHtml?.Invoke()
+                htmlExported = True
+            Catch ex As Exception
+                htmlExportFailure = ex
+            End Try
+        End If
+
+        EnterStage(saveCallbacks, ProjectSaveUseCaseStage.SavingProjectMarker)
+        callbacks.SaveProjectMarker?.Invoke(targetContext)
+
+        EnterStage(saveCallbacks, ProjectSaveUseCaseStage.FinalizingDatabase)
+        saveCoordinator.PersistFinal(diagnosticScope)
+
+        Return New ProjectSaveCompletionResult(plan, targetContext, htmlExported, htmlExportFailure)
+    End Function
+
+    Private Shared Sub EnterStage(callbacks As ProjectSaveUseCaseCallbacks, stage As ProjectSaveUseCaseStage)
+        callbacks.Checkpoint?.Invoke()
+        callbacks.StageChanged?.Invoke(stage)
+    End Sub
+
+End Class

@@ -236,4 +236,94 @@ Public Class SavePipelineTests
         End Function
     End Class
 
+    <Fact>
+    Public Sub SaveCompletionRefreshesSavesTheMarkerAndPersistsDespiteAFailedHtmlExport()
+        Dim projectFolder = TestProjects.CreateProject()
+        Try
+            Dim targetDatabase = Path.Combine(projectFolder, "PRSYS", "ProjectDB.db")
+            Using workspace As New ProjectDatabaseWorkspace()
+                Dim calls As New List(Of String)
+                Dim pipeline As New WorkspaceDatabasePipeline(workspace, targetDatabase, calls)
+                Dim saveCallbacks As New ProjectSaveCallbacks() With {
+                    .WriteHistory = Sub(e) Return,
+                    .ArchiveLogs = Sub(db, archive, scope) Return,
+                    .CompleteSession = Function(expected, target, metadata, scope)
+                                           calls.Add("session")
+                                           Return expected
+                                       End Function
+                }
+                Dim session As New ProjectSession(New ProjectContext(projectFolder, targetDatabase, False, "p1", "KZ", True), New ProjectMetadataRecord(), ProjectSessionMetadataSource.Database, "")
+                Dim coordinator = ProjectLifecycleFacade.CreateSaveCoordinator(session, projectFolder, targetDatabase, pipeline, saveCallbacks)
+                Dim useCase As New ProjectSaveUseCase(New ProjectProtectedSequenceSavePipeline(Function(p) p), New ProjectFileSavePipelineFactory(),
+                    New ProjectSaveDatabasePreparationService(Function(p) p, Function(source, target) True), coordinator, New ProjectAuxiliaryFileSavePipeline(Function(p) p))
+                Dim request As New ProjectSaveUseCaseRequest(New DataTable(), Nothing,
+                    New ProjectSaveDatabasePreparationRequest(targetDatabase, projectFolder, "", False),
+                    New ProjectMetadataRecord(), Array.Empty(Of ProjectSequenceSaveRecord)(), Nothing, "1.0", False,
+                    New ProjectAuxiliaryFileSaveRequest(projectFolder, "", "Dossier"), New ProjectAuxiliaryFileSaveCallbacks(),
+                    New ProjectSaveHistoryFacts(False, False, False, projectFolder, "", False))
+                Dim stages As New List(Of ProjectSaveUseCaseStage)
+                Dim callbacks As New ProjectSaveUseCaseCallbacks() With {.StageChanged = Sub(stage) stages.Add(stage)}
+                Dim exportFailure As New IOException("html locked")
+                Dim completionCallbacks As New ProjectSaveCompletionCallbacks() With {
+                    .RunFullReload = Sub(context, plan) calls.Add("reload"),
+                    .RunFastRefresh = Sub(context, plan) calls.Add("refresh"),
+                    .ExportHtml = Sub() Throw exportFailure,
+                    .SaveProjectMarker = Sub(context) calls.Add("marker " & context.ProjectFolder)
+                }
+
+                Assert.True(useCase.Execute(request, callbacks).IsCompleted)
+                Dim result = ProjectLifecycleFacade.CreateSaveCompletionCoordinator(coordinator).Execute(
+                    New ProjectSaveCompletionRequest(New ProjectPostSavePlanRequest(False, projectFolder, projectFolder, False, False, False, False, False, False), True),
+                    completionCallbacks, callbacks)
+
+                Assert.Equal({"persist", "session", "refresh", "marker " & coordinator.TargetContext.ProjectFolder, "persist"}, calls)
+                Assert.Equal({ProjectSaveUseCaseStage.CompletingSession, ProjectSaveUseCaseStage.RefreshingInterface, ProjectSaveUseCaseStage.ExportingHtml,
+                              ProjectSaveUseCaseStage.SavingProjectMarker, ProjectSaveUseCaseStage.FinalizingDatabase}, stages.TakeLast(5))
+                Assert.False(result.PostSavePlan.RunFullReload)
+                Assert.False(result.HtmlExported)
+                Assert.Same(exportFailure, result.HtmlExportFailure)
+                Assert.True(result.FinalDatabasePersisted)
+            End Using
+        Finally
+            TestProjects.DeleteFolder(Path.GetDirectoryName(projectFolder))
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Works on the target database in a workspace, and records each Save before writing the file.
+    ''' </summary>
+    Private NotInheritable Class WorkspaceDatabasePipeline
+        Implements IProjectDatabaseSavePipeline
+
+        Private ReadOnly workspace As ProjectDatabaseWorkspace
+        Private ReadOnly calls As List(Of String)
+
+        Public Sub New(workspace As ProjectDatabaseWorkspace, databasePath As String, calls As List(Of String))
+            Me.workspace = workspace
+            Me.DatabasePath = databasePath
+            Me.calls = calls
+        End Sub
+
+        Public ReadOnly Property DatabasePath As String Implements IProjectDatabaseSavePipeline.DatabasePath
+        Public ReadOnly Property ArchiveDatabasePath As String = "" Implements IProjectDatabaseSavePipeline.ArchiveDatabasePath
+
+        Public Function Initialize(currentTree As DataTable, Optional defaultDatabasePath As String = Nothing, Optional applicationVersion As String = Nothing, Optional diagnosticScope As DossierDiagnosticScope = Nothing) As SQLiteConnection Implements IProjectDatabaseSavePipeline.Initialize
+            Return workspace.Load(DatabasePath)
+        End Function
+
+        Public Function SynchronizeTree(currentTree As DataTable, Optional diagnosticScope As DossierDiagnosticScope = Nothing, Optional allowDestructiveTreeReduction As Boolean = False) As ProjectDatabaseTreeSyncResult Implements IProjectDatabaseSavePipeline.SynchronizeTree
+            Return Nothing
+        End Function
+
+        Public Function Save(Optional diagnosticScope As DossierDiagnosticScope = Nothing) As Boolean Implements IProjectDatabaseSavePipeline.Save
+            calls.Add("persist")
+            workspace.Save(DatabasePath, DatabasePath)
+            Return True
+        End Function
+
+        Public Function OwnsConnection(connection As SQLiteConnection) As Boolean Implements IProjectDatabaseSavePipeline.OwnsConnection
+            Return workspace.OwnsConnection(connection, DatabasePath)
+        End Function
+    End Class
+
 End Class
