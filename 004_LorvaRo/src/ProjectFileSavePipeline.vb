@@ -193,7 +193,7 @@ Friend NotInheritable Class ProjectFileSavePipeline
 
         RaiseCheckpoint()
 
-        Dim fixedRowInfo As String = LowerExtension(GetRowRawTextValue(row, "3", ""))
+        Dim fixedRowInfo As String = GetRowRawTextValue(row, "3", "")
         If fixedRowInfo = "" Then fixedRowInfo = "nolicense.pdf"
         ' Slashes are turned into dots first, so the slash form of the first pattern also
         ' parses. Any other format throws FormatException.
@@ -237,7 +237,7 @@ Friend NotInheritable Class ProjectFileSavePipeline
         End If
 
         Dim folderPath As String = initialFolderPath
-        Dim fileExtension As String = System.IO.Path.GetExtension(NormalizeIoPath(fixedRowInfo))
+        Dim fileExtension As String = System.IO.Path.GetExtension(NormalizeIoPath(fixedRowInfo)).ToLowerInvariant()
 
         ' Example: column "4" of "ab12" and a source of "x\Report.pdf" give "ab12.pdf".
         Dim destinationFileName As String = fileSaveAs & fileExtension
@@ -245,7 +245,7 @@ Friend NotInheritable Class ProjectFileSavePipeline
         ' ImageIndex 40 rows keep the source file name and go straight into the previous
         ' sequence folder, for example "0003\", not into its FILES subfolder.
         If originalImageIndex = 40 Then
-            destinationFileName = System.IO.Path.GetFileName(NormalizeIoPath(fixedRowInfo))
+            destinationFileName = LowerExtension(System.IO.Path.GetFileName(NormalizeIoPath(fixedRowInfo)))
             folderPath = previousSequenceFolder & "\"
         End If
 

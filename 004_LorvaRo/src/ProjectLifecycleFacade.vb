@@ -88,10 +88,11 @@ Friend NotInheritable Class ProjectLifecycleFacade
     End Function
 
     ''' <summary>
-    ''' Takes the coordinator that ran the save, so the final persist follows its completed session.
+    ''' Finishes a save made by the given use case, through that save's own coordinator, so the
+    ''' final persist follows its completed session.
     ''' </summary>
-    Public Shared Function CreateSaveCompletionCoordinator(ByVal saveCoordinator As IProjectSaveCoordinator) As ProjectSaveCompletionCoordinator
-        Return New ProjectSaveCompletionCoordinator(saveCoordinator)
+    Public Shared Function CreateSaveCompletionCoordinator(ByVal saveUseCase As ProjectSaveUseCase) As ProjectSaveCompletionCoordinator
+        Return New ProjectSaveCompletionCoordinator(saveUseCase.SaveCoordinator)
     End Function
 
 End Class

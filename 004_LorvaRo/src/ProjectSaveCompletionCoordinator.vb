@@ -80,17 +80,17 @@ Friend NotInheritable Class ProjectSaveCompletionCoordinator
         Dim plan = New ProjectPostSavePlanService().CreatePlan(request.PostSavePlanRequest)
         Dim targetContext = saveCoordinator.TargetContext
         If plan.RunFullReload Then
-            EnterStage(saveCallbacks, ProjectSaveUseCaseStage.ReloadingProject)
+            ProjectSaveUseCase.EnterStage(saveCallbacks, ProjectSaveUseCaseStage.ReloadingProject)
             callbacks.RunFullReload?.Invoke(targetContext, plan)
         Else
-            EnterStage(saveCallbacks, ProjectSaveUseCaseStage.RefreshingInterface)
+            ProjectSaveUseCase.EnterStage(saveCallbacks, ProjectSaveUseCaseStage.RefreshingInterface)
             callbacks.RunFastRefresh?.Invoke(targetContext, plan)
         End If
 
         Dim htmlExported = False
         Dim htmlExportFailure As Exception = Nothing
         If request.ExportHtml Then
-            EnterStage(saveCallbacks, ProjectSaveUseCaseStage.ExportingHtml)
+            ProjectSaveUseCase.EnterStage(saveCallbacks, ProjectSaveUseCaseStage.ExportingHtml)
             Try
                 callbacks.ExportHtml?.Invoke()
                 htmlExported = True
@@ -99,18 +99,13 @@ Friend NotInheritable Class ProjectSaveCompletionCoordinator
             End Try
         End If
 
-        EnterStage(saveCallbacks, ProjectSaveUseCaseStage.SavingProjectMarker)
+        ProjectSaveUseCase.EnterStage(saveCallbacks, ProjectSaveUseCaseStage.SavingProjectMarker)
         callbacks.SaveProjectMarker?.Invoke(targetContext)
 
-        EnterStage(saveCallbacks, ProjectSaveUseCaseStage.FinalizingDatabase)
+        ProjectSaveUseCase.EnterStage(saveCallbacks, ProjectSaveUseCaseStage.FinalizingDatabase)
         saveCoordinator.PersistFinal(diagnosticScope)
 
         Return New ProjectSaveCompletionResult(plan, targetContext, htmlExported, htmlExportFailure)
     End Function
-
-    Private Shared Sub EnterStage(callbacks As ProjectSaveUseCaseCallbacks, stage As ProjectSaveUseCaseStage)
-        callbacks.Checkpoint?.Invoke()
-        callbacks.StageChanged?.Invoke(stage)
-    End Sub
 
 End Class

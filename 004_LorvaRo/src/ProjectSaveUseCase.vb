@@ -29,6 +29,15 @@ Friend NotInheritable Class ProjectSaveUseCase
     End Sub
 
     ''' <summary>
+    ''' The coordinator this save runs through; the save completion finishes through it too.
+    ''' </summary>
+    Public ReadOnly Property SaveCoordinator As IProjectSaveCoordinator
+        Get
+            Return coordinator
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Returns Completed with the session, or a Cancelled outcome with the compensation result.
     ''' An exception from any step is rethrown after compensation.
     ''' </summary>
@@ -149,7 +158,7 @@ Friend NotInheritable Class ProjectSaveUseCase
         Return result
     End Function
 
-    Private Shared Sub EnterStage(callbacks As ProjectSaveUseCaseCallbacks, stage As ProjectSaveUseCaseStage)
+    Friend Shared Sub EnterStage(callbacks As ProjectSaveUseCaseCallbacks, stage As ProjectSaveUseCaseStage)
         callbacks.Checkpoint?.Invoke()
         callbacks.StageChanged?.Invoke(stage)
     End Sub

@@ -123,7 +123,7 @@ VALUES (@SequenceId, @Digest, 'explicit-sequence', 1, @Now, @Now);", connection)
         Dim assets = Path.Combine(_project, "assets")
         Directory.CreateDirectory(assets)
         File.WriteAllText(Path.Combine(assets, "ich-ectd-3-2.dtd"), "<!ELEMENT ectd:ectd ANY>")
-        Dim output = Path.Combine(_project, "out")
+        Dim output = Path.Combine(_project, "ECTD", "SOURCES")
         Directory.CreateDirectory(output)
         Dim request = Function(target As String, mode As EctdSequencePackageOutputMode) New EctdSequencePackageRequest With {
             .ProjectFolder = _project, .SequenceId = sequence.SequenceId, .DestinationPath = Path.Combine(output, target),
@@ -142,6 +142,11 @@ VALUES (@SequenceId, @Digest, 'explicit-sequence', 1, @Now, @Now);", connection)
         Assert.Equal("m2/m2-3-quality-overall-summary/quality-summary.pdf", href)
         Assert.Equal(Convert.ToHexString(MD5.HashData(document)).ToLowerInvariant(), leaf.Attribute("checksum").Value)
         Assert.Equal(document, File.ReadAllBytes(Path.Combine(folder.DestinationPath, sequence.SequenceNumber, href)))
+        ' The library's own validator accepts the stylesheet reference of the index it wrote (7.6).
+        Dim packaged As New EctdProjectSnapshot With {.ProjectFolder = _project, .SourceStoredRelativePath = "ECTD/SOURCES/folder"}
+        packaged.Sequences.Add(New EctdStoredSequence With {.SequenceNumber = sequence.SequenceNumber, .SourceRootRelativePath = sequence.SequenceNumber,
+                                                            .IndexXmlRelativePath = sequence.SequenceNumber & "/index.xml"})
+        Assert.Equal(EctdEuVc82AssetOutcome.Pass, EctdEuVc82BackboneValidator.Validate("7.6", packaged, Context()).Outcome)
         Using archive = ZipFile.OpenRead(zip.DestinationPath)
             Assert.Contains(archive.Entries, Function(item) item.FullName = "package-manifest.json")
             Assert.Equal(folder.Files.Count + 1, archive.Entries.Count)

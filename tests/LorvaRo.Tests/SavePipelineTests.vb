@@ -236,31 +236,73 @@ Public Class SavePipelineTests
         End Function
     End Class
 
+    ''' <summary>
+    ''' Saves into targetFolder through the desktop's save use case, its database in a workspace,
+    ''' and returns the use case after a completed save. calls records each persist and the session.
+    ''' </summary>
+    Private Shared Function SaveThroughUseCase(workspace As ProjectDatabaseWorkspace, targetFolder As String, tree As DataTable,
+                                               fileSaveRequest As ProjectFileSaveRequest, calls As List(Of String),
+                                               callbacks As ProjectSaveUseCaseCallbacks) As ProjectSaveUseCase
+        Dim targetDatabase = Path.Combine(targetFolder, "PRSYS", "ProjectDB.db")
+        Dim saveCallbacks As New ProjectSaveCallbacks() With {
+            .WriteHistory = Sub(e) Return,
+            .ArchiveLogs = Sub(db, archive, scope) Return,
+            .CompleteSession = Function(expected, target, metadata, scope)
+                                   calls.Add("session")
+                                   Return expected
+                               End Function
+        }
+        Dim session As New ProjectSession(New ProjectContext(targetFolder, targetDatabase, False, "p1", "KZ", True), New ProjectMetadataRecord(), ProjectSessionMetadataSource.Database, "")
+        Dim useCase = ProjectLifecycleFacade.CreateSaveUseCase(session, targetFolder, targetDatabase, New WorkspaceDatabasePipeline(workspace, targetDatabase, calls),
+                                                               saveCallbacks, Function(p) p, Function(source, target) True)
+        Dim request As New ProjectSaveUseCaseRequest(tree, fileSaveRequest,
+            New ProjectSaveDatabasePreparationRequest(targetDatabase, targetFolder, "", False),
+            New ProjectMetadataRecord(), Array.Empty(Of ProjectSequenceSaveRecord)(), Nothing, "1.0", False,
+            New ProjectAuxiliaryFileSaveRequest(targetFolder, "", "Dossier"), New ProjectAuxiliaryFileSaveCallbacks(),
+            New ProjectSaveHistoryFacts(False, False, False, targetFolder, "", False))
+        Assert.True(useCase.Execute(request, callbacks).IsCompleted)
+        Return useCase
+    End Function
+
+    <Fact>
+    Public Sub DesktopSaveCopiesANewFileIntoTheNextSequenceAndSaveAsCopiesItFromItsStoredPath()
+        Dim projectFolder = TestProjects.CreateProject()
+        Dim copyFolder = Path.Combine(Path.GetDirectoryName(projectFolder), "copy")
+        Try
+            Dim incoming = Path.Combine(Path.GetDirectoryName(projectFolder), "incoming", "Report.PDF")
+            WriteFile(incoming, "%PDF-1.4 report")
+            Dim tree As New DataTable()
+            For Each column In {"ImageIndex", "3", "4", "5", "8"}
+                tree.Columns.Add(column)
+            Next
+            Dim row = tree.Rows.Add("6", incoming, "ab12", "2026.01.02 03:04:05", "")
+            Dim source As New ProjectContext(projectFolder, "", False, "p1", "KZ", True)
+            Using workspace As New ProjectDatabaseWorkspace()
+                ' A save of the project: the new file goes into the next sequence, 0001.
+                Dim files = New ProjectFileSaveRequest(tree, source, projectFolder, 0, False, "", Nothing)
+                SaveThroughUseCase(workspace, projectFolder, tree, files, New List(Of String), Nothing)
+                Assert.Equal("\0001\FILES\ab12.pdf", CStr(row("3")))
+                Assert.Equal("%PDF-1.4 report", File.ReadAllText(Path.Combine(projectFolder, "0001", "FILES", "ab12.pdf")))
+
+                ' Save As: the file is found again through the stored path and copied, not marked missing.
+                CopyDirectory(Path.Combine(projectFolder, "PRSYS"), Path.Combine(copyFolder, "PRSYS"))
+                row("8") = "1"
+                Dim copy = New ProjectFileSaveRequest(tree, source, copyFolder, 1, False, "", Nothing)
+                SaveThroughUseCase(workspace, copyFolder, tree, copy, New List(Of String), Nothing)
+                Assert.Equal("\0001\FILES\ab12.pdf", CStr(row("3")))
+                Assert.Equal("%PDF-1.4 report", File.ReadAllText(Path.Combine(copyFolder, "0001", "FILES", "ab12.pdf")))
+            End Using
+        Finally
+            TestProjects.DeleteFolder(Path.GetDirectoryName(projectFolder))
+        End Try
+    End Sub
+
     <Fact>
     Public Sub SaveCompletionRefreshesSavesTheMarkerAndPersistsDespiteAFailedHtmlExport()
         Dim projectFolder = TestProjects.CreateProject()
         Try
-            Dim targetDatabase = Path.Combine(projectFolder, "PRSYS", "ProjectDB.db")
             Using workspace As New ProjectDatabaseWorkspace()
                 Dim calls As New List(Of String)
-                Dim pipeline As New WorkspaceDatabasePipeline(workspace, targetDatabase, calls)
-                Dim saveCallbacks As New ProjectSaveCallbacks() With {
-                    .WriteHistory = Sub(e) Return,
-                    .ArchiveLogs = Sub(db, archive, scope) Return,
-                    .CompleteSession = Function(expected, target, metadata, scope)
-                                           calls.Add("session")
-                                           Return expected
-                                       End Function
-                }
-                Dim session As New ProjectSession(New ProjectContext(projectFolder, targetDatabase, False, "p1", "KZ", True), New ProjectMetadataRecord(), ProjectSessionMetadataSource.Database, "")
-                Dim coordinator = ProjectLifecycleFacade.CreateSaveCoordinator(session, projectFolder, targetDatabase, pipeline, saveCallbacks)
-                Dim useCase As New ProjectSaveUseCase(New ProjectProtectedSequenceSavePipeline(Function(p) p), New ProjectFileSavePipelineFactory(),
-                    New ProjectSaveDatabasePreparationService(Function(p) p, Function(source, target) True), coordinator, New ProjectAuxiliaryFileSavePipeline(Function(p) p))
-                Dim request As New ProjectSaveUseCaseRequest(New DataTable(), Nothing,
-                    New ProjectSaveDatabasePreparationRequest(targetDatabase, projectFolder, "", False),
-                    New ProjectMetadataRecord(), Array.Empty(Of ProjectSequenceSaveRecord)(), Nothing, "1.0", False,
-                    New ProjectAuxiliaryFileSaveRequest(projectFolder, "", "Dossier"), New ProjectAuxiliaryFileSaveCallbacks(),
-                    New ProjectSaveHistoryFacts(False, False, False, projectFolder, "", False))
                 Dim stages As New List(Of ProjectSaveUseCaseStage)
                 Dim callbacks As New ProjectSaveUseCaseCallbacks() With {.StageChanged = Sub(stage) stages.Add(stage)}
                 Dim exportFailure As New IOException("html locked")
@@ -271,12 +313,12 @@ Public Class SavePipelineTests
                     .SaveProjectMarker = Sub(context) calls.Add("marker " & context.ProjectFolder)
                 }
 
-                Assert.True(useCase.Execute(request, callbacks).IsCompleted)
-                Dim result = ProjectLifecycleFacade.CreateSaveCompletionCoordinator(coordinator).Execute(
+                Dim useCase = SaveThroughUseCase(workspace, projectFolder, New DataTable(), Nothing, calls, callbacks)
+                Dim result = ProjectLifecycleFacade.CreateSaveCompletionCoordinator(useCase).Execute(
                     New ProjectSaveCompletionRequest(New ProjectPostSavePlanRequest(False, projectFolder, projectFolder, False, False, False, False, False, False), True),
                     completionCallbacks, callbacks)
 
-                Assert.Equal({"persist", "session", "refresh", "marker " & coordinator.TargetContext.ProjectFolder, "persist"}, calls)
+                Assert.Equal({"persist", "session", "refresh", "marker " & projectFolder, "persist"}, calls)
                 Assert.Equal({ProjectSaveUseCaseStage.CompletingSession, ProjectSaveUseCaseStage.RefreshingInterface, ProjectSaveUseCaseStage.ExportingHtml,
                               ProjectSaveUseCaseStage.SavingProjectMarker, ProjectSaveUseCaseStage.FinalizingDatabase}, stages.TakeLast(5))
                 Assert.False(result.PostSavePlan.RunFullReload)

@@ -49,10 +49,10 @@ Namespace Ectd
                 resolved.MissingAssetIds.OrderBy(Function(item) item, StringComparer.OrdinalIgnoreCase) _
                                         .ThenBy(Function(item) item, StringComparer.Ordinal) _
                                         .ToList())
-            Eligible = eligible
+            Me.Eligible = eligible
             ' Null reason code and text become empty strings, so bound UI never receives Nothing.
-            EligibilityReasonCode = If(eligibilityReasonCode, String.Empty)
-            EligibilityReason = If(eligibilityReason, String.Empty)
+            Me.EligibilityReasonCode = If(eligibilityReasonCode, String.Empty)
+            Me.EligibilityReason = If(eligibilityReason, String.Empty)
         End Sub
 
         Public ReadOnly Property ProfileId As String
