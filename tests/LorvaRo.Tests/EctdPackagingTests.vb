@@ -73,26 +73,7 @@ Public Class EctdPackagingTests
     ''' what these tests are about.
     ''' </summary>
     Private Function CreateBoundDraftSequence(document As Byte()) As EctdAuthoringSequence
-        Directory.CreateDirectory(Path.Combine(_project, "PRSYS"))
-        Using connection As New SQLiteConnection("Data Source=" & Path.Combine(_project, "PRSYS", "ProjectDB.db") & ";Version=3;")
-            connection.Open()
-            ProjectMetadataStore.Upsert(connection, New ProjectMetadataRecord With {.ProjectGuid = Guid.NewGuid().ToString(), .DossierStandard = "ectd"})
-            EctdProjectStore.EnsureSchema(connection)
-        End Using
-        Dim application = EctdLifecycleAuthoringService.CreateApplication(_project, New EctdAuthoringApplicationCreateRequest With {.ApplicationCode = "APP"})
-        Dim activity = EctdLifecycleAuthoringService.CreateRegulatoryActivity(_project, New EctdRegulatoryActivityCreateRequest With {.ApplicationId = application.ApplicationId, .ActivityCode = "ACT"})
-        Dim sequence = EctdLifecycleAuthoringService.CreateDraftSequence(_project, New EctdDraftSequenceCreateRequest With {.ActivityId = activity.ActivityId, .SubmissionType = "initial", .SubmissionUnitType = "initial"})
-        Dim source = Path.Combine(Path.GetTempPath(), "lorvaro-doc-" & Guid.NewGuid().ToString("N") & ".pdf")
-        File.WriteAllBytes(source, document)
-        Try
-            EctdLifecycleAuthoringService.AttachDocumentAndUpsertDraftLeaf(_project, sequence.SequenceId, sequence.Revision, source,
-                New EctdDraftLeafWriteRequest With {.LeafId = "qos", .SourceXmlVirtualPath = sequence.SequenceNumber & "/index.xml",
-                                                    .SectionPath = "m2-common-technical-document-summaries/m2-3-quality-overall-summary", .Title = "QOS"},
-                "Quality Summary.pdf")
-        Finally
-            File.Delete(source)
-        End Try
-
+        Dim sequence = TestProjects.CreateEctdDraftSequence(_project, document)
         Dim manifest = JsonSerializer.SerializeToUtf8Bytes(New RegulatoryPacks.RegulatoryContentPackManifest With {
             .PackId = "pack", .PackVersion = "1", .ProfileId = "profile", .Standard = "eCTD", .StandardVersion = "3.2.2",
             .Region = "EU", .RegionalModuleVersion = "EU-M1-3.1", .ValidationRulesVersion = "EU-8.2"})

@@ -3,6 +3,7 @@ Imports System.IO.Compression
 Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Text.Json
+Imports LorvaRo.Ectd
 Imports LorvaRo.RegulatoryPacks
 
 Public Class RegulatoryPackTests
@@ -15,26 +16,33 @@ Public Class RegulatoryPackTests
     End Sub
 
     ''' <summary>
-    ''' Writes a .arspack holding manifest.json and one content file. declaredSha256 overrides the
-    ''' hash written into the manifest.
+    ''' Writes a .arspack holding manifest.json, content/notes.txt and any extra content files (path,
+    ''' text). declaredSha256 overrides the hash written into the manifest.
     ''' </summary>
-    Private Function BuildPack(fileName As String, packVersion As String, content As String, Optional declaredSha256 As String = Nothing) As String
-        Dim bytes = Encoding.UTF8.GetBytes(content)
+    Private Function BuildPack(fileName As String, packVersion As String, content As String, Optional declaredSha256 As String = Nothing,
+                               Optional extraFiles As Dictionary(Of String, String) = Nothing) As String
+        Dim files As New Dictionary(Of String, String)(If(extraFiles, New Dictionary(Of String, String)())) From {{"content/notes.txt", content}}
         Dim manifest As New RegulatoryContentPackManifest With {
             .PackId = "test-pack", .PackVersion = packVersion, .ProfileId = "test-profile",
             .Standard = "eCTD", .StandardVersion = "3.2.2", .MinimumApplicationVersion = "1.0",
+            .Region = "EU", .RegionalModuleVersion = "EU-M1-3.1.1", .ValidationRulesVersion = "EU-8.2",
             .CreatedAtUtc = New DateTimeOffset(2026, 1, 1, 0, 0, 0, TimeSpan.Zero)}
-        manifest.Files.Add(New RegulatoryContentPackFile With {
-            .Path = "content/notes.txt", .Length = bytes.Length,
-            .Sha256 = If(declaredSha256, Convert.ToHexString(SHA256.HashData(bytes)).ToLowerInvariant())})
+        For Each item In files
+            Dim bytes = Encoding.UTF8.GetBytes(item.Value)
+            manifest.Files.Add(New RegulatoryContentPackFile With {
+                .Path = item.Key, .Length = bytes.Length,
+                .Sha256 = If(declaredSha256, Convert.ToHexString(SHA256.HashData(bytes)).ToLowerInvariant())})
+        Next
         Dim packagePath = Path.Combine(_root, fileName)
         Using archive = ZipFile.Open(packagePath, ZipArchiveMode.Create)
             Using stream = archive.CreateEntry("manifest.json").Open()
                 JsonSerializer.Serialize(stream, manifest)
             End Using
-            Using stream = archive.CreateEntry("content/notes.txt").Open()
-                stream.Write(bytes, 0, bytes.Length)
-            End Using
+            For Each item In files
+                Using stream = archive.CreateEntry(item.Key).Open()
+                    stream.Write(Encoding.UTF8.GetBytes(item.Value))
+                End Using
+            Next
         End Using
         Return packagePath
     End Function
@@ -95,5 +103,42 @@ Public Class RegulatoryPackTests
         Dim issue = Assert.Single(state.Issues)
         Assert.Equal("BUNDLED_PACK_FILE_HASH_MISMATCH", issue.ErrorCode)
         Assert.EndsWith("b.arspack", issue.InstallationPath)
+    End Sub
+
+    <Fact>
+    Public Sub PackHoldingItsIchDtdIsStructuralPreviewReadyAndBindsADraftSequenceThatFreezes()
+        Dim dtd = "<!ELEMENT ectd:ectd ANY>"
+        Dim dtdSha256 = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(dtd))).ToLowerInvariant()
+        Dim identity = "'schemaVersion':1,'profileId':'test-profile','snapshotDate':'2026-01-01'"
+        Dim files As New Dictionary(Of String, String) From {
+            {"content/profile.json", ("{" & identity & ",'displayName':'Test','scopeStatus':'test'," &
+                "'pack':{'packId':'test-pack','packVersion':'1.0','createdAtUtc':'2026-01-01T00:00:00Z','minimumApplicationVersion':'1.0'}," &
+                "'standard':{'name':'eCTD','version':'3.2.2','maintainer':'ICH'}," &
+                "'region':{'code':'EU','module1ImplementationGuideVersion':'3.1.1','module1DtdVersion':'3.1','validationCriteriaVersion':'8.2','effectiveFrom':'2025-12-01'}," &
+                "'studyTaggingFile':{'specificationVersion':'2.6.1','dtdVersion':'2.2','stylesheetVersion':'2.2','validValuesVersion':'6.0'}}").Replace("'"c, """"c)},
+            {"content/sources.json", ("{" & identity & ",'sources':[{'sourceId':'ich','publisher':'ICH','title':'eCTD 3.2.2'," &
+                "'url':'https://www.ich.org/','licenseId':'ich','downloadPolicy':'pinned-optional'}]," &
+                "'packAssets':[{'assetId':'ich-ectd-322-dtd','sourceId':'ich','downloadUrl':'https://www.ich.org/ectd.zip'," &
+                "'contentPath':'content/assets/ich-ectd-3-2.dtd','checksum':{'algorithm':'SHA256','value':'" & dtdSha256 & "','claimUrl':'https://www.ich.org/'}}]}").Replace("'"c, """"c)},
+            {"content/evidence.json", ("{" & identity & ",'claims':[{'evidenceId':'ich','topic':'ich','status':'verified'," &
+                "'statement':'eCTD 3.2.2','sourceIds':['ich'],'locator':'spec'}]}").Replace("'"c, """"c)},
+            {"content/assets/ich-ectd-3-2.dtd", dtd}}
+        Dim storage = Path.Combine(_root, "store")
+        Dim manager As New RegulatoryPackManagerBackend(New Version(1, 2), storage)
+        Dim installed = manager.Install(BuildPack("ectd.arspack", "1.0", "notes", extraFiles:=files)).Descriptor
+        Dim selection As New EctdRegulatoryPackSelectionBackend(manager,
+            New EctdInstalledRegulatoryPackResolver(New RegulatoryContentPackCatalog(New RegulatoryContentPackVerifier(New Version(1, 2), Nothing), storage)))
+        Dim project = Path.Combine(_root, "project")
+        Dim draft = TestProjects.CreateEctdDraftSequence(project, Encoding.ASCII.GetBytes("%PDF-1.4 quality overall summary"))
+
+        Dim candidate = Assert.Single(selection.ReadState(project).Candidates)
+        Assert.Equal(EctdRegulatoryPackReadiness.StructuralPreviewReady, candidate.Readiness)
+        Dim binding = selection.BindSequence(project, draft.SequenceId, EctdInstalledRegulatoryPackResolver.CreateReference(installed), Nothing)
+        Assert.Equal(installed.ManifestSha256, binding.Pack.ManifestSha256)
+
+        ' The bound sequence can now freeze.
+        draft = EctdLifecycleAuthoringService.ReadSnapshot(project).Sequences.Single()
+        Assert.Equal(EctdAuthoringSequenceStatus.Frozen,
+                     EctdLifecycleAuthoringService.TransitionSequence(project, draft.SequenceId, draft.Revision, EctdAuthoringSequenceStatus.Frozen).Status)
     End Sub
 End Class

@@ -1,6 +1,8 @@
+Imports System.Data.SQLite
 Imports System.IO
 Imports LorvaRo.ApplicationServices
 Imports LorvaRo.Automation
+Imports LorvaRo.Ectd
 
 ' Several tests redirect Console and run Program.Main; parallel test classes would mix their output.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -41,6 +43,33 @@ Friend Module TestProjects
             .RegistrationKind = "mutual-recognition",
             .ReferentCountryCode = "KZ"
         }
+    End Function
+
+    ''' <summary>
+    ''' Makes projectFolder a native eCTD project and returns its one draft sequence, holding one
+    ''' Module 2 leaf with the given document attached.
+    ''' </summary>
+    Public Function CreateEctdDraftSequence(projectFolder As String, document As Byte()) As EctdAuthoringSequence
+        Directory.CreateDirectory(Path.Combine(projectFolder, "PRSYS"))
+        Using connection As New SQLiteConnection("Data Source=" & Path.Combine(projectFolder, "PRSYS", "ProjectDB.db") & ";Version=3;")
+            connection.Open()
+            ProjectMetadataStore.Upsert(connection, New ProjectMetadataRecord With {.ProjectGuid = Guid.NewGuid().ToString(), .DossierStandard = "ectd"})
+            EctdProjectStore.EnsureSchema(connection)
+        End Using
+        Dim application = EctdLifecycleAuthoringService.CreateApplication(projectFolder, New EctdAuthoringApplicationCreateRequest With {.ApplicationCode = "APP"})
+        Dim activity = EctdLifecycleAuthoringService.CreateRegulatoryActivity(projectFolder, New EctdRegulatoryActivityCreateRequest With {.ApplicationId = application.ApplicationId, .ActivityCode = "ACT"})
+        Dim sequence = EctdLifecycleAuthoringService.CreateDraftSequence(projectFolder, New EctdDraftSequenceCreateRequest With {.ActivityId = activity.ActivityId, .SubmissionType = "initial", .SubmissionUnitType = "initial"})
+        Dim source = Path.Combine(Path.GetTempPath(), "lorvaro-doc-" & Guid.NewGuid().ToString("N") & ".pdf")
+        File.WriteAllBytes(source, document)
+        Try
+            EctdLifecycleAuthoringService.AttachDocumentAndUpsertDraftLeaf(projectFolder, sequence.SequenceId, sequence.Revision, source,
+                New EctdDraftLeafWriteRequest With {.LeafId = "qos", .SourceXmlVirtualPath = sequence.SequenceNumber & "/index.xml",
+                                                    .SectionPath = "m2-common-technical-document-summaries/m2-3-quality-overall-summary", .Title = "QOS"},
+                "Quality Summary.pdf")
+        Finally
+            File.Delete(source)
+        End Try
+        Return EctdLifecycleAuthoringService.ReadSnapshot(projectFolder).Sequences.Single()
     End Function
 
     ''' <summary>Runs Program.Main with stdout captured.</summary>
