@@ -133,6 +133,7 @@ Public Class RegulatoryPackTests
 
         Dim candidate = Assert.Single(selection.ReadState(project).Candidates)
         Assert.Equal(EctdRegulatoryPackReadiness.StructuralPreviewReady, candidate.Readiness)
+        Assert.True(candidate.Eligible)
         Dim binding = selection.BindSequence(project, draft.SequenceId, EctdInstalledRegulatoryPackResolver.CreateReference(installed), Nothing)
         Assert.Equal(installed.ManifestSha256, binding.Pack.ManifestSha256)
 
