@@ -9,7 +9,7 @@ Public Class EctdBackboneCriteriaTests
     Private Const PdfText As String = "%PDF-1.4 qos"
 
     ''' <summary>Index name, index-md5.txt folder, and whether either checksum is wrong.</summary>
-    Private Shared Function BuildSequence(root As String,
+    Friend Shared Function BuildSequence(root As String,
                                           Optional indexName As String = "index.xml",
                                           Optional checksumFolder As String = "",
                                           Optional wrongIndexChecksum As Boolean = False,

@@ -4,6 +4,7 @@ Imports System.IO.Compression
 Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Text.Json
+Imports LorvaRo.Automation
 Imports LorvaRo.Ectd
 Imports LorvaRo.Ectd.Validation
 
@@ -199,5 +200,40 @@ VALUES (@SequenceId, @Digest, 'explicit-sequence', 1, @Now, @Now);", connection)
         Dim restored = EctdEuModule1AuthoringService.ReadDraft(_project, sequence.SequenceId, Context())
         Assert.Equal(first.Sha256, restored.DataSha256)
         Assert.Null(restored.ValidatedAtUtc)
+    End Sub
+
+    <Fact>
+    Public Sub ImportedProjectPassesIntegrityAndValidationAcceptsTheResult()
+        ' The import copies the source to ECTD/SOURCES/<import id>/<name>, records it in the
+        ' project database and writes its manifest to ECTD/MANIFESTS/<import id>.json.
+        Dim original = Path.Combine(_project, "original")
+        EctdBackboneCriteriaTests.BuildSequence(original)
+        Dim importId = Guid.NewGuid().ToString("N")
+        Dim stored = Path.Combine(_project, "ECTD", "SOURCES", importId, "src")
+        Directory.CreateDirectory(Path.GetDirectoryName(stored))
+        Directory.Move(Path.Combine(original, "ECTD", "SOURCES", "src"), stored)
+        Dim files = Directory.GetFiles(stored, "*", SearchOption.AllDirectories).Select(Function(filePath) New EctdSourceFileManifestEntry With {
+            .RelativePath = Path.GetRelativePath(stored, filePath).Replace("\"c, "/"c), .Length = New FileInfo(filePath).Length,
+            .LastWriteTimeUtc = File.GetLastWriteTimeUtc(filePath), .Sha256 = EctdSequencePackageService.ComputeSha256(filePath, Context())}).ToList()
+        Dim manifest As New EctdImportManifestDocument With {.ImportId = importId, .ProjectGuid = Guid.NewGuid().ToString(),
+                                                             .SourceStoredRelativePath = "ECTD/SOURCES/" & importId & "/src", .Files = files}
+        Directory.CreateDirectory(Path.Combine(_project, "PRSYS"))
+        Using connection As New SQLiteConnection("Data Source=" & Path.Combine(_project, "PRSYS", "ProjectDB.db") & ";Version=3;")
+            connection.Open()
+            ProjectMetadataStore.Upsert(connection, New ProjectMetadataRecord With {.ProjectGuid = manifest.ProjectGuid, .DossierStandard = "ectd"})
+            EctdProjectStore.SaveImport(connection, EctdAnalyzer.Analyze(stored), importId, DateTimeOffset.UtcNow, original,
+                                        manifest.SourceStoredRelativePath, files, stored)
+        End Using
+        Directory.CreateDirectory(Path.Combine(_project, "ECTD", "MANIFESTS"))
+        File.WriteAllText(Path.Combine(_project, "ECTD", "MANIFESTS", importId & ".json"), JsonSerializer.Serialize(manifest))
+        File.WriteAllText(Path.Combine(_project, ProjectStatusService.ProjectEntryFileName), String.Empty)
+
+        Dim integrity = EctdProjectIntegrityService.Verify(_project)
+        Assert.True(integrity.IsValid, String.Join(" | ", integrity.Findings.Select(Function(item) item.Code & " " & item.RelativePath)))
+        Assert.Equal(files.Count, integrity.VerifiedFileCount)
+        ' Validation accepts the result as belonging to this import.
+        Dim snapshot = EctdProjectStore.ReadProject(_project)
+        EctdValidationEngine.Validate(New EctdValidationRuleSet With {.RuleSetId = "integrity", .Version = "1"},
+                                      New EctdValidationContext(snapshot) With {.IntegrityResult = integrity}, Context())
     End Sub
 End Class
