@@ -126,8 +126,8 @@ Public Class RegulatoryPackTests
         Dim storage = Path.Combine(_root, "store")
         Dim manager As New RegulatoryPackManagerBackend(New Version(1, 2), storage)
         Dim installed = manager.Install(BuildPack("ectd.arspack", "1.0", "notes", extraFiles:=files)).Descriptor
-        Dim selection As New EctdRegulatoryPackSelectionBackend(manager,
-            New EctdInstalledRegulatoryPackResolver(New RegulatoryContentPackCatalog(New RegulatoryContentPackVerifier(New Version(1, 2), Nothing), storage)))
+        Dim resolver = New EctdInstalledRegulatoryPackResolver(New RegulatoryContentPackCatalog(New RegulatoryContentPackVerifier(New Version(1, 2), Nothing), storage))
+        Dim selection As New EctdRegulatoryPackSelectionBackend(manager, resolver)
         Dim project = Path.Combine(_root, "project")
         Dim draft = TestProjects.CreateEctdDraftSequence(project, Encoding.ASCII.GetBytes("%PDF-1.4 quality overall summary"))
 
@@ -139,7 +139,10 @@ Public Class RegulatoryPackTests
 
         ' The bound sequence can now freeze.
         draft = EctdLifecycleAuthoringService.ReadSnapshot(project).Sequences.Single()
-        Assert.Equal(EctdAuthoringSequenceStatus.Frozen,
-                     EctdLifecycleAuthoringService.TransitionSequence(project, draft.SequenceId, draft.Revision, EctdAuthoringSequenceStatus.Frozen).Status)
+        Dim frozen = EctdLifecycleAuthoringService.TransitionSequence(project, draft.SequenceId, draft.Revision, EctdAuthoringSequenceStatus.Frozen)
+        Dim built = New EctdBoundSequencePackageService(resolver).Build(New EctdBoundSequencePackageRequest With {
+            .ProjectFolder = project, .SequenceId = frozen.SequenceId, .DestinationPath = Path.Combine(_root, "package.zip"), .OutputMode = EctdSequencePackageOutputMode.Zip})
+        Assert.Equal(EctdAuthoringSequenceStatus.Published,
+                     EctdLifecycleAuthoringService.TransitionSequence(project, frozen.SequenceId, frozen.Revision, EctdAuthoringSequenceStatus.Published, built.PackageResult.ArtifactReceipt).Status)
     End Sub
 End Class
