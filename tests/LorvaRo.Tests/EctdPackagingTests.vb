@@ -200,4 +200,45 @@ VALUES (@SequenceId, @Digest, 'explicit-sequence', 1, @Now, @Now);", connection)
         Assert.Equal(first.Sha256, restored.DataSha256)
         Assert.Null(restored.ValidatedAtUtc)
     End Sub
+
+    <Fact>
+    Public Sub EuModule1DraftSavedAndARegionalCoverLetterAddedThenRemoved()
+        Dim sequence = CreateBoundDraftSequence(Encoding.ASCII.GetBytes("%PDF-1.4 quality"))
+        Dim metadata As New EctdEuModule1Metadata()
+        metadata.Envelopes.Add(New EctdEuModule1Envelope With {.ApplicationIdentifier = "0b5a1c4e-3f0d-4a8e-9c1b-2d3e4f5a6b7c", .CountryCode = "de"})
+        Dim draft = EctdEuModule1AuthoringService.SaveDraft(_project, New EctdEuModule1DraftSaveRequest With {
+            .SequenceId = sequence.SequenceId, .ExpectedSequenceRevision = sequence.Revision, .Metadata = metadata})
+        Dim none = Array.Empty(Of String)()
+        Dim policy As New RegulatoryPacks.EctdEuModule1Policy("ectd-eu-3.2.2-m1-3.1.1", "3.1", "http://europa.eu.int", "http://www.w3c.org/1999/xlink",
+            "util/dtd/eu-regional.dtd", "util/style/eu-regional.xsl", New RegulatoryPacks.EctdEuModule1ControlledValues(none, {"de"}, none, none, none, none, none, none, none),
+            {New RegulatoryPacks.EctdEuModule1SectionPolicy("m1-0-cover", none, 0, "specific")})
+        Dim cover = Encoding.ASCII.GetBytes("%PDF-1.4 cover letter")
+        Dim source = Path.Combine(_project, "cover.pdf")
+        File.WriteAllBytes(source, cover)
+
+        Dim added = EctdEuModule1AuthoringService.AddDocument(_project, New EctdEuModule1DocumentAddRequest With {
+            .SequenceId = sequence.SequenceId, .ExpectedSequenceRevision = EctdLifecycleAuthoringService.ReadSnapshot(_project).Sequences.Single().Revision,
+            .ExpectedDraftRevision = draft.Revision, .Metadata = draft.Metadata, .SourceFilePath = source, .Title = "Cover letter",
+            .Operation = EctdLeafOperation.NewDocument, .Policy = policy,
+            .Placement = New EctdEuModule1LeafPlacement With {.SectionCode = "m1-0-cover", .CountryCode = "de", .DocumentPath = "common/de-cover.pdf"}})
+        ' A regional leaf of the sequence, its file under the draft's documents, placed in the draft at its revision.
+        Dim leaf = EctdLifecycleAuthoringService.ReadSnapshot(_project).Leaves.Single(Function(item) item.BackboneRole = EctdAuthoringBackboneRoles.RegionalModule1)
+        Assert.Equal(added.Leaf.LeafRecordId, leaf.LeafRecordId)
+        Assert.StartsWith("ECTD/AUTHORING/DRAFTS/" & sequence.SequenceId & "/documents/", leaf.Document.ProjectRelativePath)
+        Assert.Equal(cover, File.ReadAllBytes(Path.Combine(_project, leaf.Document.ProjectRelativePath)))
+        Assert.Equal(leaf.LeafRecordId, added.Draft.Metadata.Placements.Single().LeafRecordId)
+        Assert.Equal(leaf.Revision, added.Draft.Metadata.Placements.Single().ExpectedLeafRevision)
+
+        Dim removed = EctdEuModule1AuthoringService.RemoveDocument(_project, New EctdEuModule1DocumentRemoveRequest With {
+            .SequenceId = sequence.SequenceId, .ExpectedSequenceRevision = added.Sequence.Revision, .ExpectedDraftRevision = added.Draft.Revision,
+            .Metadata = added.Draft.Metadata, .LeafRecordId = leaf.LeafRecordId, .ExpectedLeafRevision = leaf.Revision})
+        Assert.Equal(leaf.Document.ProjectRelativePath, removed.DetachedDocument.ProjectRelativePath)
+        Assert.Empty(removed.Draft.Metadata.Placements)
+        Assert.DoesNotContain(EctdLifecycleAuthoringService.ReadSnapshot(_project).Leaves, Function(item) item.BackboneRole = EctdAuthoringBackboneRoles.RegionalModule1)
+
+        ' The first draft revision is stale by now.
+        Assert.Equal("REVISION_CONFLICT", Assert.Throws(Of EctdAuthoringException)(Function() EctdEuModule1AuthoringService.SaveDraft(_project,
+            New EctdEuModule1DraftSaveRequest With {.SequenceId = sequence.SequenceId, .ExpectedSequenceRevision = removed.Sequence.Revision,
+                                                    .ExpectedRevision = draft.Revision, .Metadata = metadata})).ErrorCode)
+    End Sub
 End Class

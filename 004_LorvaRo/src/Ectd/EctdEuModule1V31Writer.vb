@@ -342,7 +342,7 @@ Namespace Ectd
             End If
         End Sub
 
-        Private Shared Sub ValidatePlacement(placement As EctdEuModule1LeafPlacement,
+        Friend Shared Sub ValidatePlacement(placement As EctdEuModule1LeafPlacement,
                                              leaf As EctdAuthoringLeaf,
                                              policy As EctdEuModule1SectionPolicy,
                                              controlled As EctdEuModule1ControlledValues)

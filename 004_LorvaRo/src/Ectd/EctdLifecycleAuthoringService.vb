@@ -917,62 +917,74 @@ WHERE SequenceId=@Id AND Revision=@ExpectedRevision;", connection, transaction)
         Dim normalizedProject = NormalizeProjectFolder(projectFolder)
 
         Return ExecuteWrite(Of EctdAuthoringLeaf)(normalizedProject,
-            Function(connection, transaction)
-                Dim sequence = RequireSequence(connection, transaction, sequenceId)
-                EnsureDraft(sequence)
-                EnsureRevision(sequenceId, expectedSequenceRevision, sequence.Revision)
-                Dim leaf = NormalizeLeafRequest(normalizedProject, sequence, request, context)
-                ' Regional Module 1 leaves are refused both when the request asks for that role
-                ' and, below, when the stored record already has it. A general write therefore
-                ' cannot create, convert or edit one.
-                If leaf.BackboneRole = "regional-module-1" Then
-                    Throw DomainError("REGIONAL_LEAF_SPECIALIZED_WRITE_REQUIRED",
-                        "A regional Module 1 leaf must be changed together with its typed placement.", sequenceId)
-                End If
-                ' A blank LeafRecordId means a new leaf with a fresh id. Any other value must be a
-                ' valid 32-character id.
-                Dim leafRecordId = If(String.IsNullOrWhiteSpace(request.LeafRecordId),
-                                      Guid.NewGuid().ToString("N"),
-                                      RequiredId(request.LeafRecordId, "LEAF_RECORD_ID_INVALID"))
-                EnsureTargetExists(connection, transaction, sequence, leaf, leafRecordId)
-                Dim now = DateTimeOffset.UtcNow
-                Dim existing = EctdAuthoringStore.ReadLeaf(connection, transaction, leafRecordId)
-                If existing IsNot Nothing AndAlso existing.BackboneRole = "regional-module-1" Then
-                    Throw DomainError("REGIONAL_LEAF_SPECIALIZED_WRITE_REQUIRED",
-                        "A regional Module 1 leaf must be changed together with its typed placement.", leafRecordId)
-                End If
-                Dim eventType As String
-                If existing Is Nothing Then
-                    ' An expected revision on a record that does not exist means the caller
-                    ' believes it exists, so this reports not found instead of inserting.
-                    If request.ExpectedLeafRevision.HasValue Then
-                        Throw DomainError("LEAF_NOT_FOUND", "The draft leaf was not found.", leafRecordId)
-                    End If
-                    InsertLeaf(connection, transaction, leafRecordId, sequenceId, leaf, now)
-                    eventType = "leaf-added"
-                Else
-                    If existing.SequenceId <> sequenceId Then
-                        Throw DomainError("LEAF_SEQUENCE_MISMATCH", "The leaf belongs to another sequence.", leafRecordId)
-                    End If
-                    ' Updates must name the revision they were based on. The error carries the
-                    ' current revision so the caller can reload.
-                    If Not request.ExpectedLeafRevision.HasValue Then
-                        Throw DomainError("EXPECTED_LEAF_REVISION_REQUIRED",
-                            "Expected leaf revision is required for an update.", leafRecordId, existing.Revision)
-                    End If
-                    EnsureRevision(leafRecordId, request.ExpectedLeafRevision.Value, existing.Revision)
-                    UpdateLeaf(connection, transaction, leafRecordId, request.ExpectedLeafRevision.Value, leaf, now)
-                    eventType = "leaf-updated"
-                End If
-                ' Every leaf write bumps the sequence revision, so consecutive writes must each
-                ' pass the revision returned by the previous one.
-                BumpSequenceRevision(connection, transaction, sequenceId, expectedSequenceRevision, now)
-                EctdAuthoringStore.InsertEvent(connection, transaction, now, "leaf", leafRecordId, eventType,
-                    sequence.Status.ToString(), sequence.Status.ToString(), context.OperationId,
-                    JsonMetadata(("sequenceId", sequenceId), ("operation", leaf.Operation.ToString()),
-                                 ("backboneRole", leaf.BackboneRole)))
-                Return EctdAuthoringStore.ReadLeaf(connection, transaction, leafRecordId)
-            End Function, "DRAFT_LEAF_WRITE_FAILED", sequenceId)
+            Function(connection, transaction) WriteDraftLeaf(connection, transaction, normalizedProject, sequenceId,
+                                                             expectedSequenceRevision, request, context, False),
+            "DRAFT_LEAF_WRITE_FAILED", sequenceId)
+    End Function
+
+    ''' <summary>
+    ''' The write of UpsertDraftLeaf inside the caller's transaction. Only the EU Module 1 service
+    ''' sets regionalWrite, since it writes a regional leaf together with its typed placement.
+    ''' </summary>
+    Friend Shared Function WriteDraftLeaf(
+        connection As SQLiteConnection, transaction As SQLiteTransaction, normalizedProject As String,
+        sequenceId As String, expectedSequenceRevision As Long, request As EctdDraftLeafWriteRequest,
+        context As DossierOperationContext, regionalWrite As Boolean) As EctdAuthoringLeaf
+
+        Dim sequence = RequireSequence(connection, transaction, sequenceId)
+        EnsureDraft(sequence)
+        EnsureRevision(sequenceId, expectedSequenceRevision, sequence.Revision)
+        Dim leaf = NormalizeLeafRequest(normalizedProject, sequence, request, context)
+        ' Without regionalWrite, regional Module 1 leaves are refused both when the request asks
+        ' for that role and, below, when the stored record already has it. A general write
+        ' therefore cannot create, convert or edit one.
+        If Not regionalWrite AndAlso leaf.BackboneRole = "regional-module-1" Then
+            Throw DomainError("REGIONAL_LEAF_SPECIALIZED_WRITE_REQUIRED",
+                "A regional Module 1 leaf must be changed together with its typed placement.", sequenceId)
+        End If
+        ' A blank LeafRecordId means a new leaf with a fresh id. Any other value must be a
+        ' valid 32-character id.
+        Dim leafRecordId = If(String.IsNullOrWhiteSpace(request.LeafRecordId),
+                              Guid.NewGuid().ToString("N"),
+                              RequiredId(request.LeafRecordId, "LEAF_RECORD_ID_INVALID"))
+        EnsureTargetExists(connection, transaction, sequence, leaf, leafRecordId)
+        Dim now = DateTimeOffset.UtcNow
+        Dim existing = EctdAuthoringStore.ReadLeaf(connection, transaction, leafRecordId)
+        If Not regionalWrite AndAlso existing IsNot Nothing AndAlso existing.BackboneRole = "regional-module-1" Then
+            Throw DomainError("REGIONAL_LEAF_SPECIALIZED_WRITE_REQUIRED",
+                "A regional Module 1 leaf must be changed together with its typed placement.", leafRecordId)
+        End If
+        Dim eventType As String
+        If existing Is Nothing Then
+            ' An expected revision on a record that does not exist means the caller
+            ' believes it exists, so this reports not found instead of inserting.
+            If request.ExpectedLeafRevision.HasValue Then
+                Throw DomainError("LEAF_NOT_FOUND", "The draft leaf was not found.", leafRecordId)
+            End If
+            InsertLeaf(connection, transaction, leafRecordId, sequenceId, leaf, now)
+            eventType = "leaf-added"
+        Else
+            If existing.SequenceId <> sequenceId Then
+                Throw DomainError("LEAF_SEQUENCE_MISMATCH", "The leaf belongs to another sequence.", leafRecordId)
+            End If
+            ' Updates must name the revision they were based on. The error carries the
+            ' current revision so the caller can reload.
+            If Not request.ExpectedLeafRevision.HasValue Then
+                Throw DomainError("EXPECTED_LEAF_REVISION_REQUIRED",
+                    "Expected leaf revision is required for an update.", leafRecordId, existing.Revision)
+            End If
+            EnsureRevision(leafRecordId, request.ExpectedLeafRevision.Value, existing.Revision)
+            UpdateLeaf(connection, transaction, leafRecordId, request.ExpectedLeafRevision.Value, leaf, now)
+            eventType = "leaf-updated"
+        End If
+        ' Every leaf write bumps the sequence revision, so consecutive writes must each
+        ' pass the revision returned by the previous one.
+        BumpSequenceRevision(connection, transaction, sequenceId, expectedSequenceRevision, now)
+        EctdAuthoringStore.InsertEvent(connection, transaction, now, "leaf", leafRecordId, eventType,
+            sequence.Status.ToString(), sequence.Status.ToString(), context.OperationId,
+            JsonMetadata(("sequenceId", sequenceId), ("operation", leaf.Operation.ToString()),
+                         ("backboneRole", leaf.BackboneRole)))
+        Return EctdAuthoringStore.ReadLeaf(connection, transaction, leafRecordId)
     End Function
 
     Public Shared Function RemoveDraftLeaf(
@@ -992,36 +1004,50 @@ WHERE SequenceId=@Id AND Revision=@ExpectedRevision;", connection, transaction)
 
         Return ExecuteWrite(Of EctdAuthoringSequence)(projectFolder,
             Function(connection, transaction)
-                Dim sequence = RequireSequence(connection, transaction, sequenceId)
-                EnsureDraft(sequence)
-                EnsureRevision(sequenceId, expectedSequenceRevision, sequence.Revision)
-                Dim leaf = RequireLeaf(connection, transaction, leafRecordId)
-                If leaf.SequenceId <> sequenceId Then
-                    Throw DomainError("LEAF_SEQUENCE_MISMATCH", "The leaf belongs to another sequence.", leafRecordId)
-                End If
-                ' Regional Module 1 leaves must be removed through the specialized path together
-                ' with their placement.
-                If leaf.BackboneRole = "regional-module-1" Then
-                    Throw DomainError("REGIONAL_LEAF_SPECIALIZED_REMOVE_REQUIRED",
-                        "A regional Module 1 leaf must be removed together with its typed placement.", leafRecordId)
-                End If
-                EnsureRevision(leafRecordId, expectedLeafRevision, leaf.Revision)
-                Using command As New SQLiteCommand("
-DELETE FROM EctdAuthoringLeaves
-WHERE LeafRecordId=@Id AND Revision=@ExpectedRevision;", connection, transaction)
-                    command.Parameters.AddWithValue("@Id", leafRecordId)
-                    command.Parameters.AddWithValue("@ExpectedRevision", expectedLeafRevision)
-                    ' The delete is guarded by the leaf revision as well as the in-memory check
-                    ' above.
-                    EnsureAffected(command.ExecuteNonQuery(), leafRecordId, leaf.Revision)
-                End Using
-                Dim now = DateTimeOffset.UtcNow
-                BumpSequenceRevision(connection, transaction, sequenceId, expectedSequenceRevision, now)
-                EctdAuthoringStore.InsertEvent(connection, transaction, now, "leaf", leafRecordId, "leaf-removed",
-                    sequence.Status.ToString(), sequence.Status.ToString(), context.OperationId,
-                    JsonMetadata(("sequenceId", sequenceId)))
+                DeleteDraftLeaf(connection, transaction, sequenceId, expectedSequenceRevision, leafRecordId,
+                                expectedLeafRevision, context, False)
                 Return EctdAuthoringStore.ReadSequence(connection, transaction, sequenceId)
             End Function, "DRAFT_LEAF_REMOVE_FAILED", leafRecordId)
+    End Function
+
+    ''' <summary>
+    ''' The delete of RemoveDraftLeaf inside the caller's transaction, for ids already checked. It
+    ''' returns the removed leaf. Only the EU Module 1 service sets regionalWrite.
+    ''' </summary>
+    Friend Shared Function DeleteDraftLeaf(
+        connection As SQLiteConnection, transaction As SQLiteTransaction, sequenceId As String,
+        expectedSequenceRevision As Long, leafRecordId As String, expectedLeafRevision As Long,
+        context As DossierOperationContext, regionalWrite As Boolean) As EctdAuthoringLeaf
+
+        Dim sequence = RequireSequence(connection, transaction, sequenceId)
+        EnsureDraft(sequence)
+        EnsureRevision(sequenceId, expectedSequenceRevision, sequence.Revision)
+        Dim leaf = RequireLeaf(connection, transaction, leafRecordId)
+        If leaf.SequenceId <> sequenceId Then
+            Throw DomainError("LEAF_SEQUENCE_MISMATCH", "The leaf belongs to another sequence.", leafRecordId)
+        End If
+        ' Regional Module 1 leaves must be removed through the specialized path together
+        ' with their placement.
+        If Not regionalWrite AndAlso leaf.BackboneRole = "regional-module-1" Then
+            Throw DomainError("REGIONAL_LEAF_SPECIALIZED_REMOVE_REQUIRED",
+                "A regional Module 1 leaf must be removed together with its typed placement.", leafRecordId)
+        End If
+        EnsureRevision(leafRecordId, expectedLeafRevision, leaf.Revision)
+        Using command As New SQLiteCommand("
+DELETE FROM EctdAuthoringLeaves
+WHERE LeafRecordId=@Id AND Revision=@ExpectedRevision;", connection, transaction)
+            command.Parameters.AddWithValue("@Id", leafRecordId)
+            command.Parameters.AddWithValue("@ExpectedRevision", expectedLeafRevision)
+            ' The delete is guarded by the leaf revision as well as the in-memory check
+            ' above.
+            EnsureAffected(command.ExecuteNonQuery(), leafRecordId, leaf.Revision)
+        End Using
+        Dim now = DateTimeOffset.UtcNow
+        BumpSequenceRevision(connection, transaction, sequenceId, expectedSequenceRevision, now)
+        EctdAuthoringStore.InsertEvent(connection, transaction, now, "leaf", leafRecordId, "leaf-removed",
+            sequence.Status.ToString(), sequence.Status.ToString(), context.OperationId,
+            JsonMetadata(("sequenceId", sequenceId)))
+        Return leaf
     End Function
 
     Public Shared Sub RemoveUnreferencedDraftDocument(
@@ -1831,7 +1857,7 @@ WHERE SequenceId=@Id AND Revision=@ExpectedRevision;", connection, transaction)
         Return value
     End Function
 
-    Private Shared Function RequireSequence(
+    Friend Shared Function RequireSequence(
         connection As SQLiteConnection, transaction As SQLiteTransaction,
         sequenceId As String) As EctdAuthoringSequence
 
@@ -1853,7 +1879,7 @@ WHERE SequenceId=@Id AND Revision=@ExpectedRevision;", connection, transaction)
         Return value
     End Function
 
-    Private Shared Sub EnsureDraft(sequence As EctdAuthoringSequence)
+    Friend Shared Sub EnsureDraft(sequence As EctdAuthoringSequence)
         If sequence.Status <> EctdAuthoringSequenceStatus.Draft Then
             Throw DomainError("SEQUENCE_NOT_DRAFT",
                 "Draft content is editable only while the sequence is in Draft status.", sequence.SequenceId, sequence.Revision)
@@ -1875,7 +1901,7 @@ WHERE SequenceId=@Id AND Revision=@ExpectedRevision;", connection, transaction)
         End If
     End Sub
 
-    Private Shared Sub EnsureRevision(entityId As String, expected As Long, actual As Long)
+    Friend Shared Sub EnsureRevision(entityId As String, expected As Long, actual As Long)
         If expected <> actual Then
             Throw DomainError("REVISION_CONFLICT", "The entity was changed by another operation.", entityId, actual)
         End If
@@ -1890,7 +1916,7 @@ WHERE SequenceId=@Id AND Revision=@ExpectedRevision;", connection, transaction)
         End If
     End Sub
 
-    Private Shared Sub ValidateExpectedRevision(value As Long)
+    Friend Shared Sub ValidateExpectedRevision(value As Long)
         ' Revisions start at 1, so zero or a negative value can never match.
         If value < 1 Then
             Throw DomainError("EXPECTED_REVISION_INVALID", "Expected revision must be a positive integer.")
@@ -2077,7 +2103,7 @@ SELECT MAX(Value) FROM (
         Return (maximum + 1).ToString("0000", CultureInfo.InvariantCulture)
     End Function
 
-    Private Shared Function JsonMetadata(ParamArray values() As (String, String)) As String
+    Friend Shared Function JsonMetadata(ParamArray values() As (String, String)) As String
         Dim dictionary = New Dictionary(Of String, String)(StringComparer.Ordinal)
         For Each item In values
             ' A repeated key keeps its last value, and a null value is stored as an empty string.
@@ -2186,7 +2212,7 @@ SELECT MAX(Value) FROM (
         Next
     End Sub
 
-    Private Shared Sub RollBackAttachedDocument(
+    Friend Shared Sub RollBackAttachedDocument(
         projectFolder As String, sequenceId As String,
         document As EctdAuthoringDocumentReference, operationId As String)
         If document Is Nothing OrElse String.IsNullOrWhiteSpace(document.ProjectRelativePath) Then Return
@@ -2247,7 +2273,7 @@ SELECT MAX(Value) FROM (
         Return If(value, DossierOperationContext.Create(DossierOperationKind.EctdAuthoring, Nothing))
     End Function
 
-    Private Shared Function NormalizeProjectFolder(value As String) As String
+    Friend Shared Function NormalizeProjectFolder(value As String) As String
         If String.IsNullOrWhiteSpace(value) Then
             Throw DomainError("PROJECT_PATH_REQUIRED", "Project folder is required.")
         End If
@@ -2276,7 +2302,7 @@ SELECT MAX(Value) FROM (
         Return fullPath
     End Function
 
-    Private Shared Function RequiredId(value As String, code As String) As String
+    Friend Shared Function RequiredId(value As String, code As String) As String
         Dim normalized = (If(value, String.Empty)).Trim()
         Dim parsed As Guid
         ' Only the 32-digit form without hyphens is accepted. It is returned lower-case, so ids
