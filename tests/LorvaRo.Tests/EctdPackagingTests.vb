@@ -194,33 +194,42 @@ VALUES (@SequenceId, @Digest, 'explicit-sequence', 1, @Now, @Now);", connection)
         ' project database and writes its manifest to ECTD/MANIFESTS/<import id>.json.
         Dim original = Path.Combine(_project, "original")
         EctdBackboneCriteriaTests.BuildSequence(original)
-        Dim importId = Guid.NewGuid().ToString("N")
-        Dim stored = Path.Combine(_project, "ECTD", "SOURCES", importId, "src")
-        Directory.CreateDirectory(Path.GetDirectoryName(stored))
-        Directory.Move(Path.Combine(original, "ECTD", "SOURCES", "src"), stored)
-        Dim files = Directory.GetFiles(stored, "*", SearchOption.AllDirectories).Select(Function(filePath) New EctdSourceFileManifestEntry With {
-            .RelativePath = Path.GetRelativePath(stored, filePath).Replace("\"c, "/"c), .Length = New FileInfo(filePath).Length,
-            .LastWriteTimeUtc = File.GetLastWriteTimeUtc(filePath), .Sha256 = EctdSequencePackageService.ComputeSha256(filePath, Context())}).ToList()
-        Dim manifest As New EctdImportManifestDocument With {.ImportId = importId, .ProjectGuid = Guid.NewGuid().ToString(),
-                                                             .SourceStoredRelativePath = "ECTD/SOURCES/" & importId & "/src", .Files = files}
-        Directory.CreateDirectory(Path.Combine(_project, "PRSYS"))
-        Using connection As New SQLiteConnection("Data Source=" & Path.Combine(_project, "PRSYS", "ProjectDB.db") & ";Version=3;")
-            connection.Open()
-            ProjectMetadataStore.Upsert(connection, New ProjectMetadataRecord With {.ProjectGuid = manifest.ProjectGuid, .DossierStandard = "ectd"})
-            EctdProjectStore.SaveImport(connection, EctdAnalyzer.Analyze(stored), importId, DateTimeOffset.UtcNow, original,
-                                        manifest.SourceStoredRelativePath, files, stored)
-        End Using
-        Directory.CreateDirectory(Path.Combine(_project, "ECTD", "MANIFESTS"))
-        File.WriteAllText(Path.Combine(_project, "ECTD", "MANIFESTS", importId & ".json"), JsonSerializer.Serialize(manifest))
-        File.WriteAllText(Path.Combine(_project, ProjectStatusService.ProjectEntryFileName), String.Empty)
+        Dim projectPath = Path.Combine(_project, "dossier")
+        Dim imported = EctdProjectImportService.Import(New EctdProjectImportRequest With {
+            .SourcePath = Path.Combine(original, "ECTD", "SOURCES", "src"), .ProjectPath = projectPath})
+        Assert.Equal("ECTD/SOURCES/" & imported.ImportId & "/src", imported.Snapshot.SourceStoredRelativePath)
+        Assert.True(ProjectStatusService.GetStatus(projectPath).ProjectValid)
 
-        Dim integrity = EctdProjectIntegrityService.Verify(_project)
+        Dim integrity = EctdProjectIntegrityService.Verify(projectPath)
         Assert.True(integrity.IsValid, String.Join(" | ", integrity.Findings.Select(Function(item) item.Code & " " & item.RelativePath)))
-        Assert.Equal(files.Count, integrity.VerifiedFileCount)
+        Assert.Equal(imported.SourceFileCount, integrity.VerifiedFileCount)
         ' Validation accepts the result as belonging to this import.
-        Dim snapshot = EctdProjectStore.ReadProject(_project)
+        Dim snapshot = EctdProjectStore.ReadProject(projectPath)
         EctdValidationEngine.Validate(New EctdValidationRuleSet With {.RuleSetId = "integrity", .Version = "1"},
                                       New EctdValidationContext(snapshot) With {.IntegrityResult = integrity}, Context())
+    End Sub
+
+    <Fact>
+    Public Sub ImportOfAMissingSourceFolderIsRefusedAndLeavesNoProjectFolder()
+        Dim projectPath = Path.Combine(_project, "dossier")
+        Dim refused = Assert.Throws(Of InvalidDataException)(Function() EctdProjectImportService.Import(New EctdProjectImportRequest With {
+            .SourcePath = Path.Combine(_project, "missing"), .ProjectPath = projectPath}))
+        Assert.Contains("ECTD_SOURCE_NOT_FOUND", refused.Message)
+        Assert.False(Directory.Exists(projectPath))
+    End Sub
+
+    <Fact>
+    Public Sub CreatedEmptyProjectIsAValidNativeProjectThatTakesAnAuthoringApplication()
+        Dim projectPath = Path.Combine(_project, "empty")
+        Dim created = EctdProjectImportService.Create(New EctdProjectCreateRequest With {.ProjectPath = projectPath, .ProductName = "Demo"})
+        Assert.Empty(created.Sequences)
+        Dim status = ProjectStatusService.GetStatus(projectPath)
+        Assert.True(status.ProjectValid, status.ValidationMessage)
+        Assert.Equal("closed", status.State)
+        Assert.True(EctdProjectIntegrityService.Verify(projectPath).IsValid)
+
+        EctdLifecycleAuthoringService.CreateApplication(projectPath, New EctdAuthoringApplicationCreateRequest With {.ApplicationCode = "APP"})
+        Assert.Equal("APP", EctdLifecycleAuthoringService.ReadSnapshot(projectPath).Applications.Single().ApplicationCode)
     End Sub
 
     <Fact>
