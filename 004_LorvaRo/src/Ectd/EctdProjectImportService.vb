@@ -95,10 +95,7 @@ Namespace Ectd
                                              analysis As EctdAnalysisResult,
                                              operationContext As DossierOperationContext) As String
 
-            If String.IsNullOrWhiteSpace(request.ProjectPath) Then
-                Throw New ArgumentException("Project folder is required.", NameOf(request))
-            End If
-            Dim projectPath = Path.TrimEndingDirectorySeparator(Path.GetFullPath(request.ProjectPath.Trim()))
+            Dim projectPath = Automation.ProjectStatusService.NormalizeProjectPath(request.ProjectPath)
             If Directory.Exists(projectPath) AndAlso Directory.EnumerateFileSystemEntries(projectPath).Any() Then
                 Throw New IOException($"The project folder must be missing or empty: {projectPath}")
             End If
