@@ -191,6 +191,8 @@ internal class Program
     {
         Stream stdin = Console.OpenStandardInput();
         string? firstLine = ReadTextLine(stdin);
+        while (firstLine is not null && string.IsNullOrWhiteSpace(firstLine))
+            firstLine = ReadTextLine(stdin);
         if (firstLine is null) return null;
         if (firstLine.Length > 0 && (firstLine[0] == '{' || firstLine[0] == '['))
         {

@@ -81,7 +81,8 @@ public class BridgeTests : IDisposable
             await server.FlushAsync();
             return Encoding.UTF8.GetString(request);
         });
-        var requests = "{\"jsonrpc\":\"2.0\",\"id\":1,\"method\":\"initialize\",\"params\":{}}\n{\"jsonrpc\":\"2.0\",\"id\":2,\"method\":\"tools/list\"}\n";
+        // A blank line between messages is skipped, not read as the end of input.
+        var requests = "{\"jsonrpc\":\"2.0\",\"id\":1,\"method\":\"initialize\",\"params\":{}}\n\n{\"jsonrpc\":\"2.0\",\"id\":2,\"method\":\"tools/list\"}\n";
 
         var (exitCode, output, _) = RunBridge([], new() { ["EACDOSSIER_CODEX_PIPE_NAME"] = pipeName, ["WELROMEX_ROAMING_DATA_ROOT"] = root }, input: requests);
         Assert.Equal(0, exitCode);
