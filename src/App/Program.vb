@@ -38,8 +38,8 @@ Public Module Program
             Return 0
         End If
 
-        Const OperationalError As Integer = 4
-        Const SuccessError As Integer = 0
+        Const OperationalFailureExitCode As Integer = 4
+        Const SuccessExitCode As Integer = 0
         ' Commands match case-insensitively and ignore surrounding spaces, but the unknown-command
         ' message echoes the raw argument.
         Dim command = args(0).Trim().ToLowerInvariant()
@@ -47,7 +47,7 @@ Public Module Program
             Select Case command
                 Case "help", "--help", "-h"
                     WriteHelp()
-                    Return SuccessError
+                    Return SuccessExitCode
                 Case "version", "--version"
                     Return RunVersion(args.Skip(1).ToArray())
                 Case "capabilities"
@@ -80,7 +80,7 @@ Public Module Program
             ' Anything not raised as CliArgumentException is an operational failure (exit 4),
             ' including unreadable or malformed --input files. The exception text goes to details,
             ' not message.
-            Return WriteCliError("UNEXPECTED_ERROR", "The CLI command failed unexpectedly.", ex.Message, OperationalError)
+            Return WriteCliError("UNEXPECTED_ERROR", "The CLI command failed unexpectedly.", ex.Message, OperationalFailureExitCode)
         End Try
     End Function
 
@@ -90,18 +90,18 @@ Public Module Program
         ParseOptions(args, New HashSet(Of String)(StringComparer.OrdinalIgnoreCase))
         ' This is the assembly version of the application library, not an informational version
         ' attribute, and may be Nothing.
-        Dim informationalVersion = GetType(DossierApplication).Assembly.GetName().Version?.ToString()
-        Dim connector = ProductBuildIdentity.Load(AppContext.BaseDirectory, informationalVersion, "CLI")
+        Dim applicationVersion = GetType(DossierApplication).Assembly.GetName().Version?.ToString()
+        Dim buildIdentity = ProductBuildIdentity.Load(AppContext.BaseDirectory, applicationVersion, "CLI")
         WriteJson(New With {
             .success = True,
             .command = "version",
             .apiVersion = "1",
             .cliVersion = GetType(Program).Assembly.GetName().Version?.ToString(),
-            .applicationVersion = informationalVersion,
-            .productEdition = connector.ProductEdition,
-            .buildId = connector.BuildId,
-            .buildCommit = connector.BuildCommit,
-            .sourceModified = connector.SourceModified,
+            .applicationVersion = applicationVersion,
+            .productEdition = buildIdentity.ProductEdition,
+            .buildId = buildIdentity.BuildId,
+            .buildCommit = buildIdentity.BuildCommit,
+            .sourceModified = buildIdentity.SourceModified,
             .licensePolicy = "pilot-commands-not-profile-bound"
         }, False)
         Return 0

@@ -11,7 +11,7 @@ public static void Install(string sourceDirectory,string dataRoot) {
     var destination=Path.GetDirectoryName(CommandPath(dataRoot))!;
     var files=Files.Select(name=>(name,bytes:File.ReadAllBytes(Path.Combine(sourceDirectory,name)))).ToArray();
     Directory.CreateDirectory(destination);
-    using var nativeLock=new FileStream(Path.Combine(destination,"install.lock"),FileMode.OpenOrCreate,FileAccess.ReadWrite,FileShare.None);
+    using var installLock=new FileStream(Path.Combine(destination,"install.lock"),FileMode.OpenOrCreate,FileAccess.ReadWrite,FileShare.None);
     using var hash=IncrementalHash.CreateHash(HashAlgorithmName.SHA256);
     foreach(var file in files)hash.AppendData(file.bytes);
     var version=Convert.ToHexString(hash.GetHashAndReset()).ToLowerInvariant();

@@ -258,9 +258,9 @@ internal class Program
         if (!string.IsNullOrWhiteSpace(directPipeName))
             return directPipeName.Trim();
 
-        string? hostPath = LocalHostDiscovery.Resolve(selectedProjectPath);
-        if (!string.IsNullOrWhiteSpace(hostPath))
-            return hostPath!;
+        string? hostPipeName = LocalHostDiscovery.Resolve(selectedProjectPath);
+        if (!string.IsNullOrWhiteSpace(hostPipeName))
+            return hostPipeName!;
 
         string statePath = Path.Combine(LocalHostDiscovery.DataRoot, "codex-mcp-host.json");
         if (!File.Exists(statePath))

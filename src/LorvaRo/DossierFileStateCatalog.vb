@@ -94,10 +94,10 @@ Friend NotInheritable Class DossierFileStateCatalog
     ''' A failed check is an integrity failure. A passed check is clean unless both hashes are known
     ''' and differ (case-insensitively), which means the file found is not the one stored.
     ''' </summary>
-    Public Shared Function ResolveIntegrityDiagnostic(integrityOk As Boolean, primaryHash As String, fileSaveAs As String) As DossierFileDiagnosticState
+    Public Shared Function ResolveIntegrityDiagnostic(integrityOk As Boolean, primaryHash As String, storedHash As String) As DossierFileDiagnosticState
         If Not integrityOk Then Return DossierFileDiagnosticState.IntegrityFailure
-        If String.IsNullOrWhiteSpace(primaryHash) OrElse String.IsNullOrWhiteSpace(fileSaveAs) Then Return DossierFileDiagnosticState.None
-        If String.Equals(primaryHash.Trim(), fileSaveAs.Trim(), StringComparison.OrdinalIgnoreCase) Then Return DossierFileDiagnosticState.None
+        If String.IsNullOrWhiteSpace(primaryHash) OrElse String.IsNullOrWhiteSpace(storedHash) Then Return DossierFileDiagnosticState.None
+        If String.Equals(primaryHash.Trim(), storedHash.Trim(), StringComparison.OrdinalIgnoreCase) Then Return DossierFileDiagnosticState.None
         Return DossierFileDiagnosticState.IntegrityFailure
     End Function
 

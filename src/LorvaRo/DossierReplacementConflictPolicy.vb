@@ -61,9 +61,9 @@ Public NotInheritable Class DossierReplacementConflictPolicy
                     ' single remaining candidate resolves to a node key, letting it group with
                     ' explicitly targeted replacements. Zero or several candidates leave the
                     ' legacy key in place.
-                    Dim singleTarget = candidateTargets.Where(Function(targetId) Not String.Equals(targetId, NormalizeNodeId(snapshot.NodeId), StringComparison.OrdinalIgnoreCase)).ToList()
-                    If singleTarget.Count = 1 Then
-                        targetIdentity = "node:" & singleTarget(0)
+                    Dim otherCandidates = candidateTargets.Where(Function(targetId) Not String.Equals(targetId, NormalizeNodeId(snapshot.NodeId), StringComparison.OrdinalIgnoreCase)).ToList()
+                    If otherCandidates.Count = 1 Then
+                        targetIdentity = "node:" & otherCandidates(0)
                     End If
                 End If
             End If

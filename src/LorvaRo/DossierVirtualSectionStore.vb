@@ -290,9 +290,9 @@ Public NotInheritable Class DossierVirtualSectionStore
 
     Public Shared Function GetVirtualSourceDisplay(connection As SQLiteConnection, virtualNodeId As String) As String
         Dim linkId As Long = 0
-        Dim fileName As String = ""
+        Dim realNodeId As String = ""
         ' An id that does not parse returns "" without touching the database.
-        If Not DossierVirtualSectionPolicy.TryParseVirtualNodeId(virtualNodeId, linkId, fileName) Then Return ""
+        If Not DossierVirtualSectionPolicy.TryParseVirtualNodeId(virtualNodeId, linkId, realNodeId) Then Return ""
 
         EnsureSchema(connection)
         Using command As SQLiteCommand = connection.CreateCommand()

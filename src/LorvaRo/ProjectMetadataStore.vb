@@ -94,26 +94,26 @@ ON CONFLICT(Id) DO UPDATE SET
 
         ' This is captured before CREATE TABLE IF NOT EXISTS runs, because afterwards the table
         ' always exists. The function returns True if the table was new or any column was added.
-        Dim tableCreated As Boolean = Not TableExists(connection, transaction)
+        Dim schemaChanged As Boolean = Not TableExists(connection, transaction)
         Using command As New SQLiteCommand(CreateTableSql, connection, transaction)
             command.ExecuteNonQuery()
         End Using
 
-        ' The EnsureTextColumn call must stay on the left of OrElse. With tableCreated first,
+        ' The EnsureTextColumn call must stay on the left of OrElse. With schemaChanged first,
         ' short-circuiting would skip adding the column once any earlier step returned True.
-        tableCreated = EnsureTextColumn(connection, transaction, "InternationalNonproprietaryName") OrElse tableCreated
-        tableCreated = EnsureTextColumn(connection, transaction, "Dosage") OrElse tableCreated
-        tableCreated = EnsureTextColumn(connection, transaction, "DosageForm") OrElse tableCreated
-        tableCreated = EnsureTextColumn(connection, transaction, "MarketingAuthorizationHolder") OrElse tableCreated
+        schemaChanged = EnsureTextColumn(connection, transaction, "InternationalNonproprietaryName") OrElse schemaChanged
+        schemaChanged = EnsureTextColumn(connection, transaction, "Dosage") OrElse schemaChanged
+        schemaChanged = EnsureTextColumn(connection, transaction, "DosageForm") OrElse schemaChanged
+        schemaChanged = EnsureTextColumn(connection, transaction, "MarketingAuthorizationHolder") OrElse schemaChanged
         ' This default must match the CREATE TABLE default and the fallback in BuildSelectSql.
         ' Otherwise older databases read differently before and after migration.
-        tableCreated = EnsureTextColumn(connection, transaction, "DossierStandard", "eaeu-r022") OrElse tableCreated
-        tableCreated = EnsureTextColumn(connection, transaction, "StandardVersion") OrElse tableCreated
-        tableCreated = EnsureTextColumn(connection, transaction, "Region") OrElse tableCreated
-        tableCreated = EnsureTextColumn(connection, transaction, "RegionalModuleVersion") OrElse tableCreated
-        tableCreated = EnsureTextColumn(connection, transaction, "RegulatoryProfileVersion") OrElse tableCreated
+        schemaChanged = EnsureTextColumn(connection, transaction, "DossierStandard", "eaeu-r022") OrElse schemaChanged
+        schemaChanged = EnsureTextColumn(connection, transaction, "StandardVersion") OrElse schemaChanged
+        schemaChanged = EnsureTextColumn(connection, transaction, "Region") OrElse schemaChanged
+        schemaChanged = EnsureTextColumn(connection, transaction, "RegionalModuleVersion") OrElse schemaChanged
+        schemaChanged = EnsureTextColumn(connection, transaction, "RegulatoryProfileVersion") OrElse schemaChanged
 
-        Return tableCreated
+        Return schemaChanged
     End Function
 
     Public Shared Function HasMetadata(connection As SQLiteConnection,

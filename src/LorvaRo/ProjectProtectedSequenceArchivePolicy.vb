@@ -49,8 +49,8 @@ Friend NotInheritable Class ProjectProtectedSequenceArchivePolicy
             ' missing_file. Other matches are read only when the file exists.
             If Not (samePath OrElse sameHash OrElse File.Exists(preparedCandidate)) Then Continue For
             Dim storedIdentity = ReadIdentity(preparedCandidate, sourceXmlPath)
-            Dim jointEvidence = Not (storedIdentity.Length <> source.Length OrElse Not HashesMatch(storedIdentity.Sha256, source.Sha256))
-            If Not jointEvidence Then
+            Dim sameContent = Not (storedIdentity.Length <> source.Length OrElse Not HashesMatch(storedIdentity.Sha256, source.Sha256))
+            If Not sameContent Then
                 ' Differing content is a conflict only for path or hash matches. A record that
                 ' matches only by sequence is skipped.
                 If samePath OrElse sameHash Then Throw Conflict("different_content", sourceXmlPath, preparedCandidate)

@@ -58,27 +58,27 @@ Friend NotInheritable Class ProjectTreeTableComparer
             Throw New ArgumentException("В таблице не задан первичный ключ")
         End If
 
-        Dim dict As New Dictionary(Of String, DataRow)()
+        Dim originalRowsByKey As New Dictionary(Of String, DataRow)()
         For Each row As DataRow In originalTable.Rows
             ' Add throws when two rows produce the same key string. With a composite key, ("a:b",
             ' "c") and ("a", "b:c") both give "a:b:c".
-            dict.Add(GetPrimaryKeyString(row, primaryKeys), row)
+            originalRowsByKey.Add(GetPrimaryKeyString(row, primaryKeys), row)
         Next
 
         For Each row As DataRow In modifiedTable.Rows
             Dim key As String = GetPrimaryKeyString(row, primaryKeys)
             ' Если запись с нужным ключом уже есть в исходной таблице,
             ' сравниваем ее с записью из измененной
-            If dict.ContainsKey(key) Then
+            If originalRowsByKey.ContainsKey(key) Then
                 ' Если запись отличается, то отмечаем ее в измененной таблице как измененную
-                If RowsAreDifferent(dict.Item(key), row, excludedColumns) Then
+                If RowsAreDifferent(originalRowsByKey.Item(key), row, excludedColumns) Then
                     ' SetModified and SetAdded work only on Unchanged rows, so AcceptChanges must
                     ' come first. Rows equal to their original stay Unchanged.
                     row.AcceptChanges()
                     row.SetModified()
                 End If
                 ' Удаляем обработанную строку из списка
-                dict.Remove(key)
+                originalRowsByKey.Remove(key)
             Else
                 row.AcceptChanges()
                 row.SetAdded()
@@ -86,9 +86,9 @@ Friend NotInheritable Class ProjectTreeTableComparer
 
         Next
 
-        ' Keys left in dict exist only in originalTable. They are added back to modifiedTable as
-        ' Deleted rows.
-        For Each pair As KeyValuePair(Of String, DataRow) In dict
+        ' Keys left in originalRowsByKey exist only in originalTable. They are added back to
+        ' modifiedTable as Deleted rows.
+        For Each pair As KeyValuePair(Of String, DataRow) In originalRowsByKey
             Dim row2delete As DataRow = modifiedTable.NewRow()
             ' Copying by ItemArray relies on both tables having the same column order, which the
             ' structure check ensures.
@@ -124,10 +124,10 @@ Friend NotInheritable Class ProjectTreeTableComparer
         For Each targetRow As DataRow In targetTable.Rows
             ' The key is compared as a quoted string literal with single quotes doubled. For
             ' example, O'Brien becomes [18] = 'O''Brien'.
-            Dim sourceRow() As DataRow = sourceTable.Select(String.Format("[{0}] = '{1}'", primaryKeyField, Convert.ToString(targetRow(primaryKeyField)).Replace("'", "''")))
-            If sourceRow.Length <> 0 Then
+            Dim matchingSourceRows() As DataRow = sourceTable.Select(String.Format("[{0}] = '{1}'", primaryKeyField, Convert.ToString(targetRow(primaryKeyField)).Replace("'", "''")))
+            If matchingSourceRows.Length <> 0 Then
                 For Each column As DataColumn In missingColumns
-                    targetRow(column.ColumnName) = sourceRow(0)(column.ColumnName)
+                    targetRow(column.ColumnName) = matchingSourceRows(0)(column.ColumnName)
                 Next
             End If
         Next

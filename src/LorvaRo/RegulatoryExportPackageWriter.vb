@@ -208,7 +208,7 @@ Friend NotInheritable Class RegulatoryExportPackageWriter
         End If
 
         If request.RequireChecksums Then
-            Dim eligibleChecksums = rows.AsEnumerable().
+            Dim missingChecksumCount = rows.AsEnumerable().
                 Count(Function(row)
                           Dim operationAttribute = Convert.ToString(row("OperationAttribute"), CultureInfo.InvariantCulture)
                           Dim drugFile = Convert.ToString(row("DrugAttributeEnumText"), CultureInfo.InvariantCulture)
@@ -217,8 +217,8 @@ Friend NotInheritable Class RegulatoryExportPackageWriter
                               Not String.IsNullOrWhiteSpace(drugFile) AndAlso
                               String.IsNullOrWhiteSpace(checksum)
                       End Function)
-            If eligibleChecksums > 0 Then
-                Throw New InvalidOperationException("В выбранной последовательности есть файлы без рассчитанной контрольной суммы: " & eligibleChecksums.ToString(CultureInfo.InvariantCulture) & ".")
+            If missingChecksumCount > 0 Then
+                Throw New InvalidOperationException("В выбранной последовательности есть файлы без рассчитанной контрольной суммы: " & missingChecksumCount.ToString(CultureInfo.InvariantCulture) & ".")
             End If
         End If
 

@@ -29,12 +29,12 @@ Public Class XmlToZipArchiver
     ''' </summary>
     Public Sub CreateArchiveWithModifiedXml(inputXmlPath As String, outputZipPath As String, basePath As String, pathMapping As Dictionary(Of String, String), Optional withoutfiles As Boolean = False, Optional progress As Action(Of XmlZipArchiveProgressInfo) = Nothing, Optional throwOnMissingFiles As Boolean = False)
         ' --- Проверки входных параметров ---
-        Dim requestedSchemaIndex = RegulatoryXmlSchemaCatalog.DetectSchemaIndex(inputXmlPath)
+        Dim detectedSchemaIndex = RegulatoryXmlSchemaCatalog.DetectSchemaIndex(inputXmlPath)
         ' The namespaces come from the detected schema, so path elements are found under the same
         ' namespaces the converter wrote them in. A negative index means no known schema.
-        If requestedSchemaIndex < 0 Then Throw New InvalidDataException("Unsupported regulatory XML schema namespace.")
-        Dim hccdoNs As XNamespace = RegulatoryXmlSchemaCatalog.GetHealthComplexNamespace(requestedSchemaIndex)
-        Dim hcsdoNs As XNamespace = RegulatoryXmlSchemaCatalog.GetHealthSimpleNamespace(requestedSchemaIndex)
+        If detectedSchemaIndex < 0 Then Throw New InvalidDataException("Unsupported regulatory XML schema namespace.")
+        Dim hccdoNs As XNamespace = RegulatoryXmlSchemaCatalog.GetHealthComplexNamespace(detectedSchemaIndex)
+        Dim hcsdoNs As XNamespace = RegulatoryXmlSchemaCatalog.GetHealthSimpleNamespace(detectedSchemaIndex)
         If String.IsNullOrWhiteSpace(inputXmlPath) Then
             Throw New ArgumentNullException(NameOf(inputXmlPath))
         End If
@@ -89,7 +89,7 @@ Public Class XmlToZipArchiver
 
 
                     ' --- Универсальный способ определения абсолютного пути для чтения файла ---
-                    Dim workingProjectPath As String
+                    Dim sourceFilePath As String
                     ' Leading slashes are removed before combining, because Path.Combine discards
                     ' basePath when the second part is rooted.
                     Dim relativeOriginal = originalPath.TrimStart("\"c, "/"c)
@@ -98,11 +98,11 @@ Public Class XmlToZipArchiver
                     If originalPath IsNot Nothing AndAlso Not originalPath.StartsWith("\\") AndAlso originalPath.StartsWith("\") Then originalPath = originalPath.Substring(1)
                     If Path.IsPathRooted(originalPath) Then
                         ' Абсолютный путь — работаем с ним
-                        workingProjectPath = originalPath
+                        sourceFilePath = originalPath
                     Else
                         ' Относительный путь — только если есть папка проекта
                         If Not String.IsNullOrWhiteSpace(basePath) Then
-                            workingProjectPath = FileSystemPath.ResolveStoredPath(basePath, relativeOriginal)
+                            sourceFilePath = FileSystemPath.ResolveStoredPath(basePath, relativeOriginal)
                         Else
                             ' In XML-only mode a missing project folder never throws.
                             If throwOnMissingFiles AndAlso Not withoutfiles Then Throw New FileNotFoundException($"Для относительного пути '{originalPath}' не задана папка проекта.")
@@ -111,11 +111,11 @@ Public Class XmlToZipArchiver
                         End If
                     End If
                     ' --- проверяем наличие физического файла и добавляем только если он найден ---
-                    If Not withoutfiles AndAlso Not File.Exists(workingProjectPath) Then
-                        If throwOnMissingFiles Then Throw New FileNotFoundException($"Файл проекта не найден: '{workingProjectPath}'.", workingProjectPath)
-                        ReportProgress(progress, "предупреждение", sourceIndex, pathElements.Count, $"Исходный файл '{workingProjectPath}' не найден. Файл не будет добавлен.")
+                    If Not withoutfiles AndAlso Not File.Exists(sourceFilePath) Then
+                        If throwOnMissingFiles Then Throw New FileNotFoundException($"Файл проекта не найден: '{sourceFilePath}'.", sourceFilePath)
+                        ReportProgress(progress, "предупреждение", sourceIndex, pathElements.Count, $"Исходный файл '{sourceFilePath}' не найден. Файл не будет добавлен.")
                     ElseIf Not withoutfiles Then
-                        filesToAdd.Add(Tuple.Create(workingProjectPath, zipPath))
+                        filesToAdd.Add(Tuple.Create(sourceFilePath, zipPath))
                     End If
                 Else
                     ' Путь в XML не найден в словаре — это ошибка.

@@ -19,10 +19,10 @@ Public Class SavePipelineTests
             WriteFile(targetDatabase, "database before save")
             WriteFile(temporaryDatabase, "database being saved")
 
-            Dim rolledBack As New List(Of String)
+            Dim xmlRegistrationCalls As New List(Of String)
             Dim protectedCallbacks As New ProjectProtectedSequenceSaveCallbacks() With {
-                .RegisterXml = Sub(xmlPath, number) rolledBack.Add("registered"),
-                .RollbackXmlRegistration = Sub(xmlPath, number) rolledBack.Add("rolled back " & number),
+                .RegisterXml = Sub(xmlPath, number) xmlRegistrationCalls.Add("registered"),
+                .RollbackXmlRegistration = Sub(xmlPath, number) xmlRegistrationCalls.Add("rolled back " & number),
                 .RefreshTreeSnapshot = Sub(snapshot) Return
             }
             Dim saveCallbacks As New ProjectSaveCallbacks() With {
@@ -52,7 +52,7 @@ Public Class SavePipelineTests
             Assert.Equal(ProjectSaveUseCaseStage.InitializingDatabase, stages.Last())
             ' The sequence folder with its copied XML is gone and the registration was rolled back.
             Assert.False(Directory.Exists(Path.Combine(projectFolder, "0003")))
-            Assert.Equal({"registered", "rolled back 3"}, rolledBack)
+            Assert.Equal({"registered", "rolled back 3"}, xmlRegistrationCalls)
             ' The moved database is back in both places.
             Assert.Equal("database before save", File.ReadAllText(targetDatabase))
             Assert.Equal("database being saved", File.ReadAllText(temporaryDatabase))

@@ -164,13 +164,13 @@ Namespace Automation
                     operationContext.ThrowIfCancellationRequested()
                     operationContext.Report("create-project.template-loaded", initialData.Rows.Count, initialData.Rows.Count, "")
                     Using workspace = New ProjectDatabaseWorkspace()
-                        Dim databaseFileId = HeadlessProjectDatabaseInitializer.Initialize(
+                        Dim connection = HeadlessProjectDatabaseInitializer.Initialize(
                             databasePath,
                             initialData,
                             defaultDatabasePath,
                             GetApplicationVersion(),
                             workspace)
-                        ProjectMetadataStore.Upsert(databaseFileId, baseMetadata, Nothing)
+                        ProjectMetadataStore.Upsert(connection, baseMetadata, Nothing)
                         workspace.Save(databasePath, databasePath)
                     End Using
 

@@ -89,13 +89,13 @@ Namespace Ectd
         ''' </summary>
         Public Function Project(mode As EctdDossierOutlineMode, Optional sequenceNumber As String = Nothing) As EctdDossierOutline
             Dim selectedLeaves = SelectLeaves(mode, sequenceNumber)
-            Dim moduleBuilders As New List(Of EctdDossierOutlineNode)()
+            Dim rootNodes As New List(Of EctdDossierOutlineNode)()
             Dim modulesByNumber As New Dictionary(Of Integer, EctdDossierOutlineNode)()
 
             For moduleNumber As Integer = 1 To 5
                 Dim moduleNode = CreateModuleNode(moduleNumber)
                 modulesByNumber(moduleNumber) = moduleNode
-                moduleBuilders.Add(moduleNode)
+                rootNodes.Add(moduleNode)
             Next
 
             Dim unclassifiedNode As EctdDossierOutlineNode = Nothing
@@ -131,7 +131,7 @@ Namespace Ectd
                                                                       Nothing,
                                                                       EctdDossierIntegrityStatus.Unknown,
                                                                       False)
-                        moduleBuilders.Add(unclassifiedNode)
+                        rootNodes.Add(unclassifiedNode)
                     End If
 
                     ' Module number 0 makes VisibleSegments keep every module-root segment, since
@@ -140,8 +140,8 @@ Namespace Ectd
                 End If
             Next
 
-            SortAndCount(moduleBuilders)
-            Return New EctdDossierOutline(moduleBuilders, selectedLeaves, _diagnostics)
+            SortAndCount(rootNodes)
+            Return New EctdDossierOutline(rootNodes, selectedLeaves, _diagnostics)
         End Function
 
         Private Function SelectLeaves(mode As EctdDossierOutlineMode, sequenceNumber As String) As List(Of EctdStoredLeaf)
@@ -553,18 +553,18 @@ Namespace Ectd
                     End Using
                     ' Elements are counted only after the full load, by an XPath over all
                     ' elements.
-                    Dim elementCount = document.SelectNodes("//*")
-                    If elementCount Is Nothing OrElse elementCount.Count > MaximumElementsPerBackbone Then
+                    Dim allElements = document.SelectNodes("//*")
+                    If allElements Is Nothing OrElse allElements.Count > MaximumElementsPerBackbone Then
                         diagnostics.Add("Backbone XML exceeds the dossier-tree element limit: " & backboneLeaf.SourceXmlVirtualPath)
                         Continue For
                     End If
                     ' Same subtraction pattern as the byte total, so the element total stays at or
                     ' below one million.
-                    If elementCount.Count > MaximumTotalElements - totalElements Then
+                    If allElements.Count > MaximumTotalElements - totalElements Then
                         diagnostics.Add("The dossier exceeds the total XML element limit for dossier-tree inspection.")
                         Exit For
                     End If
-                    totalElements += elementCount.Count
+                    totalElements += allElements.Count
 
                     ' Only leaf elements whose ID belongs to a stored leaf of this backbone get a
                     ' parsed path. IDs are compared case-sensitively.

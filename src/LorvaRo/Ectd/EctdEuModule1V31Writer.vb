@@ -475,7 +475,7 @@ Namespace Ectd
                 End If
                 submission.Add(New XElement("procedure-tracking", envelope.ProcedureTrackingNumbers.Select(Function(item) New XElement("number", item))))
 
-                Dim document As New XElement("envelope",
+                Dim envelopeElement As New XElement("envelope",
                     New XAttribute("country", envelope.CountryCode),
                     New XElement("identifier", envelope.ApplicationIdentifier),
                     submission,
@@ -483,13 +483,13 @@ Namespace Ectd
                     New XElement("applicant", envelope.Applicant),
                     New XElement("agency", New XAttribute("code", envelope.AgencyCode)),
                     New XElement("procedure", New XAttribute("type", envelope.ProcedureType)))
-                document.Add(envelope.InventedNames.Select(Function(item) New XElement("invented-name", item)))
-                document.Add(envelope.InnNames.Select(Function(item) New XElement("inn", item)))
+                envelopeElement.Add(envelope.InventedNames.Select(Function(item) New XElement("invented-name", item)))
+                envelopeElement.Add(envelope.InnNames.Select(Function(item) New XElement("inn", item)))
                 ' Every envelope gets the request's sequence number, not a per-envelope value.
-                document.Add(New XElement("sequence", sequenceNumber))
-                document.Add(envelope.RelatedSequences.Select(Function(item) New XElement("related-sequence", item)))
-                document.Add(New XElement("submission-description", envelope.SubmissionDescription))
-                result.Add(document)
+                envelopeElement.Add(New XElement("sequence", sequenceNumber))
+                envelopeElement.Add(envelope.RelatedSequences.Select(Function(item) New XElement("related-sequence", item)))
+                envelopeElement.Add(New XElement("submission-description", envelope.SubmissionDescription))
+                result.Add(envelopeElement)
             Next
             Return result
         End Function

@@ -1974,8 +1974,8 @@ SELECT EXISTS(
         Try
             ' A path beginning with a backslash gets one more, so a UNC path reaches the driver
             ' with its leading backslashes doubled.
-            Dim saveAs = If(databasePath.StartsWith("\"), "\", "")
-            Dim connectionString = $"Data Source={saveAs}{databasePath};Version=3;Read Only=True;"
+            Dim uncPrefix = If(databasePath.StartsWith("\"), "\", "")
+            Dim connectionString = $"Data Source={uncPrefix}{databasePath};Version=3;Read Only=True;"
             Using connection As New SQLiteConnection(connectionString)
                 connection.Open()
                 Using pragma As New SQLiteCommand("PRAGMA foreign_keys=ON;", connection)
@@ -2044,8 +2044,8 @@ SELECT EXISTS(
         RejectReparsePoint(projectFolder, "PROJECT_REPARSE_POINT")
         EnsurePathChainHasNoReparsePoints(projectFolder, databasePath)
         Try
-            Dim saveAs = If(databasePath.StartsWith("\"), "\", "")
-            Dim connectionString = $"Data Source={saveAs}{databasePath};Version=3;" &
+            Dim uncPrefix = If(databasePath.StartsWith("\"), "\", "")
+            Dim connectionString = $"Data Source={uncPrefix}{databasePath};Version=3;" &
                                   If(openReadOnly, "Read Only=True;", String.Empty)
             Using connection As New SQLiteConnection(connectionString)
                 connection.Open()

@@ -442,18 +442,18 @@ Namespace Ectd
                         End If
                     Next
 
-                    For Each fileName In Directory.EnumerateFiles(current, "*", SearchOption.TopDirectoryOnly)
+                    For Each filePath In Directory.EnumerateFiles(current, "*", SearchOption.TopDirectoryOnly)
                         operationContext.ThrowIfCancellationRequested()
-                        Dim relativePath = NormalizeRelativePath(Path.GetRelativePath(storedSourcePath, fileName))
-                        If CheckReparsePoint(fileName, state, relativePath) Then
+                        Dim relativePath = NormalizeRelativePath(Path.GetRelativePath(storedSourcePath, filePath))
+                        If CheckReparsePoint(filePath, state, relativePath) Then
                             Continue For
                         End If
 
-                        Dim fileInfo = New FileInfo(fileName)
+                        Dim fileInfo = New FileInfo(filePath)
                         ' Keys ignore case, so files differing only by case collapse to the last
                         ' one enumerated.
                         result(relativePath) = New ActualFileRecord With {
-                            .FullPath = fileName,
+                            .FullPath = filePath,
                             .Length = fileInfo.Length
                         }
                     Next
@@ -553,19 +553,19 @@ Namespace Ectd
             Next
 
             For Each filePath In manifestFiles.Keys
-                Dim manifest = manifestFiles(filePath)
-                Dim database As DatabaseSourceFileRecord = Nothing
-                If Not databaseFiles.TryGetValue(filePath, database) Then
+                Dim manifestEntry = manifestFiles(filePath)
+                Dim databaseRow As DatabaseSourceFileRecord = Nothing
+                If Not databaseFiles.TryGetValue(filePath, databaseRow) Then
                     state.AddError("DATABASE_SOURCE_FILE_MISSING", "A manifest file has no matching EctdSourceFiles row.", filePath)
                     Continue For
                 End If
 
                 ' Length, hash and timestamp mismatches do not skip one another, so one file can
                 ' produce all three findings.
-                If manifest.Length <> database.Length Then
+                If manifestEntry.Length <> databaseRow.Length Then
                     state.AddError("DATABASE_SOURCE_LENGTH_MISMATCH", "The file length differs between the manifest and EctdSourceFiles.", filePath)
                 End If
-                If Not String.Equals(manifest.Sha256, database.Sha256, StringComparison.OrdinalIgnoreCase) Then
+                If Not String.Equals(manifestEntry.Sha256, databaseRow.Sha256, StringComparison.OrdinalIgnoreCase) Then
                     state.AddError("DATABASE_SOURCE_SHA256_MISMATCH", "The SHA-256 differs between the manifest and EctdSourceFiles.", filePath)
                 End If
 
@@ -574,8 +574,8 @@ Namespace Ectd
                 ' as Unspecified, and ToUniversalTime treats that as local time. Ticks must match
                 ' to the 100-nanosecond unit. Text that does not parse falls through to the
                 ' mismatch finding.
-                If Date.TryParse(database.LastWriteTimeUtcText, CultureInfo.InvariantCulture, DateTimeStyles.RoundtripKind, parsedWriteTime) Then
-                    If parsedWriteTime.ToUniversalTime().Ticks = manifest.LastWriteTimeUtc.ToUniversalTime().Ticks Then
+                If Date.TryParse(databaseRow.LastWriteTimeUtcText, CultureInfo.InvariantCulture, DateTimeStyles.RoundtripKind, parsedWriteTime) Then
+                    If parsedWriteTime.ToUniversalTime().Ticks = manifestEntry.LastWriteTimeUtc.ToUniversalTime().Ticks Then
                         Continue For
                     End If
                 End If

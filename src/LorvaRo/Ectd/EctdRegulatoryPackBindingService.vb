@@ -342,7 +342,7 @@ Public NotInheritable Class EctdRegulatoryPackBindingService
                 Dim timestamp = DateTimeOffset.UtcNow
                 ' receipt.Sha256 is validated here, inside the transaction. An invalid digest
                 ' throws PACK_DIGEST_INVALID and rolls back the whole call.
-                Dim writtenReceipt = EctdBoundPackageArtifactStore.Write(
+                Dim artifactRecorded = EctdBoundPackageArtifactStore.Write(
                     connection,
                     transaction,
                     New EctdBoundPackageArtifactRecord With {
@@ -358,7 +358,7 @@ Public NotInheritable Class EctdRegulatoryPackBindingService
                     })
                 ' An event is added only when Write reports True. A False result leaves the audit
                 ' trail unchanged.
-                If writtenReceipt Then
+                If artifactRecorded Then
                     EctdAuthoringStore.InsertEvent(
                         connection,
                         transaction,

@@ -82,11 +82,11 @@ Namespace RegulatoryPacks
             End If
 
             Using buffer = New MemoryStream()
-                Dim temporary(8191) As Byte
+                Dim chunk(8191) As Byte
                 Do
-                    Dim read = stream.Read(temporary, 0, temporary.Length)
+                    Dim read = stream.Read(chunk, 0, chunk.Length)
                     If read <= 0 Then Exit Do
-                    buffer.Write(temporary, 0, read)
+                    buffer.Write(chunk, 0, read)
                     ' The limit is checked after each chunk, so at most one extra 8192-byte chunk
                     ' is buffered before rejection. An empty stream reaches LoadFromBytes and
                     ' fails there. The stream is left open for the caller.

@@ -10,24 +10,24 @@ Namespace Ectd.Validation
         ''' mismatched entry.
         ''' </summary>
         Private Shared Function ValidateInitialRelatedSequences(session As EctdEuVc82BackboneValidator.ValidationSession, criterionId As String, findings As ICollection(Of EctdEuVc82AssetFinding), operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
+            Dim violationFound As Boolean
             Dim incomplete As Boolean
-            Dim [partial] As Boolean
             Dim applicable As Boolean
 
             ' Each criterion loop appends findings in OrderedSequences order, so reports come out
             ' grouped by sequence in that order.
             For Each sequence In OrderedSequences(session.Snapshot)
-                Dim inspection = RegionalEnvelopeInspection(session, sequence, criterionId, findings, operationContext, [partial])
+                Dim inspection = RegionalEnvelopeInspection(session, sequence, criterionId, findings, operationContext, incomplete)
                 ' A Nothing inspection skips the whole sequence. None of its envelopes count
                 ' toward applicability.
                 If inspection Is Nothing Then Continue For
 
-                InspectEnvelopeShape(inspection, sequence, criterionId, findings, [partial], False, False, False, True, False)
+                InspectEnvelopeShape(inspection, sequence, criterionId, findings, incomplete, False, False, False, True, False)
                 Dim currentSequence = SequenceFolderName(session, sequence)
                 ' Without a folder name there is nothing to compare related sequences with, so the
                 ' sequence is marked partial instead of being reported.
                 If currentSequence.Length = 0 Then
-                    [partial] = True
+                    incomplete = True
                     Continue For
                 End If
 
@@ -52,11 +52,11 @@ Namespace Ectd.Validation
                     findings.Add(CreateFinding(criterionId, "INITIAL_RELATED_SEQUENCE_INVALID",
                         "Every related-sequence of an initial or reformat submission unit must equal the current sequence '" & currentSequence & "'.",
                         sequence, RelativePath(sequence, RegionalXmlPath), EctdValidationSeverity.Error))
-                    incomplete = True
+                    violationFound = True
                 Next
             Next
 
-            Return PartialCriterionOutcome(incomplete, [partial], applicable)
+            Return PartialCriterionOutcome(violationFound, incomplete, applicable)
         End Function
 
         ''' <summary>
@@ -64,18 +64,18 @@ Namespace Ectd.Validation
         ''' sequence among its related sequences.
         ''' </summary>
         Private Shared Function ValidateLifecycleRelatedSequences(session As EctdEuVc82BackboneValidator.ValidationSession, criterionId As String, findings As ICollection(Of EctdEuVc82AssetFinding), operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
+            Dim violationFound As Boolean
             Dim incomplete As Boolean
-            Dim [partial] As Boolean
             Dim applicable As Boolean
 
             For Each sequence In OrderedSequences(session.Snapshot)
-                Dim inspection = RegionalEnvelopeInspection(session, sequence, criterionId, findings, operationContext, [partial])
+                Dim inspection = RegionalEnvelopeInspection(session, sequence, criterionId, findings, operationContext, incomplete)
                 If inspection Is Nothing Then Continue For
 
-                InspectEnvelopeShape(inspection, sequence, criterionId, findings, [partial], False, False, False, True, False)
+                InspectEnvelopeShape(inspection, sequence, criterionId, findings, incomplete, False, False, False, True, False)
                 Dim currentSequence = SequenceFolderName(session, sequence)
                 If currentSequence.Length = 0 Then
-                    [partial] = True
+                    incomplete = True
                     Continue For
                 End If
 
@@ -97,11 +97,11 @@ Namespace Ectd.Validation
                     findings.Add(CreateFinding(criterionId, "LIFECYCLE_RELATED_SEQUENCE_INVALID",
                         "A submission unit other than initial or reformat must not relate to its current sequence '" & currentSequence & "'.",
                         sequence, RelativePath(sequence, RegionalXmlPath), EctdValidationSeverity.Error))
-                    incomplete = True
+                    violationFound = True
                 Next
             Next
 
-            Return PartialCriterionOutcome(incomplete, [partial], applicable)
+            Return PartialCriterionOutcome(violationFound, incomplete, applicable)
         End Function
 
         ''' <summary>
@@ -109,15 +109,15 @@ Namespace Ectd.Validation
         ''' counts as missing.
         ''' </summary>
         Private Shared Function ValidateInitialMaaInn(session As EctdEuVc82BackboneValidator.ValidationSession, criterionId As String, findings As ICollection(Of EctdEuVc82AssetFinding), operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
+            Dim violationFound As Boolean
             Dim incomplete As Boolean
-            Dim [partial] As Boolean
             Dim applicable As Boolean
 
             For Each sequence In OrderedSequences(session.Snapshot)
-                Dim inspection = RegionalEnvelopeInspection(session, sequence, criterionId, findings, operationContext, [partial])
+                Dim inspection = RegionalEnvelopeInspection(session, sequence, criterionId, findings, operationContext, incomplete)
                 If inspection Is Nothing Then Continue For
 
-                InspectEnvelopeShape(inspection, sequence, criterionId, findings, [partial], False, False, True, True, False)
+                InspectEnvelopeShape(inspection, sequence, criterionId, findings, incomplete, False, False, True, True, False)
                 For Each envelope In inspection.Envelopes
                     operationContext.ThrowIfCancellationRequested()
                     If Not HasSingleEnvelopeValue(envelope.SubmissionTypes, "maa") OrElse
@@ -128,11 +128,11 @@ Namespace Ectd.Validation
 
                     findings.Add(CreateFinding(criterionId, "INITIAL_MAA_INN_MISSING",
                         "An initial MAA envelope must contain a non-empty INN value.", sequence, RelativePath(sequence, RegionalXmlPath), EctdValidationSeverity.Error))
-                    incomplete = True
+                    violationFound = True
                 Next
             Next
 
-            Return PartialCriterionOutcome(incomplete, [partial], applicable)
+            Return PartialCriterionOutcome(violationFound, incomplete, applicable)
         End Function
 
         ''' <summary>
@@ -140,15 +140,15 @@ Namespace Ectd.Validation
         ''' missing procedure type is skipped here and is not reported as a mismatch.
         ''' </summary>
         Private Shared Function ValidateEdqmProcedure(session As EctdEuVc82BackboneValidator.ValidationSession, criterionId As String, findings As ICollection(Of EctdEuVc82AssetFinding), operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
+            Dim violationFound As Boolean
             Dim incomplete As Boolean
-            Dim [partial] As Boolean
             Dim applicable As Boolean
 
             For Each sequence In OrderedSequences(session.Snapshot)
-                Dim inspection = RegionalEnvelopeInspection(session, sequence, criterionId, findings, operationContext, [partial])
+                Dim inspection = RegionalEnvelopeInspection(session, sequence, criterionId, findings, operationContext, incomplete)
                 If inspection Is Nothing Then Continue For
 
-                InspectEnvelopeShape(inspection, sequence, criterionId, findings, [partial], True, False, False, False, True)
+                InspectEnvelopeShape(inspection, sequence, criterionId, findings, incomplete, True, False, False, False, True)
                 For Each envelope In inspection.Envelopes
                     operationContext.ThrowIfCancellationRequested()
                     If Not String.Equals(envelope.Country, "edqm", StringComparison.Ordinal) Then Continue For
@@ -159,11 +159,11 @@ Namespace Ectd.Validation
 
                     findings.Add(CreateFinding(criterionId, "EDQM_PROCEDURE_INVALID",
                         "An envelope with country 'edqm' must use procedure type 'centralised'.", sequence, RelativePath(sequence, RegionalXmlPath), EctdValidationSeverity.Error))
-                    incomplete = True
+                    violationFound = True
                 Next
             Next
 
-            Return PartialCriterionOutcome(incomplete, [partial], applicable)
+            Return PartialCriterionOutcome(violationFound, incomplete, applicable)
         End Function
 
         ''' <summary>
@@ -171,15 +171,15 @@ Namespace Ectd.Validation
         ''' submission type is "psusa". A missing number is only a warning.
         ''' </summary>
         Private Shared Function ValidateSubmissionNumberRequired(session As EctdEuVc82BackboneValidator.ValidationSession, criterionId As String, findings As ICollection(Of EctdEuVc82AssetFinding), operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
+            Dim violationFound As Boolean
             Dim incomplete As Boolean
-            Dim [partial] As Boolean
             Dim applicable As Boolean
 
             For Each sequence In OrderedSequences(session.Snapshot)
-                Dim inspection = RegionalEnvelopeInspection(session, sequence, criterionId, findings, operationContext, [partial])
+                Dim inspection = RegionalEnvelopeInspection(session, sequence, criterionId, findings, operationContext, incomplete)
                 If inspection Is Nothing Then Continue For
 
-                InspectEnvelopeShape(inspection, sequence, criterionId, findings, [partial], False, False, True, False, False)
+                InspectEnvelopeShape(inspection, sequence, criterionId, findings, incomplete, False, False, True, False, False)
                 For Each envelope In inspection.Envelopes
                     operationContext.ThrowIfCancellationRequested()
 
@@ -196,11 +196,11 @@ Namespace Ectd.Validation
 
                     findings.Add(CreateFinding(criterionId, "SUBMISSION_NUMBER_MISSING",
                         "Grouping and worksharing submissions other than PSUSA should contain a non-empty direct submission number.", sequence, RelativePath(sequence, RegionalXmlPath), EctdValidationSeverity.Warning))
-                    incomplete = True
+                    violationFound = True
                 Next
             Next
 
-            Return PartialCriterionOutcome(incomplete, [partial], applicable)
+            Return PartialCriterionOutcome(violationFound, incomplete, applicable)
         End Function
 
         ''' <summary>
@@ -208,15 +208,15 @@ Namespace Ectd.Validation
         ''' worksharing mode anywhere exempts the envelope.
         ''' </summary>
         Private Shared Function ValidateSubmissionNumberProhibited(session As EctdEuVc82BackboneValidator.ValidationSession, criterionId As String, findings As ICollection(Of EctdEuVc82AssetFinding), operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
+            Dim violationFound As Boolean
             Dim incomplete As Boolean
-            Dim [partial] As Boolean
             Dim applicable As Boolean
 
             For Each sequence In OrderedSequences(session.Snapshot)
-                Dim inspection = RegionalEnvelopeInspection(session, sequence, criterionId, findings, operationContext, [partial])
+                Dim inspection = RegionalEnvelopeInspection(session, sequence, criterionId, findings, operationContext, incomplete)
                 If inspection Is Nothing Then Continue For
 
-                InspectEnvelopeShape(inspection, sequence, criterionId, findings, [partial], False, True, False, False, False)
+                InspectEnvelopeShape(inspection, sequence, criterionId, findings, incomplete, False, True, False, False, False)
                 For Each envelope In inspection.Envelopes
                     operationContext.ThrowIfCancellationRequested()
                     If envelope.SubmissionModes.Count = 0 OrElse
@@ -229,11 +229,11 @@ Namespace Ectd.Validation
                     If envelope.SubmissionNumbers.Count = 0 Then Continue For
                     findings.Add(CreateFinding(criterionId, "SUBMISSION_NUMBER_PROHIBITED",
                         "A direct submission number should not be present when submission mode is neither grouping nor worksharing.", sequence, RelativePath(sequence, RegionalXmlPath), EctdValidationSeverity.Warning))
-                    incomplete = True
+                    violationFound = True
                 Next
             Next
 
-            Return PartialCriterionOutcome(incomplete, [partial], applicable)
+            Return PartialCriterionOutcome(violationFound, incomplete, applicable)
         End Function
 
         ''' <summary>
@@ -241,15 +241,15 @@ Namespace Ectd.Validation
         ''' tracking numbers count as missing.
         ''' </summary>
         Private Shared Function ValidateProcedureTrackingNumbers(session As EctdEuVc82BackboneValidator.ValidationSession, criterionId As String, findings As ICollection(Of EctdEuVc82AssetFinding), operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
+            Dim violationFound As Boolean
             Dim incomplete As Boolean
-            Dim [partial] As Boolean
             Dim applicable As Boolean
 
             For Each sequence In OrderedSequences(session.Snapshot)
-                Dim inspection = RegionalEnvelopeInspection(session, sequence, criterionId, findings, operationContext, [partial])
+                Dim inspection = RegionalEnvelopeInspection(session, sequence, criterionId, findings, operationContext, incomplete)
                 If inspection Is Nothing Then Continue For
 
-                InspectEnvelopeShape(inspection, sequence, criterionId, findings, [partial], False, True, False, False, False)
+                InspectEnvelopeShape(inspection, sequence, criterionId, findings, incomplete, False, True, False, False, False)
                 For Each envelope In inspection.Envelopes
                     operationContext.ThrowIfCancellationRequested()
                     If envelope.SubmissionModes.Count = 0 Then Continue For
@@ -259,7 +259,7 @@ Namespace Ectd.Validation
 
                     findings.Add(CreateFinding(criterionId, "PROCEDURE_TRACKING_NUMBER_MISSING",
                         "The envelope should contain a non-empty procedure-tracking number when one is available.", sequence, RelativePath(sequence, RegionalXmlPath), EctdValidationSeverity.Warning))
-                    incomplete = True
+                    violationFound = True
                 Next
             Next
 
@@ -269,9 +269,9 @@ Namespace Ectd.Validation
             If applicable Then
                 AddPartialLifecycleFinding(criterionId, "PROCEDURE_CONTEXT_PARTIAL",
                     "Procedure-tracking presence was checked, but the preserved XML cannot prove whether a number was available or whether the supplied value is the correct regulatory activity number.", findings)
-                [partial] = True
+                incomplete = True
             End If
-            Return PartialCriterionOutcome(incomplete, [partial], applicable)
+            Return PartialCriterionOutcome(violationFound, incomplete, applicable)
         End Function
 
         ''' <summary>
@@ -281,15 +281,15 @@ Namespace Ectd.Validation
         ''' </summary>
         Private Shared Function ValidateSubmissionModeTypes(session As EctdEuVc82BackboneValidator.ValidationSession, criterionId As String, requiredMode As String, allowedSubmissionTypes As IEnumerable(Of String), findings As ICollection(Of EctdEuVc82AssetFinding), operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
             Dim allowedTypes = New HashSet(Of String)(allowedSubmissionTypes, StringComparer.Ordinal)
+            Dim violationFound As Boolean
             Dim incomplete As Boolean
-            Dim [partial] As Boolean
             Dim applicable As Boolean
 
             For Each sequence In OrderedSequences(session.Snapshot)
-                Dim inspection = RegionalEnvelopeInspection(session, sequence, criterionId, findings, operationContext, [partial])
+                Dim inspection = RegionalEnvelopeInspection(session, sequence, criterionId, findings, operationContext, incomplete)
                 If inspection Is Nothing Then Continue For
 
-                InspectEnvelopeShape(inspection, sequence, criterionId, findings, [partial], False, False, True, False, False)
+                InspectEnvelopeShape(inspection, sequence, criterionId, findings, incomplete, False, False, True, False, False)
                 For Each envelope In inspection.Envelopes
                     operationContext.ThrowIfCancellationRequested()
                     Dim submissionType = SingleEnvelopeValue(envelope.SubmissionTypes)
@@ -300,12 +300,12 @@ Namespace Ectd.Validation
                     If Not allowedTypes.Contains(submissionType) Then
                         findings.Add(CreateFinding(criterionId, "SUBMISSION_MODE_TYPE_INVALID",
                             "Submission mode '" & requiredMode & "' should not be combined with submission type '" & submissionType & "'.", sequence, RelativePath(sequence, RegionalXmlPath), EctdValidationSeverity.Warning))
-                        incomplete = True
+                        violationFound = True
                     End If
                 Next
             Next
 
-            Return PartialCriterionOutcome(incomplete, [partial], applicable)
+            Return PartialCriterionOutcome(violationFound, incomplete, applicable)
         End Function
 
         ''' <summary>
@@ -319,8 +319,8 @@ Namespace Ectd.Validation
                 findings As ICollection(Of EctdEuVc82AssetFinding),
                 operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
 
+            Dim violationFound As Boolean
             Dim incomplete As Boolean
-            Dim [partial] As Boolean
             Dim applicable As Boolean
 
             For Each sequence In OrderedSequences(session.Snapshot)
@@ -330,7 +330,7 @@ Namespace Ectd.Validation
                     ' A file whose sequence-relative path cannot be derived is not judged; it only
                     ' marks the result partial.
                     If Not TrySequenceRelativePath(session, sequence, filePath, sequenceRelativePath) Then
-                        [partial] = True
+                        incomplete = True
                         Continue For
                     End If
 
@@ -355,12 +355,12 @@ Namespace Ectd.Validation
                               IsModuleTwoToFiveFormatAllowed(relativePathValue)) Then
                         findings.Add(CreateFinding(criterionId, "FILE_FORMAT_NOT_ACCEPTED",
                             "The file extension is not accepted at this eCTD location by the EU accepted-file-formats matrix dated June 2024.", sequence, RelativePath(sequence, sequenceRelativePath), EctdValidationSeverity.Warning))
-                        incomplete = True
+                        violationFound = True
                     End If
                 Next
             Next
 
-            Return PartialCriterionOutcome(incomplete, [partial], applicable)
+            Return PartialCriterionOutcome(violationFound, incomplete, applicable)
         End Function
 
         ''' <summary>
@@ -448,8 +448,8 @@ Namespace Ectd.Validation
         ''' limit is 180, inclusive.
         ''' </summary>
         Private Shared Function ValidatePathLengths(session As EctdEuVc82BackboneValidator.ValidationSession, criterionId As String, findings As ICollection(Of EctdEuVc82AssetFinding), operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
+            Dim violationFound As Boolean
             Dim incomplete As Boolean
-            Dim [partial] As Boolean
 
             For Each sequence In OrderedSequences(session.Snapshot)
                 Dim folderName = SequenceFolderName(session, sequence)
@@ -459,7 +459,7 @@ Namespace Ectd.Validation
                 If digitIndex < 0 Then
                     findings.Add(CreateFinding(criterionId, "SEQUENCE_PATH_START_UNKNOWN",
                         "The physical sequence folder contains no digit from which the EU path length can be counted.", sequence, NormalizeRelativePath(sequence.SourceRootRelativePath), EctdValidationSeverity.Information))
-                    [partial] = True
+                    incomplete = True
                     Continue For
                 End If
 
@@ -468,7 +468,7 @@ Namespace Ectd.Validation
                     operationContext.ThrowIfCancellationRequested()
                     Dim relativePathValue = String.Empty
                     If Not TrySequenceRelativePath(session, sequence, filePath, relativePathValue) Then
-                        [partial] = True
+                        incomplete = True
                         Continue For
                     End If
 
@@ -478,13 +478,13 @@ Namespace Ectd.Validation
 
                     findings.Add(CreateFinding(criterionId, "PATH_TOO_LONG",
                         "The path counted from the first digit of the sequence folder is " & countedPath.Length.ToString(CultureInfo.InvariantCulture) & " characters; the EU maximum is 180.", sequence, RelativePath(sequence, relativePathValue), EctdValidationSeverity.Error))
-                    incomplete = True
+                    violationFound = True
                 Next
             Next
 
             ' Applicability is always True here. Every sequence is in scope, even one that has no
             ' files.
-            Return PartialCriterionOutcome(incomplete, [partial], True)
+            Return PartialCriterionOutcome(violationFound, incomplete, True)
         End Function
     End Class
 End Namespace

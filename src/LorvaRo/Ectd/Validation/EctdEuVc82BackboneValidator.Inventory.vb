@@ -140,7 +140,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
             End If
 
             Dim currentSequence As PhysicalSequenceInventory = current.Sequence
-            Dim isSequenceRoot As Boolean = String.Equals(Path.TrimEndingDirectorySeparator(current.PathValue),
+            Dim isStoredRoot As Boolean = String.Equals(Path.TrimEndingDirectorySeparator(current.PathValue),
                                                           Path.TrimEndingDirectorySeparator(storedRoot),
                                                           StringComparison.OrdinalIgnoreCase)
             ' A folder directly under the stored root needs only a matching name to count as a
@@ -151,7 +151,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
             ' The stored root counts as a sequence only when a recorded sequence has root "."; its
             ' recorded number is used then.
             Dim namedSequence As EctdStoredSequence = Nothing
-            If isSequenceRoot Then
+            If isStoredRoot Then
                 namedSequence = If(snapshot.Sequences, New List(Of EctdStoredSequence)()).
                     FirstOrDefault(Function(item) item IsNot Nothing AndAlso NormalizeRelativePath(item.SourceRootRelativePath) = ".")
             End If

@@ -18,7 +18,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
         ) As EctdEuVc82AssetOutcome
         Dim hasWarning = False
         Dim hasPartialCheck = False
-        Dim module1SubfolderLookup As New HashSet(Of String)(
+        Dim topLevelFolderLookup As New HashSet(Of String)(
             {"m1", "m2", "m3", "m4", "m5", "util"}, StringComparer.Ordinal)
         Dim module2SubfolderLookup As New HashSet(Of String)(
             {"22-intro", "23-qos", "24-nonclin-over", "25-clin-over",
@@ -86,7 +86,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
                         ' of m1 to m5 or util.
                         If parts.Length = 1 Then
                             matchesFixedStructure =
-                                module1SubfolderLookup.Contains(parts(0))
+                                topLevelFolderLookup.Contains(parts(0))
                         ElseIf parts.Length = 2 AndAlso
                                 parts(0) = "m1" Then
                             ' Under m1 the only accepted regional folder is "eu".
@@ -154,7 +154,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
             findings As ICollection(Of EctdEuVc82AssetFinding),
             operationContext As DossierOperationContext
         ) As EctdEuVc82AssetOutcome
-        Dim hasMaterial = False
+        Dim violationFound = False
         Dim hasPartialCheck = False
         Dim documents = PdfDocuments(
             session,
@@ -204,7 +204,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
                 If(recommendedOnly,
                    EctdValidationSeverity.Warning,
                    EctdValidationSeverity.Error)))
-            hasMaterial = True
+            violationFound = True
             ' The version finding stands on the header alone. The unopened note is added in
             ' addition and does not replace it.
             If Not document.Inspection.Opened Then
@@ -214,7 +214,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
         Next
         ' Applicability depends on PDFs being present, not on any version being readable.
         Return PartialCriterionOutcome(
-            hasMaterial,
+            violationFound,
             hasPartialCheck,
             documents.Count > 0)
     End Function
@@ -229,7 +229,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
             findings As ICollection(Of EctdEuVc82AssetFinding),
             operationContext As DossierOperationContext
         ) As EctdEuVc82AssetOutcome
-        Dim hasMaterial = False
+        Dim violationFound = False
         Dim hasPartialCheck = False
         Dim documents = PdfDocuments(
             session,
@@ -259,7 +259,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
                     document.Sequence,
                     RelativePath(document.Sequence, document.RelativePath),
                     EctdValidationSeverity.Error))
-                hasMaterial = True
+                violationFound = True
             Else
                 AddPdfInspectionIncomplete(
                     criterionId,
@@ -281,7 +281,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
             hasPartialCheck = True
         End If
         Return PartialCriterionOutcome(
-            hasMaterial,
+            violationFound,
             hasPartialCheck,
             documents.Count > 0)
     End Function
@@ -297,7 +297,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
             operationContext As DossierOperationContext
         ) As EctdEuVc82AssetOutcome
         Dim formSection = criterionId = "16.4"
-        Dim hasMaterial = False
+        Dim violationFound = False
         Dim hasPartialCheck = False
         Dim hasApplicableDocument = False
         Dim hasPermissionEvidence = False
@@ -382,7 +382,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
                 document.Sequence,
                 RelativePath(document.Sequence, document.RelativePath),
                 EctdValidationSeverity.Error))
-            hasMaterial = True
+            violationFound = True
         Next
         ' The model note is added only when at least one encrypted PDF was examined. Unencrypted
         ' dossiers stay non-partial on this point.
@@ -397,7 +397,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
             hasPartialCheck = True
         End If
         Return PartialCriterionOutcome(
-            hasMaterial,
+            violationFound,
             hasPartialCheck,
             hasApplicableDocument)
     End Function
@@ -407,7 +407,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
             criterionId As String,
             findings As ICollection(Of EctdEuVc82AssetFinding),
             operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
-        Dim hasMaterial = False
+        Dim violationFound = False
         Dim hasPartialCheck = False
         Dim documents = PdfDocuments(
             session,
@@ -449,7 +449,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
                     document.Sequence,
                     RelativePath(document.Sequence, document.RelativePath),
                     EctdValidationSeverity.Error))
-                hasMaterial = True
+                violationFound = True
             Else
                 AddPdfInspectionIncomplete(
                     criterionId,
@@ -469,7 +469,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
             hasPartialCheck = True
         End If
         Return PartialCriterionOutcome(
-            hasMaterial,
+            violationFound,
             hasPartialCheck,
             documents.Count > 0)
     End Function
@@ -483,7 +483,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
         ' Criterion "16.6" also checks the XML payload of PLM Portal eAFs. Other criteria skip
         ' those forms and check only interactive eAFs and the remaining application forms.
         Dim plmSection = criterionId = "16.6"
-        Dim hasMaterial = False
+        Dim violationFound = False
         Dim hasPartialCheck = False
         Dim hasApplicableForm = False
         Dim hasUnmatchedForm = False
@@ -573,7 +573,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
                         document.Sequence,
                         RelativePath(document.Sequence, document.RelativePath),
                         EctdValidationSeverity.Error))
-                    hasMaterial = True
+                    violationFound = True
                 End If
             Else
                 findings.Add(CreateFinding(
@@ -598,7 +598,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
                 EctdValidationSeverity.Information))
         End If
         Return PartialCriterionOutcome(
-            hasMaterial,
+            violationFound,
             hasPartialCheck,
             hasApplicableForm)
     End Function
@@ -613,7 +613,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
         ' link criterion checks internal, embedded and same-sequence links. Together they cover
         ' each resolved link exactly once.
         Dim externalCrossModule = criterionId = "16.BP3"
-        Dim hasMaterial = False
+        Dim violationFound = False
         Dim hasPartialCheck = False
         Dim hasApplicableLink = False
         Dim documents = PdfDocuments(
@@ -652,7 +652,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
                             document,
                             "The internal PDF destination page is invalid.",
                             findings)
-                        hasMaterial = True
+                        violationFound = True
                     End If
                     Continue For
                 End If
@@ -673,7 +673,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
                             document,
                             "The embedded PDF destination is unavailable.",
                             findings)
-                        hasMaterial = True
+                        violationFound = True
                     End If
                     Continue For
                 End If
@@ -712,7 +712,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
                             document,
                             $"The linked document target is unavailable: {failureReason}",
                             findings)
-                        hasMaterial = True
+                        violationFound = True
                         Continue For
                     End If
                     ' Non-PDF targets, and PDF links without a page number, only need to exist.
@@ -735,7 +735,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
                             document,
                             "The linked PDF destination page is outside the target document.",
                             findings)
-                        hasMaterial = True
+                        violationFound = True
                     End If
                 ElseIf link.Kind <> EctdPdfLinkKind.JavaScript Then
                     hasPartialCheck = True
@@ -758,7 +758,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
             hasPartialCheck = True
         End If
         Return PartialCriterionOutcome(
-            hasMaterial,
+            violationFound,
             hasPartialCheck,
             hasApplicableLink)
     End Function

@@ -104,7 +104,7 @@ Namespace Ectd.Validation
 
             Dim violationFound As Boolean
             Dim incomplete As Boolean
-            Dim symbolicCheckPresent As Boolean
+            Dim checkedPdfFound As Boolean
             Dim documents = PdfDocuments(session, criterionId, findings, operationContext, incomplete)
 
             For Each item In documents
@@ -113,7 +113,7 @@ Namespace Ectd.Validation
                 ' not counted as evidence.
                 If IsEuFormOrCoverPdf(item.RelativePath) Then Continue For
 
-                symbolicCheckPresent = True
+                checkedPdfFound = True
                 If Not item.Inspection.IsLinearized Then
                     findings.Add(CreateFinding(
                         criterionId,
@@ -128,7 +128,7 @@ Namespace Ectd.Validation
 
             ' The check only reads a marker in the initial file segment, so any checked PDF keeps
             ' the outcome incomplete.
-            If symbolicCheckPresent Then
+            If checkedPdfFound Then
                 findings.Add(CreateFinding(
                     criterionId,
                     "PDF_LINEARIZATION_VALIDITY_PARTIAL",
@@ -139,7 +139,7 @@ Namespace Ectd.Validation
                 incomplete = True
             End If
 
-            Return PartialCriterionOutcome(violationFound, incomplete, symbolicCheckPresent)
+            Return PartialCriterionOutcome(violationFound, incomplete, checkedPdfFound)
 
         End Function
 
@@ -369,7 +369,7 @@ Namespace Ectd.Validation
                 operationContext As DossierOperationContext) As EctdEuVc82AssetOutcome
 
             Dim incomplete As Boolean
-            Dim categoryIVariationFound As Boolean
+            Dim productInformationPdfFound As Boolean
             Dim documents = PdfDocuments(session, criterionId, findings, operationContext, incomplete)
             ' Grouping before ToDictionary keeps the first fact for paths that differ only by
             ' case. Without it, ToDictionary would throw on a duplicate key.
@@ -469,7 +469,7 @@ Namespace Ectd.Validation
 
                     ' Set before the document lookup, so a targeted PDF that could not be
                     ' inspected still brings the scope notice and makes the outcome applicable.
-                    categoryIVariationFound = True
+                    productInformationPdfFound = True
                     Dim document As PdfDocumentFact = Nothing
                     ' A target missing from the collected PDFs, or one that failed to open, leaves
                     ' the result incomplete without a per-document finding.
@@ -500,7 +500,7 @@ Namespace Ectd.Validation
                 Next
             Next
 
-            If categoryIVariationFound Then
+            If productInformationPdfFound Then
                 findings.Add(CreateFinding(
                     criterionId,
                     "PDF_DESCRIPTION_SCOPE_PARTIAL",
@@ -513,7 +513,7 @@ Namespace Ectd.Validation
 
             ' This criterion never reports a violation. Every gap it finds only marks the outcome
             ' incomplete.
-            Return PartialCriterionOutcome(False, incomplete, categoryIVariationFound)
+            Return PartialCriterionOutcome(False, incomplete, productInformationPdfFound)
 
         End Function
 

@@ -275,18 +275,18 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
             values.Add(sequence)
         Next
 
-        For Each column As KeyValuePair(Of String, List(Of EctdStoredSequence)) In sequencesByFolder
+        For Each folderGroup As KeyValuePair(Of String, List(Of EctdStoredSequence)) In sequencesByFolder
             operationContext.ThrowIfCancellationRequested()
             ' Every sequence in a reused group gets its own error. For example, three folders
             ' named "0002" produce three findings, while failure is set once for the group.
-            If column.Value.Count >= 2 Then
+            If folderGroup.Value.Count >= 2 Then
 
-                For Each sequence As EctdStoredSequence In column.Value
+                For Each sequence As EctdStoredSequence In folderGroup.Value
                     operationContext.ThrowIfCancellationRequested()
                     findings.Add(CreateFinding(
                         criterionId,
                         "SEQUENCE_NUMBER_REUSED",
-                        "Sequence folder number '" & column.Key & "' occurs more than once in the available application history.",
+                        "Sequence folder number '" & folderGroup.Key & "' occurs more than once in the available application history.",
                         sequence,
                         NormalizeRelativePath(sequence.SourceRootRelativePath),
                         EctdValidationSeverity.Error))
