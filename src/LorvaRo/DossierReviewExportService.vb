@@ -202,7 +202,7 @@ Public NotInheritable Class DossierReviewExportService
         Dim properties = New RunProperties()
         If bold Then properties.Append(New Bold())
         ' Word stores font size in half-points: 14 pt becomes "28".
-        properties.Append(New FontSize() With {.Val = (CInt(fontSizePoints * 2)).ToString(CultureInfo.InvariantCulture)})
+        properties.Append(New FontSize() With {.Val = (fontSizePoints * 2).ToString(CultureInfo.InvariantCulture)})
         ' Preserve keeps leading and trailing spaces that Word would otherwise collapse.
         Dim textElement = New Wordprocessing.Text(If(text, "")) With {.Space = SpaceProcessingModeValues.Preserve}
         Return New Paragraph(New Run(properties, textElement))

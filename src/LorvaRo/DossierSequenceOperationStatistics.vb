@@ -108,7 +108,7 @@ Using command As New SQLiteCommand(StatisticsSql, connection)
 command.Parameters.AddWithValue("@SequenceNx",
     If(sequenceNx.HasValue, CType(sequenceNx.Value.ToString("D"), Object), DBNull.Value))
 command.Parameters.AddWithValue("@CountryCode",
-    If(countryCode Is Nothing, CType(DBNull.Value, Object), CType(countryCode, Object)))
+    If(countryCode Is Nothing, CType(DBNull.Value, Object), countryCode))
 Using reader As SQLiteDataReader = command.ExecuteReader()
 If Not reader.Read() Then Return DossierSequenceOperationStatistics.Empty
 Return New DossierSequenceOperationStatistics(

@@ -223,8 +223,7 @@ Partial Public Class WordTableExporter
                 For Each columnName As String In selectedFields
                     ' A field missing from the DataTable gives an empty cell instead of an error.
                     Dim cellText As String = If(row.Table.Columns.Contains(columnName), row(columnName).ToString(), "")
-                    Dim fieldValue As String = cellText
-                    Dim contentRun As New Run(New Text(fieldValue))
+                    Dim contentRun As New Run(New Text(cellText))
                     ApplyTextStyle(contentRun, row)
                     Dim fieldParagraph As New Paragraph(contentRun)
                     Dim cell As New TableCell(fieldParagraph)
@@ -241,8 +240,7 @@ Partial Public Class WordTableExporter
 
     Private Shared Function CreateGroupHeaderRow(text As String, level As Integer, fieldName As String, columnCount As Integer) As TableRow
         Dim displayText As String = If(Not String.IsNullOrEmpty(fieldName), $"{fieldName}: {text}", text)
-        Dim headerText As String = displayText
-        Dim headerRun As New Run(New Text(headerText))
+        Dim headerRun As New Run(New Text(displayText))
         Dim runProps As New RunProperties(
             New Bold(),
             New FontSize() With {.Val = CStr(24 - level * 2)}, ' Уменьшаем размер текста для каждого уровня группировки

@@ -241,8 +241,7 @@ Namespace Automation
                 timeoutCts.CancelAfter(TimeSpan.FromSeconds(timeoutSeconds))
 
                 While True
-                    Dim cancellationToken As Threading.CancellationToken = timeoutCts.Token
-                    cancellationToken.ThrowIfCancellationRequested()
+                    timeoutCts.Token.ThrowIfCancellationRequested()
 
                     Dim status As ProjectStatusResult = ProjectStatusService.GetStatus(result.ProjectPath)
                     ' The last polled status is kept before the success check, so a failed or

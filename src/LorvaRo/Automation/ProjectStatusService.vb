@@ -540,8 +540,7 @@ Public NotInheritable Class ProjectStatusService
             Return String.Empty
         End If
 
-        Dim regionalCountryCode = If(metadata.RcCountryCode2, String.Empty).Trim().ToUpperInvariant()
-        Return regionalCountryCode
+        Return If(metadata.RcCountryCode2, String.Empty).Trim().ToUpperInvariant()
     End Function
 
     Private Shared Function SequenceKey(

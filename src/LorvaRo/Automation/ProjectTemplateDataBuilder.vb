@@ -89,8 +89,8 @@ Namespace Automation
             Dim projectTable As DataTable = DossierTreeTableSchema.CreateBlank()
             For Each sourceRow As TemplateNode In sourceRows
                 Dim targetRow As DataRow = projectTable.NewRow()
-                targetRow("ImageIndex") = CObj(sourceRow.ImageIndex)
-                targetRow("SelectedImageIndex") = CObj(sourceRow.SelectedImageIndex)
+                targetRow("ImageIndex") = sourceRow.ImageIndex
+                targetRow("SelectedImageIndex") = sourceRow.SelectedImageIndex
                 targetRow("DossierFileNodeKind") =
                     DossierFileNodeKindPersistence.Serialize(
                         DossierFileNodeKindPersistence.Resolve(String.Empty,
@@ -99,27 +99,27 @@ Namespace Automation
                 targetRow("DossierFileDiagnosticState") =
                     DossierFileDiagnosticPersistence.Serialize(
                         DossierFileDiagnosticPersistence.Resolve(String.Empty, sourceRow.ImageIndex))
-                targetRow("Text") = CObj(sourceRow.FileName)
-                targetRow("SectionNameOverride") = CObj(String.Empty)
+                targetRow("Text") = sourceRow.FileName
+                targetRow("SectionNameOverride") = String.Empty
                 ' A blank parent becomes DBNull, which marks a root. Otherwise this is the
                 ' parent's new GUID, the same value that parent stores in column "18".
                 targetRow("MainNodeID") = MapOptionalId(sourceRow.ParentNodeId, idMap)
-                targetRow("CheckBoxEnabled") = CObj(False)
-                targetRow("CheckBoxVisible") = CObj(False)
-                targetRow("Checked") = CObj(False)
-                targetRow("IsExpanded") = CObj(False)
-                targetRow("MainDrugRegistrationDocCode") = CObj(sourceRow.MainDrugRegistrationDocCode)
-                targetRow("MainCountryCode") = CObj(String.Empty)
-                targetRow("Index") = CObj(sourceRow.NodeIndex)
-                targetRow("Level") = CObj(sourceRow.Level)
-                targetRow("MainCTDNum") = CObj(sourceRow.MainCtdNumber)
-                targetRow("0") = CObj(sourceRow.OtdNumber)
-                targetRow("1") = CObj(sourceRow.EaesDocCode)
-                targetRow("2") = CObj(sourceRow.EaesFolderName)
+                targetRow("CheckBoxEnabled") = False
+                targetRow("CheckBoxVisible") = False
+                targetRow("Checked") = False
+                targetRow("IsExpanded") = False
+                targetRow("MainDrugRegistrationDocCode") = sourceRow.MainDrugRegistrationDocCode
+                targetRow("MainCountryCode") = String.Empty
+                targetRow("Index") = sourceRow.NodeIndex
+                targetRow("Level") = sourceRow.Level
+                targetRow("MainCTDNum") = sourceRow.MainCtdNumber
+                targetRow("0") = sourceRow.OtdNumber
+                targetRow("1") = sourceRow.EaesDocCode
+                targetRow("2") = sourceRow.EaesFolderName
                 ' This is the node's new identity. The template NodeId is not copied into the
                 ' project.
-                targetRow("18") = CObj(idMap(sourceRow.TemplateNodeId))
-                targetRow("20") = CObj(sourceRow.FileName)
+                targetRow("18") = idMap(sourceRow.TemplateNodeId)
+                targetRow("20") = sourceRow.FileName
                 targetRow("DossierSectionStructureState") =
                     DossierSectionStructurePersistence.SerializeState(
                     DossierSectionStructureState.Active)

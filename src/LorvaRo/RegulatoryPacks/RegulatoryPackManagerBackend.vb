@@ -87,8 +87,7 @@ Namespace RegulatoryPacks
                                 Optional cancellationToken As CancellationToken = Nothing) _
                                 As RegulatoryContentPackInstallResult Implements IRegulatoryPackManagerBackend.Install
             cancellationToken.ThrowIfCancellationRequested()
-            Dim installer = New RegulatoryContentPackInstaller(New RegulatoryContentPackVerifier(_applicationVersion, _limits), _rootPath)
-            Return installer.Install(packagePath, cancellationToken)
+            Return New RegulatoryContentPackInstaller(New RegulatoryContentPackVerifier(_applicationVersion, _limits), _rootPath).Install(packagePath, cancellationToken)
         End Function
 
         Private Function InstallBundledPacks(cancellationToken As CancellationToken) _
