@@ -21,7 +21,7 @@ Public Class SqliteToXmlConverter
     ''' The schema index fixes the namespace set and schemaLocation for this instance. Index 0 and
     ''' indexes above 0 write different optional elements below.
     ''' </summary>
-    Public Sub New(Optional requestedSchemaIndex As Integer = 0)
+    Public Sub New(Optional requestedSchemaIndex As Integer = RegulatoryXmlSchemaCatalog.Version100Index)
         schemaindex = requestedSchemaIndex
         docNs = RegulatoryXmlSchemaCatalog.GetDocumentNamespace(schemaindex)
         ccdoNs = RegulatoryXmlSchemaCatalog.GetComplexNamespace(schemaindex)
@@ -106,7 +106,7 @@ Public Class SqliteToXmlConverter
                 ' For indexes above 0 the element is always written with codeListId 2058, even
                 ' when the column is null, which leaves it empty. For index 0 it appears only when
                 ' it has a value.
-                If schemaindex > 0 Then
+                If schemaindex > RegulatoryXmlSchemaCatalog.Version100Index Then
                     fileElement.Add(New XElement(hcsdoNs + "DrugRegistrationDocCode", New XAttribute("codeListId", "2058"),
                     GetDbString(row, "DrugRegistrationDocCode")))
                 Else
@@ -119,13 +119,13 @@ Public Class SqliteToXmlConverter
                 ' --- атрибуты файла ---
                 Dim apiCode = GetDbString(row, "attrAPI")
                 ' API and SOLVENT attributes are written only for schema index 0.
-                If Not String.IsNullOrEmpty(apiCode) And schemaindex = 0 Then
+                If Not String.IsNullOrEmpty(apiCode) And schemaindex = RegulatoryXmlSchemaCatalog.Version100Index Then
                     fileElement.Add(New XElement(hcsdoNs + "DrugAttributeEnumText",
                         New XAttribute("AttributeKindName", "API"),
                         apiCode))
                 End If
                 Dim solvCode = GetDbString(row, "attrSOLVENT")
-                If Not String.IsNullOrEmpty(solvCode) And schemaindex = 0 Then
+                If Not String.IsNullOrEmpty(solvCode) And schemaindex = RegulatoryXmlSchemaCatalog.Version100Index Then
                     fileElement.Add(New XElement(hcsdoNs + "DrugAttributeEnumText",
                         New XAttribute("AttributeKindName", "SOLVENT"),
                         solvCode))
@@ -165,7 +165,7 @@ Public Class SqliteToXmlConverter
                 AddOptionalElement(fileElement, hcsdoNs + "OperationAtribute", GetDbString(row, "OperationAttribute"))
                 ' Substance, product, indication and manufacturer names exist only for schema
                 ' indexes above 0.
-                If schemaindex > 0 Then
+                If schemaindex > RegulatoryXmlSchemaCatalog.Version100Index Then
                     AddOptionalElement(fileElement, hcsdoNs + "ActiveSubstanceName", GetDbString(row, "ActiveSubstanceName"))
                     AddOptionalElement(fileElement, hcsdoNs + "AuxiliarySubstanceName", GetDbString(row, "AuxiliarySubstanceName"))
                     AddOptionalElement(fileElement, hcsdoNs + "DrugProductName", GetDbString(row, "DrugProductName"))

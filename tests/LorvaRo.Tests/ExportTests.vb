@@ -40,7 +40,7 @@ Public Class ExportTests
                 Next
             End Using
             Dim xml10 = ReadXml(artifact.Path)
-            Assert.Equal(RegulatoryXmlSchemaCatalog.GetDocumentNamespace(0), xml10.Root.Name.NamespaceName)
+            Assert.Equal(RegulatoryXmlSchemaCatalog.GetDocumentNamespace(RegulatoryXmlSchemaCatalog.Version100Index), xml10.Root.Name.NamespaceName)
             Assert.All(xml10.Descendants().Where(Function(e) CStr(e.Attribute("AttributeKindName")) = "CHECK_ALG"), Sub(e) Assert.Equal("MD5", e.Value))
 
             Dim exported11 = Export(projectPath, output, Sub(request)
@@ -50,7 +50,7 @@ Public Class ExportTests
                                                         End Sub)
             Assert.True(exported11.Result.Success, exported11.Result.ErrorInfo?.Details)
             Dim xml11 = ReadXml(exported11.Result.Artifacts.Single().Path)
-            Assert.Equal(RegulatoryXmlSchemaCatalog.GetDocumentNamespace(1), xml11.Root.Name.NamespaceName)
+            Assert.Equal(RegulatoryXmlSchemaCatalog.GetDocumentNamespace(RegulatoryXmlSchemaCatalog.Version110Index), xml11.Root.Name.NamespaceName)
             Dim sha256Values = ExportTestProject.Documents.Select(Function(name) Convert.ToHexString(SHA256.HashData(File.ReadAllBytes(DocumentPath(projectPath, name))))).ToList()
             Dim checksums = xml11.Descendants().Where(Function(e) CStr(e.Attribute("AttributeKindName")) = "CHECKSUMM").Select(Function(e) e.Value).ToList()
             Assert.Equal(2, checksums.Count)

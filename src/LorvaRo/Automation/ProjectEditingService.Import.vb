@@ -45,7 +45,7 @@ Namespace Automation
                             .SequenceCountryCode = country,
                             .SequenceProtectTypeNx = 0,
                             .SequenceDescr = If(String.IsNullOrWhiteSpace(change.Reason), "Imported from " & IO.Path.GetFileName(packageRequest.SourcePath), change.Reason.Trim()),
-                            .SeqApplTypeNx = RequireApplicationType(change.ApplicationType, 0)
+                            .SeqApplTypeNx = RequireApplicationType(change.ApplicationType, DossierApplicationTypeCatalog.NewRegistrationApplicationTypeNx)
                         }
                         ProjectSequencePersistenceService.UpsertAll(batch.Connection, {sequence})
                     ElseIf sequence.SequenceProtectTypeNx <> 0 Then

@@ -25,7 +25,7 @@ Namespace Automation
                 .SequenceCountryCode = country,
                 .SequenceProtectTypeNx = 0,
                 .SequenceDescr = If(change.Reason, String.Empty).Trim(),
-                .SeqApplTypeNx = RequireApplicationType(change.ApplicationType, 0),
+                .SeqApplTypeNx = RequireApplicationType(change.ApplicationType, DossierApplicationTypeCatalog.NewRegistrationApplicationTypeNx),
                 .SeqApplDate = ParseDate(change.SubmissionDate, "submissionDate")
             }
             ProjectSequencePersistenceService.UpsertAll(batch.Connection, {record})

@@ -179,7 +179,7 @@ Namespace Automation
 
                 Dim eDocId As String = NormalizeEDocId(request.EDocId)
                 ' Schema index 1 selects XML 1.1.0; 0 is used for 1.0.0.
-                Dim schemaIndex As Integer = If(result.XmlVersion = "1.1.0", 1, 0)
+                Dim schemaIndex As Integer = If(result.XmlVersion = "1.1.0", RegulatoryXmlSchemaCatalog.Version110Index, RegulatoryXmlSchemaCatalog.Version100Index)
                 Dim tempRoot As String = result.TemporaryDirectory
 
                 ' This is the last cancellation point before the package is written.
@@ -360,19 +360,19 @@ Namespace Automation
 
             Select Case normalized
                 Case "new-registration", "new", "nreg"
-                    Return 0
+                    Return DossierApplicationTypeCatalog.NewRegistrationApplicationTypeNx
                 Case "transformation", "tran"
-                    Return 1
+                    Return DossierApplicationTypeCatalog.TransformationApplicationTypeNx
                 Case "variation", "vari"
-                    Return 2
+                    Return DossierApplicationTypeCatalog.VariationApplicationTypeNx
                 Case "confirmation", "conf"
-                    Return 3
+                    Return DossierApplicationTypeCatalog.RegistrationConfirmationApplicationTypeNx
                 Case "answer", "answ"
-                    Return 4
+                    Return DossierApplicationTypeCatalog.AnswerOnRequestApplicationTypeNx
                 Case "joined-variation", "joined", "join"
-                    Return 5
+                    Return DossierApplicationTypeCatalog.JoinedVariationApplicationTypeNx
                 Case "extension", "aexr"
-                    Return 6
+                    Return DossierApplicationTypeCatalog.RegistrationExtensionApplicationTypeNx
                 Case Else
                     Throw New ArgumentException("Unknown application type: " & value)
             End Select
@@ -380,13 +380,13 @@ Namespace Automation
 
         Private Shared Function GetApplicationTypeName(applicationTypeCode As Integer) As String
             Select Case applicationTypeCode
-                Case 0 : Return "new-registration"
-                Case 1 : Return "transformation"
-                Case 2 : Return "variation"
-                Case 3 : Return "confirmation"
-                Case 4 : Return "answer"
-                Case 5 : Return "joined-variation"
-                Case 6 : Return "extension"
+                Case DossierApplicationTypeCatalog.NewRegistrationApplicationTypeNx : Return "new-registration"
+                Case DossierApplicationTypeCatalog.TransformationApplicationTypeNx : Return "transformation"
+                Case DossierApplicationTypeCatalog.VariationApplicationTypeNx : Return "variation"
+                Case DossierApplicationTypeCatalog.RegistrationConfirmationApplicationTypeNx : Return "confirmation"
+                Case DossierApplicationTypeCatalog.AnswerOnRequestApplicationTypeNx : Return "answer"
+                Case DossierApplicationTypeCatalog.JoinedVariationApplicationTypeNx : Return "joined-variation"
+                Case DossierApplicationTypeCatalog.RegistrationExtensionApplicationTypeNx : Return "extension"
                 ' Stored codes outside 0..6 are not range-checked on the lookup path, so they can
                 ' reach this "unknown" branch.
                 Case Else : Return "unknown"

@@ -117,7 +117,7 @@ Namespace RegulatoryPacks
                                                              "The verified EU pack does not declare its Module 1 authoring policy.")
                 End If
                 euModule1Policy = New EctdEuModule1PolicyLoader().LoadFromBytes(
-                    ReadVerifiedContentBytes(descriptor, policyFile, 256 * 1024, cancellationToken))
+                    ReadVerifiedContentBytes(descriptor, policyFile, EctdEuModule1PolicyLoader.MaximumPolicyBytes, cancellationToken))
                 ' The policy must name the manifest's profile and the DTD version of the evidence
                 ' profile's region, so a policy copied from another pack is rejected.
                 If Not String.Equals(euModule1Policy.ProfileId, descriptor.Manifest.ProfileId, StringComparison.Ordinal) OrElse
@@ -131,7 +131,7 @@ Namespace RegulatoryPacks
                                                              "The verified EU pack does not declare its Validation Criteria 8.2 coverage catalog.")
                 End If
                 euValidationCriteria = New EctdEuValidationCriteriaCatalogLoader().LoadFromBytes(
-                    ReadVerifiedContentBytes(descriptor, validationFile, 256 * 1024, cancellationToken))
+                    ReadVerifiedContentBytes(descriptor, validationFile, EctdEuValidationCriteriaCatalogLoader.MaximumCatalogBytes, cancellationToken))
                 If Not String.Equals(euValidationCriteria.ProfileId, descriptor.Manifest.ProfileId, StringComparison.Ordinal) OrElse
                    Not String.Equals(euValidationCriteria.CriteriaVersion, evidenceProfile.Profile.Region.ValidationCriteriaVersion, StringComparison.Ordinal) Then
                     Throw New RegulatoryContentPackException(
@@ -284,8 +284,7 @@ Namespace RegulatoryPacks
                         If read <= 0 Then Throw New EndOfStreamException("Unexpected end of regulatory profile metadata.")
                         offset += read
                     Loop
-                    Dim digestBytes = SHA256.HashData(bytes)
-                    Dim actualDigest = Convert.ToHexString(digestBytes).ToLowerInvariant()
+                    Dim actualDigest = Convert.ToHexString(SHA256.HashData(bytes)).ToLowerInvariant()
                     ' The computed digest is lowercase, and the manifest value may be in either
                     ' case, hence the case-insensitive compare.
                     If Not String.Equals(actualDigest, manifestFile.Sha256, StringComparison.OrdinalIgnoreCase) Then

@@ -386,7 +386,7 @@ Namespace RegulatoryPacks
             If vc82 Is Nothing OrElse
                vc82.DownloadPolicy <> "metadata-only-pinned" OrElse
                vc82.SnapshotSha256 <> "0f64339496564d89abe9e96376f29805dce2302a56f54ce12858d083315d1fd9" OrElse
-               vc82.ContentLength <> 71307 Then
+               vc82.ContentLength <> EctdEuValidationCriteriaCatalogLoader.OfficialWorkbookLength Then
                 Throw InvalidProfile("The canonical EU Validation Criteria 8.2 workbook snapshot is not pinned correctly.")
             End If
 
