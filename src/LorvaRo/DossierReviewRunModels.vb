@@ -18,13 +18,13 @@ Public Class DossierReviewRun
     Public Property SchemaVersion As Integer = 1
     Public Property RunId As String = ""
     Public Property ProjectName As String = ""
-    ''' <summary>Стабильный id типа проверки: <c>"regulator-response"</c>; <c>"free-question"</c> / <c>"enrichment"</c> — D6.b.</summary>
+    ''' <summary>Стабильный id типа проверки: <c>"regulator-response"</c>; <c>"free-question"</c> / <c>"enrichment"</c>.</summary>
     Public Property ReviewType As String = "regulator-response"
     ''' <summary>Название типа проверки для отображения.</summary>
     Public Property ReviewTypeDisplayName As String = "Ответ на запрос регулятора"
     ''' <summary>Версия активного чек-листа на момент запуска — для сопоставления потом, когда он обновится.</summary>
     Public Property ChecklistVersion As String = "EACDossier-review-1.0"
-    ''' <summary><c>draft</c> → <c>completed</c> / <c>failed</c> / <c>archived</c> (D5.1).</summary>
+    ''' <summary><c>draft</c> → <c>completed</c> / <c>failed</c> / <c>archived</c>.</summary>
     Public Property Status As String = "draft"
     ''' <summary>Запрошенная модель (обычно <c>auto</c>).</summary>
     Public Property Model As String = ""
@@ -37,7 +37,7 @@ Public Class DossierReviewRun
     ''' <summary>
     ''' Инструкция пользователя для ИИ.
     ''' Пусто — это запуск чек-листа по актуальному ВНД; заполнено — запуск
-    ''' произвольного вопроса или «обогащения» чек-листа. (D6.b.)
+    ''' произвольного вопроса или «обогащения» чек-листа.
     ''' </summary>
     Public Property UserInstruction As String = ""
     ''' <summary>
@@ -52,7 +52,7 @@ Public Class DossierReviewRun
     Public Property Summary As String = ""
     ''' <summary>Короткий обзор готовности сабмита по срезу замечаний.</summary>
     Public Property ReadinessSummary As String = ""
-    ''' <summary>Черновик письменного ответа — только для UI, не в ZIP ДЕЛА (D8.c).</summary>
+    ''' <summary>Черновик письменного ответа — только для UI, не в ZIP ДЕЛА.</summary>
     Public Property DraftText As String = ""
     ''' <summary>Что подавали на вход: материалы, пакеты, режим проверки.</summary>
     Public Property Scope As DossierReviewScope = New DossierReviewScope()
