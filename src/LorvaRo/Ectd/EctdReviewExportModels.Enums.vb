@@ -1,6 +1,6 @@
 Namespace Ectd
 ''' <summary>
-''' Folder is implicitly 0 in each of these enums and is their default.
+''' The first member of each of these enums is implicitly 0 and is its default.
 ''' </summary>
 Public Enum EctdReviewExportKind
     LinkedHtml

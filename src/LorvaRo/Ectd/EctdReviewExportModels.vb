@@ -29,8 +29,8 @@ Namespace Ectd
         Public Property DestinationPath As String = String.Empty
         Public Property HtmlPath As String = String.Empty
         ''' <summary>
-        ''' No initializer here, so this defaults to the enum's zero value, unlike the request's
-        ''' LinkedHtml default.
+        ''' No initializer here, so this defaults to the enum's zero value, LinkedHtml, the same
+        ''' value as the request's default.
         ''' </summary>
         Public Property Kind As EctdReviewExportKind
         Public Property OperationId As String = String.Empty
