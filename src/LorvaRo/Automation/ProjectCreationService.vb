@@ -105,6 +105,7 @@ Namespace Automation
             Dim targetCreatedByThisCall = False
             Dim publishedProjectSystemFolder = False
             Dim stagingPath As String = Nothing
+            Dim lockAcquiredByThisCall = False
 
             Try
                 If Not Directory.Exists(result.ProjectPath) Then
@@ -117,6 +118,7 @@ Namespace Automation
                 ' fail with IOException. DeleteOnClose removes the lock when the Using block ends,
                 ' including on failure.
                 Using createLock = New FileStream(lockPath, FileMode.CreateNew, FileAccess.ReadWrite, FileShare.None, 1, FileOptions.DeleteOnClose)
+                    lockAcquiredByThisCall = True
                     ' Leftover staging folders from an interrupted attempt are removed under the
                     ' lock, before the emptiness check, so they don't count as content.
                     CleanupAbandonedStagingDirectories(result.ProjectPath)
@@ -226,7 +228,7 @@ Namespace Automation
                 RollBackCreatedProject(result.ProjectPath, stagingPath, publishedProjectSystemFolder, targetCreatedByThisCall)
                 result.ErrorInfo = ProjectStatusService.CreateError(ex.Code, ex.Message, ex.Details)
                 Return result
-            Catch ex As IOException When File.Exists(Path.Combine(result.ProjectPath, ".selmeto-create.lock"))
+            Catch ex As IOException When Not lockAcquiredByThisCall AndAlso File.Exists(Path.Combine(result.ProjectPath, ".selmeto-create.lock"))
                 RollBackCreatedProject(result.ProjectPath, stagingPath, publishedProjectSystemFolder, targetCreatedByThisCall)
                 result.ErrorInfo = ProjectStatusService.CreateError(
                     "CREATION_IN_PROGRESS",
