@@ -91,7 +91,7 @@ Public NotInheritable Class DossierFileLifecycleSql
         expression.Append("    WHEN (").Append(exclusionProtectTypeExpression).Append(" IN (0,1,4) OR ").Append(exclusionProtectTypeExpression).Append(" IS NULL) AND ").Append(fileOperationExpression).Append("='delete' THEN ").AppendLine(pendingDeleteImageIndexLiteral)
         ' With no exclusion sequence and no qualifying operation, the inclusion protect type alone
         ' picks active (1, 2, 3 or 5) or draft.
-        expression.Append("    WHEN ").Append(exclusionProtectTypeExpression).Append(" IS NULL AND NOT ((").Append(fileOperationExpression).Append("='replacedby' AND ").Append(firstReplacementNodeIdExpression).Append(" IS NOT NULL) OR ").Append(fileOperationExpression).AppendLine("='delete') THEN")
+        expression.Append("    WHEN ").Append(exclusionProtectTypeExpression).Append(" IS NULL AND NOT ((COALESCE(").Append(fileOperationExpression).Append(",'')='replacedby' AND ").Append(firstReplacementNodeIdExpression).Append(" IS NOT NULL) OR COALESCE(").Append(fileOperationExpression).AppendLine(",'')='delete') THEN")
         expression.AppendLine("        CASE")
         expression.Append("            WHEN ").Append(inclusionProtectTypeExpression).Append(" IN (1,2,3,5) THEN ").AppendLine(activeImageIndexLiteral)
         expression.Append("            ELSE ").AppendLine(draftImageIndexLiteral)

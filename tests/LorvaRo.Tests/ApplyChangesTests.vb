@@ -72,6 +72,15 @@ Public Class ApplyChangesTests
                 Assert.True(apply("r10", New ProjectChange With {.Kind = "remove-draft", .NodeId = nodeC}).Success)
                 Assert.False(EditTestData.ReadTree(projectPath).ContainsKey(nodeC))
 
+                ' A desktop save stores an empty operation cell as NULL; the file still turns active below.
+                Using workspace As New ProjectDatabaseWorkspace()
+                    Dim databasePath = Path.Combine(projectPath, "PRSYS", "ProjectDB.db")
+                    Using command As New System.Data.SQLite.SQLiteCommand("UPDATE TreeNodeData SET FileOperationType=NULL WHERE NodeId=@NodeId;", workspace.Load(databasePath))
+                        command.Parameters.AddWithValue("@NodeId", nodeA)
+                        command.ExecuteNonQuery()
+                    End Using
+                    workspace.Save(databasePath, databasePath)
+                End Using
                 Dim status = Function(requestId As String, value As String) apply(requestId, New ProjectChange With {
                     .Kind = "set-sequence-status", .SequenceNumber = 0, .CountryCode = "KZ", .SequenceStatus = value, .SubmissionDate = "2024-03-01"})
                 Dim validated = status("r11", "N3")
