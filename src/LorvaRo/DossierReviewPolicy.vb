@@ -291,7 +291,7 @@ Public NotInheritable Class DossierReviewPolicy
             If element.TryGetProperty("text", textElement) AndAlso textElement.ValueKind = JsonValueKind.String Then
                 Dim text = CollapseWhitespace(textElement.GetString()).ToLowerInvariant()
                 If Not String.IsNullOrWhiteSpace(text) AndAlso
-                   (text.Contains(normalizedQuote) OrElse normalizedQuote.Contains(If(text.Length > 120, text.Substring(0, 120), text))) Then
+                   (text.Contains(normalizedQuote) OrElse normalizedQuote.StartsWith(If(text.Length > 120, text.Substring(0, 120), text), StringComparison.Ordinal)) Then
                     ' Page and box are searched only within the matched element and its
                     ' descendants. The page is 0 when none is present.
                     pageNumber = FindIntegerPropertyRecursive(element, {"page_no", "pageNo", "page", "page_number"})
