@@ -15,9 +15,14 @@ Public NotInheritable Class DossierTableValueComparer
         Dim rightMissing = IsMissing(rightValue)
         If leftMissing OrElse rightMissing Then Return leftMissing AndAlso rightMissing
         If IsPossibleBoolean(leftValue) AndAlso IsPossibleBoolean(rightValue) Then
-            Return Convert.ToBoolean(leftValue, CultureInfo.InvariantCulture) = Convert.ToBoolean(rightValue, CultureInfo.InvariantCulture)
+            Return ToBooleanValue(leftValue) = ToBooleanValue(rightValue)
         End If
         Return Convert.ToInt64(leftValue, CultureInfo.InvariantCulture) = Convert.ToInt64(rightValue, CultureInfo.InvariantCulture)
+    End Function
+
+    Private Shared Function ToBooleanValue(value As Object) As Boolean
+        If TypeOf value Is String Then Return Convert.ToInt64(value, CultureInfo.InvariantCulture) <> 0
+        Return Convert.ToBoolean(value, CultureInfo.InvariantCulture)
     End Function
 
     Private Shared Function IsMissing(value As Object) As Boolean
