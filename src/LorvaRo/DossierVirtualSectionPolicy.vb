@@ -123,8 +123,12 @@ Public NotInheritable Class DossierVirtualSectionPolicy
         Dim parts As String() = nodeId.Split("-"c, 3)
         If parts.Length <> 3 Then Return False
         If Not Long.TryParse(parts(1), NumberStyles.Integer, CultureInfo.InvariantCulture, linkId) Then Return False
+        If String.IsNullOrWhiteSpace(parts(2)) Then
+            linkId = 0
+            Return False
+        End If
         realNodeId = parts(2)
-        Return Not String.IsNullOrWhiteSpace(realNodeId)
+        Return True
     End Function
 
     Private Shared Sub CompleteCompatibilityResult(result As VirtualSectionCompatibilityResult, items As IList(Of VirtualSectionCandidate))
