@@ -142,7 +142,7 @@ VALUES
                    left.SequenceRevision = right.SequenceRevision AndAlso
                    String.Equals(left.BindingManifestSha256, right.BindingManifestSha256, StringComparison.OrdinalIgnoreCase) AndAlso
                    left.BindingRevision = right.BindingRevision AndAlso
-                   String.Equals(left.ArtifactRelativePath, right.ArtifactRelativePath, StringComparison.Ordinal) AndAlso
+                   String.Equals(NormalizeRelativePath(left.ArtifactRelativePath), NormalizeRelativePath(right.ArtifactRelativePath), StringComparison.Ordinal) AndAlso
                    String.Equals(left.ArtifactSha256, right.ArtifactSha256, StringComparison.OrdinalIgnoreCase) AndAlso
                    left.ArtifactSize = right.ArtifactSize AndAlso
                    String.Equals(left.PackageManifestSha256, right.PackageManifestSha256, StringComparison.OrdinalIgnoreCase)
