@@ -9,7 +9,7 @@ Public NotInheritable Class EctdDiscoveryService
   ''' Anchored so the whole folder name must be exactly four digits. Names such as "00012" or "001a"
   ''' are not sequences.
   ''' </summary>
-  Private Shared ReadOnly SequencePattern As New Regex("^\d{4}$", RegexOptions.CultureInvariant)
+  Private Shared ReadOnly SequencePattern As New Regex("^[0-9]{4}$", RegexOptions.CultureInvariant)
 
   Private Sub New()
   End Sub
