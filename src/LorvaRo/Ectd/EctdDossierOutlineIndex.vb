@@ -379,7 +379,7 @@ Namespace Ectd
             ' EU regional leaves, and any leaf whose backbone sits under an "/m1/" folder, are
             ' placed in module 1 before the structure is consulted.
             If String.Equals(leaf.Source, "EuRegional", StringComparison.OrdinalIgnoreCase) OrElse
-               leaf.SourceXmlVirtualPath.IndexOf("/m1/", StringComparison.OrdinalIgnoreCase) >= 0 Then
+               If(leaf.SourceXmlVirtualPath, String.Empty).IndexOf("/m1/", StringComparison.OrdinalIgnoreCase) >= 0 Then
                 Return 1
             End If
 
