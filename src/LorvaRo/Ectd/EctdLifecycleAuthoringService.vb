@@ -749,7 +749,10 @@ WHERE SequenceId=@Id AND Revision=@ExpectedRevision;", connection, transaction)
                                            Path.GetFileName(preferredFileName.Trim())))
         ' This checks against a snapshot before copying a possibly large file. The same checks are
         ' repeated inside the write transaction.
-        Dim sequence = ReadSnapshot(normalizedProject).Sequences.Single(Function(item) item.SequenceId = sequenceId)
+        Dim sequence = ReadSnapshot(normalizedProject).Sequences.FirstOrDefault(Function(item) item.SequenceId = sequenceId)
+        If sequence Is Nothing Then
+            Throw DomainError("SEQUENCE_NOT_FOUND", "The authoring sequence was not found.", sequenceId)
+        End If
         EnsureDraft(sequence)
         EnsureRevision(sequenceId, expectedSequenceRevision, sequence.Revision)
         Dim draftFolder = EctdWorkspaceStorage.DraftFolder(normalizedProject, sequence)
@@ -2004,7 +2007,8 @@ SELECT EXISTS(
         Dim databasePath = ValidateNativeProject(NormalizeProjectFolder(projectFolder), openReadOnly:=False)
         Try
             ' A locked database is retried for up to 10,000 ms before failing.
-            Using connection As New SQLiteConnection($"Data Source={databasePath};Version=3;BusyTimeout=10000;")
+            Dim uncPrefix = If(databasePath.StartsWith("\"), "\", "")
+            Using connection As New SQLiteConnection($"Data Source={uncPrefix}{databasePath};Version=3;BusyTimeout=10000;")
                 connection.Open()
                 Using pragma As New SQLiteCommand("PRAGMA foreign_keys=ON;", connection)
                     pragma.ExecuteNonQuery()
