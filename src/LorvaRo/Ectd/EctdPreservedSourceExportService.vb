@@ -156,16 +156,19 @@ Namespace Ectd
             ' Checked after creation so the staging and publish steps never run through a link.
             RejectReparsePoint(parentPath)
 
-            operationContext.Report("ectd-preserved-export.scan", 0, 0, String.Empty)
-            ' The inventory is taken once, and every later copy and comparison works from it.
-            Dim inventory = BuildInventory(sourcePath, operationContext)
-            ' Staging sits in the destination's own parent directory, so publishing is a move
-            ' within one directory on one volume.
-            Dim stagingPath = CreateStagingPath(destinationPath, request.Mode)
+            Dim inventory As SourceInventory = Nothing
+            Dim stagingPath As String = Nothing
             Dim published = False
             Dim targetPrepared = False
 
             Try
+
+                operationContext.Report("ectd-preserved-export.scan", 0, 0, String.Empty)
+                ' The inventory is taken once, and every later copy and comparison works from it.
+                inventory = BuildInventory(sourcePath, operationContext)
+                ' Staging sits in the destination's own parent directory, so publishing is a move
+                ' within one directory on one volume.
+                stagingPath = CreateStagingPath(destinationPath, request.Mode)
 
                 operationContext.ThrowIfCancellationRequested()
 
