@@ -151,7 +151,7 @@ Public NotInheritable Class EctdRegulatoryPackBindingService
             ' backslash here. All three connection strings in this class apply the same rule and
             ' should stay in step.
             Using connection As New SQLiteConnection(
-                $"Data Source={If(databasePath.StartsWith("\"), "\", "")}{databasePath};Version=3;Read Only=True;")
+                (New SQLiteConnectionStringBuilder With {.DataSource = If(databasePath.StartsWith("\"), "\", "") & databasePath}).ToString() & ";Version=3;Read Only=True;")
                 connection.Open()
                 If Not TableExists(connection, "EctdRegulatoryPackSnapshots") Then
                     ' A project that already records a schema version still gets its schema
@@ -193,7 +193,7 @@ Public NotInheritable Class EctdRegulatoryPackBindingService
         Dim databasePath = ValidateNativeProject(projectFolder)
         Try
             Using connection As New SQLiteConnection(
-                $"Data Source={If(databasePath.StartsWith("\"), "\", "")}{databasePath};Version=3;Read Only=True;")
+                (New SQLiteConnectionStringBuilder With {.DataSource = If(databasePath.StartsWith("\"), "\", "") & databasePath}).ToString() & ";Version=3;Read Only=True;")
                 connection.Open()
                 ' A missing table and a missing row both produce PACK_EVIDENCE_NOT_FOUND.
                 If Not TableExists(connection, "EctdRegulatoryPackSnapshots") Then
@@ -394,7 +394,7 @@ Public NotInheritable Class EctdRegulatoryPackBindingService
         Dim databasePath = ValidateNativeProject(projectFolder)
         Try
             Using connection As New SQLiteConnection(
-                $"Data Source={If(databasePath.StartsWith("\"), "\", "")}{databasePath};Version=3;BusyTimeout=10000;")
+                (New SQLiteConnectionStringBuilder With {.DataSource = If(databasePath.StartsWith("\"), "\", "") & databasePath}).ToString() & ";Version=3;BusyTimeout=10000;")
                 connection.Open()
                 Using command As New SQLiteCommand("PRAGMA foreign_keys=ON;", connection)
                     command.ExecuteNonQuery()
@@ -449,7 +449,7 @@ Public NotInheritable Class EctdRegulatoryPackBindingService
 
         ' This read-only connection is closed before the caller opens its own connection.
         Using connection As New SQLiteConnection(
-            $"Data Source={If(databasePath.StartsWith("\"), "\", "")}{databasePath};Version=3;Read Only=True;")
+            (New SQLiteConnectionStringBuilder With {.DataSource = If(databasePath.StartsWith("\"), "\", "") & databasePath}).ToString() & ";Version=3;Read Only=True;")
             connection.Open()
             Dim metadata = ProjectMetadataStore.Read(connection, Nothing)
             If metadata Is Nothing OrElse
