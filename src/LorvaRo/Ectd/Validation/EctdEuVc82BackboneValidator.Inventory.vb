@@ -55,7 +55,7 @@ Partial Friend NotInheritable Class EctdEuVc82BackboneValidator
             operationContext.ThrowIfCancellationRequested()
             presentPhysicalRoots.Add(physicalSequence.RelativeRoot)
             Dim existing As EctdStoredSequence =
-                sessionSnapshot.Sequences.FirstOrDefault(Function(item) Equals(NormalizeRelativePath(item.SourceRootRelativePath), physicalSequence.RelativeRoot))
+                sessionSnapshot.Sequences.FirstOrDefault(Function(item) String.Equals(NormalizeRelativePath(item.SourceRootRelativePath), physicalSequence.RelativeRoot, StringComparison.OrdinalIgnoreCase))
             ' Subfolders inherit their parent's sequence, so this searches index.xml at any depth.
             ' Only a single match is used; with zero or several, the expected path is
             ' root/index.xml.
