@@ -164,6 +164,8 @@ Public NotInheritable Class ProjectRecoveryStore
             Return Nothing
         Catch ex As JsonException
             Return Nothing
+        Catch ex As UnauthorizedAccessException
+            Return Nothing
         End Try
     End Function
 
