@@ -509,6 +509,7 @@ Friend NotInheritable Class ProjectSaveCoordinator
         Catch ex As Exception
             operation.Fail(ex, "exception", "")
             Console.WriteLine("Ошибка выполнения запроса: " & ex.Message)
+            Throw
         End Try
     End Sub
 
