@@ -1103,7 +1103,7 @@ WITH RECURSIVE Ancestors AS (
         Sequences s ON t.SequenceInGuid = s.SequenceNx
     WHERE 
         t.NodeId = @nodeIdParam
-        AND t.ReplacedNodeID IS NOT NULL
+        AND COALESCE(t.ReplacedNodeID, '') <> ''
     
     UNION ALL
     
@@ -1120,7 +1120,7 @@ WITH RECURSIVE Ancestors AS (
     LEFT JOIN 
         Sequences s ON t.SequenceInGuid = s.SequenceNx
     WHERE 
-        t.ReplacedNodeID IS NOT NULL
+        COALESCE(t.ReplacedNodeID, '') <> ''
 )
 
 -- Финальный запрос для конкретного NodeId
