@@ -202,7 +202,7 @@ Partial Public Class WordTableExporter
                     groupFieldWithAlias = fieldAliases(groupField)
                 End If
 
-                If currentGroups(gIndex) <> groupValue Then
+                If Not String.Equals(currentGroups(gIndex), groupValue, StringComparison.Ordinal) Then
                     ' The heading spans every data column, and at least one cell when there are
                     ' none.
                     Dim headerRow = CreateGroupHeaderRow(groupValue, gIndex, groupFieldWithAlias, Math.Max(1, selectedFields.Count))
@@ -324,11 +324,12 @@ Partial Public Class WordTableExporter
     Private Shared Sub ReplaceTextAcrossRuns(texts As List(Of Text), findText As String, replacementText As String)
         If texts Is Nothing OrElse texts.Count = 0 OrElse String.IsNullOrEmpty(findText) Then Exit Sub
 
+        Dim searchFrom As Integer = 0
         Do
             ' The text is joined again on each pass because the previous replacement changed the
             ' run lengths. Matching is ordinal and case-sensitive.
             Dim fullText As String = String.Concat(texts.Select(Function(item) If(item.Text, String.Empty)))
-            Dim startIndex As Integer = fullText.IndexOf(findText, StringComparison.Ordinal)
+            Dim startIndex As Integer = fullText.IndexOf(findText, searchFrom, StringComparison.Ordinal)
             If startIndex < 0 Then Exit Do
 
             Dim firstTextIndex As Integer = -1
@@ -378,6 +379,7 @@ Partial Public Class WordTableExporter
                 texts(lastTextIndex).Text = suffix
                 texts(lastTextIndex).Space = SpaceProcessingModeValues.Preserve
             End If
+            searchFrom = startIndex + replacementText.Length
         Loop
     End Sub
 
