@@ -518,7 +518,7 @@ Public NotInheritable Class ProjectDatabaseWorkspace
         ' A UNC path gets two more leading backslashes: \\srv\share\p.db is passed as
         ' \\\\srv\share\p.db.
         Dim dataSource = If(databasePath.StartsWith("\\", StringComparison.Ordinal), "\\" & databasePath, databasePath)
-        Return "Data Source=" & dataSource & ";Version=3;"
+        Return (New SQLiteConnectionStringBuilder With {.DataSource = dataSource}).ToString() & ";Version=3;"
     End Function
 
 End Class

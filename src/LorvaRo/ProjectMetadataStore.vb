@@ -240,7 +240,7 @@ ON CONFLICT(Id) DO UPDATE SET
             ' connection string. For example, \\srv\share\p.db is passed as \\\\srv\share\p.db.
             If openPath.StartsWith("\\") Then openPath = "\\" & openPath
             ' The file is opened read-only, so no schema migration happens on this path.
-            Dim connectionString As String = $"Data Source={openPath};Version=3;Read Only=True;"
+            Dim connectionString As String = (New SQLiteConnectionStringBuilder With {.DataSource = openPath}).ToString() & ";Version=3;Read Only=True;"
 
             Using connection As New SQLiteConnection(connectionString)
                 connection.Open()

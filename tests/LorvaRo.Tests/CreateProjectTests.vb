@@ -23,6 +23,23 @@ Public Class CreateProjectTests
     End Sub
 
     <Fact>
+    Public Sub FolderNameWithASemicolonIsCreatedAndRead()
+        Dim folder = TestProjects.NewTempFolder()
+        Dim projectPath = Path.Combine(folder, "a;b", "project")
+        Try
+            Using application As New DossierApplication(AppContext.BaseDirectory)
+                Dim created = application.CreateProject(TestProjects.NewCreateRequest(projectPath))
+                Assert.True(created.Result.Created, created.Result.ErrorInfo?.Details)
+            End Using
+            Dim output As String = Nothing
+            Assert.Equal(0, TestProjects.RunProgram(output, "status", "--path", projectPath))
+            Assert.True(JsonDocument.Parse(output).RootElement.GetProperty("projectValid").GetBoolean())
+        Finally
+            TestProjects.DeleteFolder(folder)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SameRequestIdReplaysAndAnotherConflicts()
         Dim folder = TestProjects.NewTempFolder()
         Dim projectPath = Path.Combine(folder, "project")

@@ -96,7 +96,7 @@ Namespace Automation
             Dim feature = ProbeFile("default-database", filePath, True, "create-project")
             If Not feature.Available OrElse Not sqliteAvailable Then Return feature
             Try
-                Using connection As New SQLiteConnection($"Data Source={If(filePath.StartsWith("\\"), "\\", "")}{filePath};Version=3;Read Only=True;")
+                Using connection As New SQLiteConnection((New SQLiteConnectionStringBuilder With {.DataSource = If(filePath.StartsWith("\\"), "\\", "") & filePath}).ToString() & ";Version=3;Read Only=True;")
                     connection.Open()
                     If Not DossierSequenceAnnotationStore.TableExists(connection, "TreeNodeDefault") Then
                         feature.Available = False

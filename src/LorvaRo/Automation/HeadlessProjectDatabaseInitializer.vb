@@ -69,7 +69,7 @@ Namespace Automation
             ' No overwrite: an existing database is never replaced by a blank one.
             File.Copy(defaultDatabasePath, fullPath, False)
 
-            Using connection As New SQLiteConnection($"Data Source={If(fullPath.StartsWith("\\"), "\\", "")}{fullPath};Version=3;")
+            Using connection As New SQLiteConnection((New SQLiteConnectionStringBuilder With {.DataSource = If(fullPath.StartsWith("\\"), "\\", "") & fullPath}).ToString() & ";Version=3;")
                 connection.Open()
                 Using transaction = connection.BeginTransaction()
                     Dim columns = CreateTreeTable(connection, transaction, initialData)

@@ -184,7 +184,7 @@ Public NotInheritable Class ProjectStatusService
             ' the data source becomes \\\\srv\share\PRSYS\ProjectDB.db, and local paths pass
             ' unchanged. ApplyProjectInspection builds the same string, so change both together.
             Dim connectionString =
-                $"Data Source={If(dbPath.StartsWith("\\"), "\\", "")}{dbPath};Version=3;Read Only=True;"
+                (New SQLiteConnectionStringBuilder With {.DataSource = If(dbPath.StartsWith("\\"), "\\", "") & dbPath}).ToString() & ";Version=3;Read Only=True;"
 
             Using connection As New SQLiteConnection(connectionString)
                 connection.Open()
@@ -337,7 +337,7 @@ Public NotInheritable Class ProjectStatusService
     Private Shared Sub ApplyProjectInspection(result As ProjectStatusResult, databasePath As String)
         Try
             Dim connectionString =
-                $"Data Source={If(databasePath.StartsWith("\\"), "\\", "")}{databasePath};Version=3;Read Only=True;"
+                (New SQLiteConnectionStringBuilder With {.DataSource = If(databasePath.StartsWith("\\"), "\\", "") & databasePath}).ToString() & ";Version=3;Read Only=True;"
             Using connection As New SQLiteConnection(connectionString)
                 connection.Open()
                 Dim metadata = ProjectMetadataStore.Read(connection, Nothing)

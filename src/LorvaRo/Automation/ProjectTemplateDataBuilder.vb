@@ -40,7 +40,7 @@ Namespace Automation
 
             Dim sourceRows As New List(Of TemplateNode)()
             Dim connectionString As String =
-                $"Data Source={If(defaultDatabasePath.StartsWith("\\"), "\\", "")}{defaultDatabasePath};Version=3;Read Only=True;"
+                (New SQLiteConnectionStringBuilder With {.DataSource = If(defaultDatabasePath.StartsWith("\\"), "\\", "") & defaultDatabasePath}).ToString() & ";Version=3;Read Only=True;"
             Using connection As New SQLiteConnection(connectionString)
                 connection.Open()
                 Using command As New SQLiteCommand(

@@ -195,7 +195,7 @@ CREATE TABLE IF NOT EXISTS EctdAuthoringEvents (
 
         Try
             Using connection As New SQLiteConnection(
-                $"Data Source={If(databasePath.StartsWith("\"), "\", "")}{databasePath};Version=3;Read Only=True;")
+                (New SQLiteConnectionStringBuilder With {.DataSource = If(databasePath.StartsWith("\"), "\", "") & databasePath}).ToString() & ";Version=3;Read Only=True;")
                 connection.Open()
                 ' Supports ReadSnapshot before EnsureSchema.
                 If Not TableExists(connection, ApplicationTableName) Then

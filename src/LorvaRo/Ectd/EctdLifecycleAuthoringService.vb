@@ -1978,7 +1978,7 @@ SELECT EXISTS(
             ' A path beginning with a backslash gets one more, so a UNC path reaches the driver
             ' with its leading backslashes doubled.
             Dim uncPrefix = If(databasePath.StartsWith("\"), "\", "")
-            Dim connectionString = $"Data Source={uncPrefix}{databasePath};Version=3;Read Only=True;"
+            Dim connectionString = (New SQLiteConnectionStringBuilder With {.DataSource = uncPrefix & databasePath}).ToString() & ";Version=3;Read Only=True;"
             Using connection As New SQLiteConnection(connectionString)
                 connection.Open()
                 Using pragma As New SQLiteCommand("PRAGMA foreign_keys=ON;", connection)
@@ -2008,7 +2008,7 @@ SELECT EXISTS(
         Try
             ' A locked database is retried for up to 10,000 ms before failing.
             Dim uncPrefix = If(databasePath.StartsWith("\"), "\", "")
-            Using connection As New SQLiteConnection($"Data Source={uncPrefix}{databasePath};Version=3;BusyTimeout=10000;")
+            Using connection As New SQLiteConnection((New SQLiteConnectionStringBuilder With {.DataSource = uncPrefix & databasePath}).ToString() & ";Version=3;BusyTimeout=10000;")
                 connection.Open()
                 Using pragma As New SQLiteCommand("PRAGMA foreign_keys=ON;", connection)
                     pragma.ExecuteNonQuery()
@@ -2049,7 +2049,7 @@ SELECT EXISTS(
         EnsurePathChainHasNoReparsePoints(projectFolder, databasePath)
         Try
             Dim uncPrefix = If(databasePath.StartsWith("\"), "\", "")
-            Dim connectionString = $"Data Source={uncPrefix}{databasePath};Version=3;" &
+            Dim connectionString = (New SQLiteConnectionStringBuilder With {.DataSource = uncPrefix & databasePath}).ToString() & ";Version=3;" &
                                   If(openReadOnly, "Read Only=True;", String.Empty)
             Using connection As New SQLiteConnection(connectionString)
                 connection.Open()

@@ -142,7 +142,7 @@ Namespace Ectd
                 operationContext.ThrowIfCancellationRequested()
                 operationContext.Report("ectd-import.write-database", 0, 0, String.Empty)
                 Directory.CreateDirectory(Path.Combine(projectPath, "PRSYS"))
-                Using connection As New SQLiteConnection($"Data Source={Path.Combine(projectPath, "PRSYS", "ProjectDB.db")};Version=3;")
+                Using connection As New SQLiteConnection((New SQLiteConnectionStringBuilder With {.DataSource = If(projectPath.StartsWith("\"), "\", "") & Path.Combine(projectPath, "PRSYS", "ProjectDB.db")}).ToString() & ";Version=3;")
                     connection.Open()
                     Using transaction = connection.BeginTransaction()
                         ProjectMetadataStore.Upsert(connection, metadata, transaction)

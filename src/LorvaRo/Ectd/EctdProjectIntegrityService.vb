@@ -217,7 +217,7 @@ Namespace Ectd
                 ' A path that begins with a backslash, such as a UNC path, gets one extra leading
                 ' backslash in the connection string. Other paths are passed unchanged. The
                 ' connection is read-only, so verification never writes to the database.
-                Dim connectionString = $"Data Source={If(databasePath.StartsWith("\"), "\", "")}{databasePath};Version=3;Read Only=True;"
+                Dim connectionString = (New SQLiteConnectionStringBuilder With {.DataSource = If(databasePath.StartsWith("\"), "\", "") & databasePath}).ToString() & ";Version=3;Read Only=True;"
                 Using connection = New SQLiteConnection(connectionString)
                     connection.Open()
 

@@ -354,7 +354,7 @@ VALUES (@ImportId, @RelativePath, @Length, @LastWriteTimeUtc, @Sha256);",
             ' A path starting with \\ gets two more backslashes in front. For example
             ' \\server\share\p.db becomes \\\\server\share\p.db in the connection string.
             Using connection As New SQLiteConnection(
-                    $"Data Source={If(databasePath.StartsWith("\\"), "\\", "")}{databasePath};Version=3;Read Only=True;")
+                    (New SQLiteConnectionStringBuilder With {.DataSource = If(databasePath.StartsWith("\\"), "\\", "") & databasePath}).ToString() & ";Version=3;Read Only=True;")
                 connection.Open()
 
                 ' Only projects whose metadata marks them as eCTD are read; anything else throws
