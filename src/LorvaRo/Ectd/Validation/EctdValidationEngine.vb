@@ -9,7 +9,7 @@ Namespace Ectd.Validation
     ''' </summary>
     Public NotInheritable Class EctdValidationEngine
 
-        Private Shared ReadOnly SequenceNumberPattern As New Regex("^\d{4}$", RegexOptions.CultureInvariant)
+        Private Shared ReadOnly SequenceNumberPattern As New Regex("^[0-9]{4}$", RegexOptions.CultureInvariant)
 
         ''' <summary>
         ''' The private constructor prevents instances; all members are shared.
