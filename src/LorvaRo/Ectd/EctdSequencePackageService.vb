@@ -626,7 +626,7 @@ Namespace Ectd
         Private Shared Sub VerifyXmlId(value As String, errorCode As String)
             Try
                 XmlConvert.VerifyNCName(If(value, String.Empty))
-            Catch invalidName As XmlException
+            Catch invalidName As Exception When TypeOf invalidName Is XmlException OrElse TypeOf invalidName Is ArgumentException
                 Throw New EctdSequencePackageException(errorCode, "An XML name is invalid.", value, invalidName)
             End Try
         End Sub
